@@ -1,0 +1,203 @@
+#pragma warning disable 1591
+
+namespace FRxConversionAssistant.Properties {
+    [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
+    [global::System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "10.0.0.0")]
+    internal sealed partial class Settings : global::System.Configuration.ApplicationSettingsBase {
+        
+        /// <summary>
+        /// Synchronized wraps the settings so that a single shared instance can be used from more
+        /// than one thread.
+        /// </summary>
+        private static Settings defaultInstance = ((Settings)(global::System.Configuration.ApplicationSettingsBase.Synchronized(new Settings())));
+        
+        public static Settings Default {
+            get {
+                return defaultInstance;
+            }
+        }
+    }
+}
+namespace FRxConversionAssistant {
+    using System.Collections.Generic;
+    using Sage.FRxDataObjects;
+    using Sage.ReportObjects;
+    using System.Linq;
+    using Sage.FRxConversionAssistant.SupportingObjects;
+    using System;
+    using System.Windows.Forms;
+    using Evdavia.NET.ReportTreeInterfaces;
+    
+    
+    internal class modHelper {
+        
+        #region Internal Methods
+        
+        /// <summary>
+        /// Swaps each column name in a legacy calculation for its new column ID and keeps the
+        /// operators and spaces as they are. For example, with columns A→1 and B→2, "A+B" becomes
+        /// "1+2" and "(A - B)" becomes "(1 - 2)". An empty input returns "".
+        /// </summary>
+        internal static string GetGenieCalculationFromAssistantCalculation(string assistantCalc, Sage.FRxConversionAssistant.SupportingObjects.ConversionAssistantGenieColumn[] genieColumns) {
+            string toReturn = "";
+            string tokenAnalysis = "";
+            for (int i = 0; (i < assistantCalc.Length); i = (i + 1)) {
+                string temp;
+                bool foundIt;
+                // The last character also flushes the pending token, so a name at the end of the
+                // string is still looked up when no delimiter follows it.
+                if (((assistantCalc[i].ToString() == " ") 
+                            || (assistantCalc[i].ToString() == "(") 
+                            || (assistantCalc[i].ToString() == ")") 
+                            || (assistantCalc[i].ToString() == "+") 
+                            || (assistantCalc[i].ToString() == "-") 
+                            || (assistantCalc[i].ToString() == "/") 
+                            || (assistantCalc[i].ToString() == "*") 
+                            || (assistantCalc[i].ToString() == ".") 
+                            || (i == (assistantCalc.Length - 1)))) {
+                    temp = tokenAnalysis;
+                    // The last character belongs to the token only when it is not a delimiter. A
+                    // closing ")" is added after the lookup, not folded into the name.
+                    if (((assistantCalc[i].ToString() != " ") 
+                                    && (assistantCalc[i].ToString() != "(") 
+                                    && (assistantCalc[i].ToString() != ")") 
+                                    && (assistantCalc[i].ToString() != "+") 
+                                    && (assistantCalc[i].ToString() != "-") 
+                                    && (assistantCalc[i].ToString() != "/") 
+                                    && (assistantCalc[i].ToString() != "*") 
+                                    && (assistantCalc[i].ToString() != ".") 
+                                    && (i == (assistantCalc.Length - 1)))) {
+                        temp = (temp + assistantCalc[i].ToString());
+                    }
+                    foundIt = false;
+                    // Names must match exactly, including case. If several columns share a name,
+                    // every one of their IDs is appended one after another. No loop exit happens
+                    // on a match.
+                    foreach (ConversionAssistantGenieColumn genieColumn in genieColumns) {
+                        if ((genieColumn.AssistantName == temp)) {
+                            foundIt = true;
+                            toReturn = (toReturn + genieColumn.GenieColumnID);
+                        }
+                    }
+                    // Tokens with no match, such as numbers or unknown names, are copied through
+                    // unchanged. Because "." counts as a delimiter, "1.5" is handled as "1", "."
+                    // and "5", and each part is looked up on its own.
+                    if ((foundIt == false)) {
+                        toReturn = (toReturn + temp);
+                    }
+                    if (((assistantCalc[i].ToString() == " ") 
+                                    || (assistantCalc[i].ToString() == "(") 
+                                    || (assistantCalc[i].ToString() == ")") 
+                                    || (assistantCalc[i].ToString() == "+") 
+                                    || (assistantCalc[i].ToString() == "-") 
+                                    || (assistantCalc[i].ToString() == "/") 
+                                    || (assistantCalc[i].ToString() == "*") 
+                                    || (assistantCalc[i].ToString() == "."))) {
+                        toReturn = (toReturn + assistantCalc[i].ToString());
+                    }
+                    // The token is reset for every delimiter, so two delimiters in a row add an
+                    // empty lookup that contributes nothing unless a column has an empty name.
+                    tokenAnalysis = "";
+                    continue;
+                }
+                tokenAnalysis = (tokenAnalysis + assistantCalc[i].ToString());
+            }
+            return toReturn;
+        }
+        #endregion
+    }
+    
+    internal class Mediator {
+        
+        #region Public Methods
+        
+        /// <summary>
+        /// Returns null when no frmMain is open. Callers have to handle that case.
+        /// </summary>
+        public static List<ReportTreeEntity> GetNodesToUseForFilter(bool norollup, RawTreeDetail frxtreenode) {
+            var frms = Application.OpenForms.OfType<frmMain>();
+            if ((frms.Count() == 0)) {
+                return null;
+            }
+            // If several main windows are open, only the first in Application.OpenForms is asked
+            // for the nodes.
+            var fr = frms.First();
+            return fr.GetNodesToUseForFilter(norollup, frxtreenode);
+        }
+        #endregion
+    }
+}
+namespace FRxConversionAssistant {
+    using System.Collections.Generic;
+    using Sage.FRxDataObjects;
+    using Sage.ReportObjects;
+    using System.Linq;
+    using Sage.FRxConversionAssistant.SupportingObjects;
+    using System;
+    using System.Windows.Forms;
+    using Sage.FRxConversionAssistant.Helper;
+    
+    
+    internal class FRxToGenieConverter {
+        
+        #region Public Constructors
+        
+        public FRxToGenieConverter() {
+        }
+        #endregion
+    }
+}
+namespace FRxConversionAssistant {
+    using System.Collections.Generic;
+    using Sage.FRxDataObjects;
+    using Sage.ReportObjects;
+    using System.Linq;
+    using Sage.FRxConversionAssistant.SupportingObjects;
+    using System;
+    using System.Windows.Forms;
+    using Sage.FRxConversionAssistant.Helper;
+    
+    
+    public class ProcessedRowFormat {
+        
+        private List<ProcessedRowFormatItem> _converteditems;
+        
+        #region Public Constructors
+        
+        public ProcessedRowFormat() {
+            this._converteditems = new List<ProcessedRowFormatItem>();
+        }
+        #endregion
+        
+        #region Public Properties
+        
+        public string FRxDB {
+            get;
+            set;
+        }
+        
+        public string RowFormatID {
+            get;
+            set;
+        }
+        
+        public string RowFormatName {
+            get;
+            set;
+        }
+        
+        /// <summary>
+        /// The setter replaces the list as a whole. A null assigned here is returned as null by the
+        /// getter.
+        /// </summary>
+        public List<ProcessedRowFormatItem> ProcessedRows {
+            get {
+                return this._converteditems;
+            }
+            set {
+                this._converteditems = value;
+            }
+        }
+        #endregion
+    }
+}

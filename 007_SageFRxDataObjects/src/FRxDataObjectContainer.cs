@@ -1,0 +1,9 @@
+namespace Sage.FRxDataObjects
+{
+    /// <summary>
+    /// Has no members.
+    /// </summary>
+    public class FRxDataObjectContainer
+    {
+    }
+}

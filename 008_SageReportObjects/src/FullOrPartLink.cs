@@ -1,0 +1,20 @@
+namespace Sage.ReportObjects
+{
+    /// <summary>
+    /// Matches a code whose start agrees with the full or partial link text, with ? wildcards and
+    /// without regard to case.
+    /// </summary>
+    public class FullOrPartLink: LinkBase
+    {
+        public string PartOrFullLinkText;
+
+        public override bool IsMatch(string text)
+        {
+            bool Matches = false;
+
+            Matches = MatchFinder.StartsWithPatternCaseInsensitive(text, this.PartOrFullLinkText);
+
+            return Matches;
+        }
+    }       // Class
+}           // Namespace
