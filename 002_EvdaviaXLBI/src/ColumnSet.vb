@@ -335,9 +335,7 @@ Imports System.Xml.Linq
     Private Sub LoadFromString(ByVal xmlString As String)
 
         Dim theColumnSet As ColumnSet
-        ' Uses a pre-generated serializer class for ColumnSet rather than building one at run
-        ' time.
-        Dim theSerializer As XmlSerializer = New Microsoft.Xml.Serialization.GeneratedAssembly.ColumnSetSerializer()
+        Dim theSerializer As New XmlSerializer(GetType(ColumnSet))
         Dim theReader As New StringReader(xmlString)
 
         theColumnSet = theSerializer.Deserialize(theReader)

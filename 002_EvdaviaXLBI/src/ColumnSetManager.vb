@@ -25,7 +25,7 @@ Public Class ColumnSetManager
 
         ' Rows counted from the used range's last row in column 1, less one for the header; e.g.
         ' last row 101 gives 100 data rows.
-        theCount = GetUsedRangeRowEnd(mobjWB, mstrDataSheet, 1, False)
+        theCount = modExcelUtilities.GetUsedRangeRowEnd(mobjWB, mstrDataSheet, 1, False)
         theCount = theCount - 1 'adjust for header
 
         Dim theDistinctValues As List(Of String)

@@ -296,7 +296,7 @@ Public Class RowGroupSet
                 ' can be detected.
                 Dim objCalcGroupParser As New CalcGroupParser(objNewGroupSet)
                 Dim blnInFilter As Boolean = False
-                Dim objUsedGroups = objCalcGroupParser.Item(objCalcGroup.Calculation)
+                Dim objUsedGroups = objCalcGroupParser(objCalcGroup.Calculation)
 
                 For Each objGroup In objUsedGroups
                     If TypeOf objGroup Is DataGroup Then
@@ -319,7 +319,7 @@ Public Class RowGroupSet
             For Each objCalcGroup In objNewCalcGroups
                 Dim objCalcGroupParser As New CalcGroupParser(objNewGroupSet)
                 Dim blnInFilter As Boolean = False
-                Dim objUsedGroups = objCalcGroupParser.Item(objCalcGroup.Calculation)
+                Dim objUsedGroups = objCalcGroupParser(objCalcGroup.Calculation)
 
                 For Each objGroup In objUsedGroups
                     If TypeOf objGroup Is CalcGroup Then
@@ -374,7 +374,7 @@ Public Class RowGroupSet
         objCalcGroupParser = New CalcGroupParser(objArgGroupSet)
 
         For Each objCalcG As CalcGroup In Me.mlstCalcGroups
-            Dim objParseResultGroups = objCalcGroupParser.Item(objCalcG.Calculation)
+            Dim objParseResultGroups = objCalcGroupParser(objCalcG.Calculation)
 
             For Each objRGB In objParseResultGroups
                 If objRGB.ID = group.ID Then

@@ -200,14 +200,16 @@ Public Class Variable
                     End If
                 End If
                 Dim condition1Parts() As String
-                condition1Parts = Split(thisCondition, condition1.Op, , CompareMethod.Binary)
+                ' IN is split where it was found: after a space, in any case.
+                Dim strOpText As String = If(condition1.Op = "IN", " IN", condition1.Op)
+                condition1Parts = Split(thisCondition, strOpText, , CompareMethod.Text)
                 condition1.LHSWhereCondColumn = condition1Parts(0)
 
                 Dim rhscondvalue As String
                 ' The RHS is found by removing "LHS & Op" rather than by taking
                 ' condition1Parts(1), so a value that itself contains the operator, such as
                 ' COL='a=b', keeps its text after the first =.
-                rhscondvalue = Replace(thisCondition, condition1.LHSWhereCondColumn & condition1.Op, "", , , CompareMethod.Text)
+                rhscondvalue = Replace(thisCondition, condition1.LHSWhereCondColumn & strOpText, "", , , CompareMethod.Text)
                 If condition1.Op = "=" Then
                     condition1.RHSEqOrInValues.Add(Trim(rhscondvalue))
                 Else

@@ -235,11 +235,11 @@ Public Class CustomExcelSubtotaller
         ' The range runs to the last used row. Rows below with a blank scratch cell stay at
         ' the bottom, because Excel sorts blanks last.
         workSheet.Sort.SortFields.Add(Key:=workSheet.Range(GetXLCol(ScratchCol) & overall_starting_row & ":" & _
-            GetXLCol(ScratchCol) & GetUsedRowsIncludingUnusedFirstRows(workSheet)), _
+            GetXLCol(ScratchCol) & modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(workSheet)), _
             SortOn:=0, Order:=1, DataOption:=0)
         With workSheet.Sort
             .SetRange(workSheet.Range("A" & overall_starting_row & ":" _
-            & GetXLCol(ScratchCol) & GetUsedRowsIncludingUnusedFirstRows(workSheet)))
+            & GetXLCol(ScratchCol) & modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(workSheet)))
             .Header = 0
             .MatchCase = False
             .Orientation = 1

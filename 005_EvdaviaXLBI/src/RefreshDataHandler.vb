@@ -532,7 +532,7 @@ Public Class RefreshDataHandler
         sourceID = mobjRepSheet.Names("XLGENIE_SOURCE_ID_COL").RefersToRange
         ws = sourceID.Worksheet
         mobjSourceSheet = ws
-        lastUsedRowID = GetUsedRowsIncludingUnusedFirstRows(ws)
+        lastUsedRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(ws)
         col = sourceID.Column
         ' Source ranges start at row 2, below the header row.
         mobjRng_SourceID = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
@@ -549,7 +549,7 @@ Public Class RefreshDataHandler
             sourceFilterColumnName = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_COL").RefersToRange
             ws = sourceFilterColumnName.Worksheet
             mobjSourceSheet = ws
-            lastUsedRowID = GetUsedRowsIncludingUnusedFirstRows(ws)
+            lastUsedRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(ws)
             col = sourceFilterColumnName.Column
             mobjRng_SourceFilterColumn = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
 
@@ -563,7 +563,7 @@ Public Class RefreshDataHandler
 
         ' Rep sheet
         sourceID = mobjRepSheet.Names("XLGENIE_HIDDENID").RefersToRange
-        lastUsedRowID = GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
+        lastUsedRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
         col = sourceID.Column
         mobjRng_DataStartRow = mobjRepSheet.Names("XLGENIE_DATASTART_ROW").RefersToRange
         mobjRng_ReportID = mobjRepSheet.Range(GetXLCol(col) & mobjRng_DataStartRow.Row & ":" & GetXLCol(col) & lastUsedRowID)
@@ -573,7 +573,7 @@ Public Class RefreshDataHandler
 
 
         ' Add 1 as we will insert rows below the end row of the data
-        mlngReportDataEndRow = GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 1
+        mlngReportDataEndRow = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 1
 
         marrGroupByCols = mlstGroupByCols.ToArray
 
@@ -615,7 +615,7 @@ Public Class RefreshDataHandler
 
 
         ws = mobjRng_SourceID.Worksheet
-        lngLastRowCustFilterCol = GetUsedRowsIncludingUnusedFirstRows(ws)
+        lngLastRowCustFilterCol = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(ws)
 
         ' Fill in custom column to filter values list with actual values for our row IDs
         sCol = ws.Range(mstrCustomFilterColumnNamedRange).Column
@@ -970,7 +970,7 @@ Public Class RefreshDataHandler
 
 
         ' the new rows go below the last used row + 2
-        lngLastHeaderRow = GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 2
+        lngLastHeaderRow = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 2
         lngLastNewDataRow = lngLastHeaderRow
 
         Dim lngIdCol As Long
@@ -1015,7 +1015,7 @@ Public Class RefreshDataHandler
         Next
         sub1.Subtotal(mobjRepSheet, lngLastNewDataRow, lngLastHeaderRow - 1, mlstGroupByCols.ToArray, CustomExcelSubtotaller.SubtotalPosition.Top, lstMeasureCols.ToArray)
 
-        lngLastRowID = GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
+        lngLastRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
         Dim RngCurr As Object = mobjRepSheet.Range(CStr(lngLastNewDataRow & ":" & lngLastRowID))
 
         Dim s As StyleInfo = New StyleInfo

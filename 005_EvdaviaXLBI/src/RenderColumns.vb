@@ -166,7 +166,7 @@ Public Class RenderColumns
         objSheet = theBook.Worksheets(sheetName)
         objRange = objSheet.Range(rangeName)
 
-        lngLastRow = GetUsedRangeRowEnd(theBook, sheetName, 1, False)
+        lngLastRow = modExcelUtilities.GetUsedRangeRowEnd(theBook, sheetName, 1, False)
 
         For lngRow = startingRowsToIgnore + 1 To lngLastRow
             If objRange.Cells(lngRow, 1).Rows.Hidden = False Then
@@ -196,7 +196,7 @@ Public Class RenderColumns
             lstAllColumnsIncludingCalcs.Add(objCalcColumn)
         Next
 
-        Dim objColumnCalculationParser As New ColumnCalculationParser(lstAllColumnsIncludingCalcs, ColumnCalculationParser.ColumnPropertyUsedInCalc.CalculationValue)
+        Dim objColumnCalculationParser As New ColumnCalculationParser(lstAllColumnsIncludingCalcs, ColumnCalculationParser.ColumnPropertyUsedInCalc.ColumnName)
         Dim objNativeColumn As ColumnBase
         For Each objReportColumn As ReportColumn In mobjReportDef.MeasureColumns
             objNativeColumn = GetNativeColumnSetColumn(objReportColumn.Name)
@@ -325,7 +325,7 @@ Public Class RenderColumns
                     If Not blnColFound Then
                         lstLeftColumns.Insert(0, New ReportColumn() With {
                             .Name = objGenieIDCol.Name,
-                            .Type = ReportColumn.ReportColumnType.Measure,
+                            .Type = ReportColumn.ReportColumnType.normal,
                             .Width = "0"
                         })
                     End If
@@ -342,7 +342,7 @@ Public Class RenderColumns
                     If Not blnColFound Then
                         lstLeftColumns.Insert(0, New ReportColumn() With {
                             .Name = objGroupByColumn.Name,
-                            .Type = ReportColumn.ReportColumnType.Measure,
+                            .Type = ReportColumn.ReportColumnType.normal,
                             .Width = "0"
                         })
                     End If
@@ -359,7 +359,7 @@ Public Class RenderColumns
                         If Not blnColFound Then
                             lstLeftColumns.Insert(0, New ReportColumn() With {
                                 .Name = objModifyCell.WHEREColumnName,
-                                .Type = ReportColumn.ReportColumnType.Measure,
+                                .Type = ReportColumn.ReportColumnType.normal,
                                 .Width = "0"
                             })
                         End If
@@ -373,7 +373,7 @@ Public Class RenderColumns
                     Dim objNewReportColumn As New ReportColumn
                     objNewReportColumn.Name = objDataColumn.Name
                     objNewReportColumn.Width = "0"
-                    objNewReportColumn.Type = ReportColumn.ReportColumnType.Measure
+                    objNewReportColumn.Type = ReportColumn.ReportColumnType.normal
                     lstMeasureColumns.Add(objNewReportColumn)
                 Next
                 For Each objMeasureColumn As ReportColumn In mobjReportDef.MeasureColumns
@@ -431,11 +431,11 @@ Public Class RenderColumns
 
                     objRenderColumn.NativeColumnSetColumn = GetNativeColumnSetColumn(objReportColumn.Name)
 
-                    ' Inserted left columns are also of type Measure, so this path covers them.
+                    ' Inserted left columns are also of type normal, so this path covers them.
                     ' Calcs become Calc on both sides, other left columns become RawTextXREF, and
                     ' other measure columns become RawNumber. A measure column missing from the
                     ' column set throws; a missing left column does not.
-                    If objReportColumn.Type = ReportColumn.ReportColumnType.Measure Then
+                    If objReportColumn.Type = ReportColumn.ReportColumnType.normal Then
                         ' Calcs should be calculated in the left columns even on dual sheet models
 
                         If TypeOf objRenderColumn.NativeColumnSetColumn Is CalcColumn Then

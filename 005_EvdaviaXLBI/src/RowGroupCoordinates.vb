@@ -27,7 +27,7 @@ Public Class RowGroupCoordinates
     ''' </summary>
     Public Property DataEndRow() As Long
         Get
-            mlngDataEndRow = GetUsedRowsIncludingUnusedFirstRows(mobjSheet)
+            mlngDataEndRow = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjSheet)
             DataEndRow = mlngDataEndRow
         End Get
         Set(ByVal Value As Long)
@@ -36,7 +36,7 @@ Public Class RowGroupCoordinates
     End Property
 
     Public Sub RefreshCoordinates()
-        RefreshCoordinates(GetUsedRowsIncludingUnusedFirstRows(mobjSheet))
+        RefreshCoordinates(modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjSheet))
     End Sub
 
     ''' <summary>
