@@ -309,6 +309,10 @@ namespace Sage.FRxDataObjects
             }
 
             RawColumnLayout column = LoadSingle<RawColumnLayout>(ds, "Column");
+            if (column == null)
+            {
+                return;
+            }
             List<RawColumnHeader> columnheaders = LoadList<RawColumnHeader>(ds, "Column_Header");
             // Column headers and details are ordered by numeric column number. For example, column
             // 10 follows column 9.
@@ -419,8 +423,8 @@ namespace Sage.FRxDataObjects
             {
                 foreach (RawTreeDetail t in tree.DETAILNODES)
                 {
-                    // "@ANY" marks a node that applies to every company, so it adds no code.
-                    if (t.Company_Code != "@ANY" && !DoesCompanyCodeExist(t.Company_Code))
+                    // A node with no code, or with "@ANY" (every company), adds no code.
+                    if (!string.IsNullOrEmpty(t.Company_Code) && t.Company_Code != "@ANY" && !DoesCompanyCodeExist(t.Company_Code))
                     {
                         _companycodes.Add(t.Company_Code);
                     }
