@@ -1007,11 +1007,11 @@ namespace FRxConversionAssistant
             List<ReportColumn> retVal = new List<ReportColumn>();
             ReportColumn col1 = new ReportColumn();
             col1.Name = _settings.AccountNumberColumn.GenieColumnID;
-            col1.Type = ReportColumn.ReportColumnType.LeftColumn;
+            col1.Type = ReportColumn.ReportColumnType.normal;
             retVal.Add(col1);
             col1 = new ReportColumn();
             col1.Name = _settings.AccountDescriptionColumn.GenieColumnID;
-            col1.Type = ReportColumn.ReportColumnType.LeftColumn;
+            col1.Type = ReportColumn.ReportColumnType.normal;
             retVal.Add(col1);
             return retVal;
         }
@@ -1043,7 +1043,7 @@ namespace FRxConversionAssistant
                     if (rcd.col_type == "" || rcd.col_type == "FILL")
                     {
                         ReportColumn col1 = new ReportColumn();
-                        col1.Type = ReportColumn.ReportColumnType.Empty;
+                        col1.Type = ReportColumn.ReportColumnType.spacer;
                         col1.Name = "";
                         retVal.Add(col1);
                     }

@@ -283,12 +283,12 @@ namespace FRxConversionAssistant
         }
 
         /// <summary>
-        /// The same list instance is stored as both the full list and the unlinked pool.
-        /// AutoLinkAccounts replaces the pool with a copy before it removes anything.
+        /// The unlinked pool starts as a copy of the full list, so linking leaves the caller's
+        /// list as it is.
         /// </summary>
         public void SetAccountsList(List<AccountInfo> accountsList)
         {
-            _unlinkedaccountslist = accountsList;
+            _unlinkedaccountslist = new List<AccountInfo>(accountsList);
             _allaccountslist = accountsList;
         }
 
@@ -626,8 +626,8 @@ namespace FRxConversionAssistant
                     {
                         int fooint = 0;
                         // A total that is just one row number has no Designer equivalent. The row
-                        // is left blank here and its calculation cell is made read-only after the
-                        // row is added to the grid.
+                        // is left blank here, and after the row is added to the grid its
+                        // calculation cell is made read-only and the row is unticked.
                         if (!string.IsNullOrEmpty(relatedrows) && int.TryParse(relatedrows, out fooint))
                         {
                             // the column only has a row number
@@ -801,6 +801,7 @@ namespace FRxConversionAssistant
                 if (settonotchecked)
                 {
                     designerrelaterowscol.ReadOnly = true; 
+                    chkbox.Value = false;
                 }
             }
 
@@ -1016,9 +1017,7 @@ namespace FRxConversionAssistant
                                 // duplicate-description spaces.
                                 grp.Name = rowdetail.Description;
                                 grp.Name = FixDescriptionForGenieUISpacerBug(grp.Name);
-                                // SwitchSign compares against "CR". The load step sees CR_Balance
-                                // holding "TRUE", so this may not match the values it loads.
-                                grp.SwitchSign = rowdetail.CR_Balance == "CR";
+                                grp.SwitchSign = rowdetail.CR_Balance != null && rowdetail.CR_Balance.ToUpper() == "TRUE";
                                 grp.HandleDivByZero = true;
                                 
                                 //need to get the calculation for the designer column and put it in here!
@@ -1179,7 +1178,7 @@ namespace FRxConversionAssistant
                     {
                         ReportGroupOrderItem rgoi = new ReportGroupOrderItem();
                         rgoi.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
-                        rgoi.Type = ReportGroupOrderItem.ReportGroupType.DATAGROUP;
+                        rgoi.Type = ReportGroupOrderItem.ReportGroupType.normal;
                         reportrowlist.Add(rgoi);
                     }
                     else
@@ -1204,7 +1203,7 @@ namespace FRxConversionAssistant
                             {
                                 ReportGroupOrderItem rgoi = new ReportGroupOrderItem();
                                 rgoi.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
-                                rgoi.Type = ReportGroupOrderItem.ReportGroupType.DATAGROUP;
+                                rgoi.Type = ReportGroupOrderItem.ReportGroupType.normal;
                                 reportrowlist.Add(rgoi);
                             }
                             else
@@ -1216,14 +1215,14 @@ namespace FRxConversionAssistant
                                 {
                                     ReportGroupOrderItem rgoi = new ReportGroupOrderItem();
                                     rgoi.ID = "";
-                                    rgoi.Type = ReportGroupOrderItem.ReportGroupType.SPACER;
+                                    rgoi.Type = ReportGroupOrderItem.ReportGroupType.spacer;
                                     reportrowlist.Add(rgoi);
                                 }
                                 else
                                 {
                                     ReportGroupOrderItem rgoi = new ReportGroupOrderItem();
                                     rgoi.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
-                                    rgoi.Type = ReportGroupOrderItem.ReportGroupType.DATAGROUP;
+                                    rgoi.Type = ReportGroupOrderItem.ReportGroupType.normal;
                                     reportrowlist.Add(rgoi);
                                 }
                             }
@@ -1233,7 +1232,7 @@ namespace FRxConversionAssistant
             }
             // Spacers at the end of the list are removed, so the report does not end with empty
             // rows.
-            while (reportrowlist.Count > 0 && reportrowlist[reportrowlist.Count - 1].Type == ReportGroupOrderItem.ReportGroupType.SPACER)
+            while (reportrowlist.Count > 0 && reportrowlist[reportrowlist.Count - 1].Type == ReportGroupOrderItem.ReportGroupType.spacer)
             {
                 reportrowlist.RemoveAt(reportrowlist.Count - 1);
             }

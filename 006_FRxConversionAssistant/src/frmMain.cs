@@ -1,0 +1,312 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Windows.Forms;
+using Microsoft.VisualBasic;
+using Sage.FRxDataObjects;
+using Sage.FRxConversionAssistant.SupportingObjects;
+using Evdavia.XLBI;
+using Evdavia.NET.ReportTreeInterfaces;
+
+namespace FRxConversionAssistant
+{
+    /// <summary>
+    /// The main window: opens an FRx database and the target workbook, feeds the chosen catalog
+    /// to the reporting tree, row format and column layout pages, and runs their commands.
+    /// </summary>
+    public class frmMain : Form
+    {
+        const string CAPTION = "FRx Conversion Assistant Utility";
+        const string PRODUCT_NAME = "the report designer";
+
+        private FRxObjectLoader _loader;
+        private object _excel;
+        private object _book;
+        private ReportTreeInfo _reporttreeinfo;
+        private ConversionAssistantGenieColumn[] _geniecolumns;
+        private ConversionAssistantSettings _settings;
+        private List<AccountInfo> _accounts;
+        private RawCatalog _catalog;
+
+        private FlowLayoutPanel pnlCommands;
+        private Button btnOpenDatabase;
+        private Button btnOpenWorkbook;
+        private ComboBox cboCatalogs;
+        private Button btnAutoLink;
+        private TabControl tabPages;
+        private TabPage tabReportingTree;
+        private TabPage tabRowFormat;
+        private TabPage tabColumnLayout;
+        private ucReportingTree ucReportingTree;
+        private ucRowFormat ucRowFormat;
+        private ucColumnLayout ucColumnLayout;
+
+        public frmMain()
+        {
+            InitializeComponent();
+            this.btnOpenDatabase.Click += new EventHandler(btnOpenDatabase_Click);
+            this.btnOpenWorkbook.Click += new EventHandler(btnOpenWorkbook_Click);
+            this.cboCatalogs.SelectedIndexChanged += new EventHandler(cboCatalogs_SelectedIndexChanged);
+            this.btnAutoLink.Click += new EventHandler(btnAutoLink_Click);
+        }
+
+        private void InitializeComponent()
+        {
+            this.pnlCommands = new FlowLayoutPanel();
+            this.btnOpenDatabase = new Button();
+            this.btnOpenWorkbook = new Button();
+            this.cboCatalogs = new ComboBox();
+            this.btnAutoLink = new Button();
+            this.tabPages = new TabControl();
+            this.tabReportingTree = new TabPage();
+            this.tabRowFormat = new TabPage();
+            this.tabColumnLayout = new TabPage();
+            this.ucReportingTree = new ucReportingTree();
+            this.ucRowFormat = new ucRowFormat();
+            this.ucColumnLayout = new ucColumnLayout();
+            this.SuspendLayout();
+
+            this.btnOpenDatabase.Text = "Open FRx Database...";
+            this.btnOpenDatabase.AutoSize = true;
+            this.btnOpenWorkbook.Text = "Open Workbook...";
+            this.btnOpenWorkbook.AutoSize = true;
+            this.cboCatalogs.DropDownStyle = ComboBoxStyle.DropDownList;
+            this.cboCatalogs.Width = 260;
+            this.cboCatalogs.Enabled = false;
+            this.btnAutoLink.Text = "Auto-link Accounts";
+            this.btnAutoLink.AutoSize = true;
+            this.btnAutoLink.Enabled = false;
+            this.pnlCommands.Dock = DockStyle.Top;
+            this.pnlCommands.AutoSize = true;
+            this.pnlCommands.Controls.AddRange(new Control[] { this.btnOpenDatabase, this.btnOpenWorkbook, this.cboCatalogs, this.btnAutoLink });
+
+            this.tabReportingTree.Text = "Reporting Tree";
+            this.tabRowFormat.Text = "Row Format";
+            this.tabColumnLayout.Text = "Column Layout";
+            this.ucReportingTree.Dock = DockStyle.Fill;
+            this.ucRowFormat.Dock = DockStyle.Fill;
+            this.ucColumnLayout.Dock = DockStyle.Fill;
+            this.tabReportingTree.Controls.Add(this.ucReportingTree);
+            this.tabRowFormat.Controls.Add(this.ucRowFormat);
+            this.tabColumnLayout.Controls.Add(this.ucColumnLayout);
+            this.tabPages.TabPages.AddRange(new TabPage[] { this.tabReportingTree, this.tabRowFormat, this.tabColumnLayout });
+            this.tabPages.Dock = DockStyle.Fill;
+
+            this.ClientSize = new System.Drawing.Size(1024, 700);
+            this.Controls.Add(this.tabPages);
+            this.Controls.Add(this.pnlCommands);
+            this.Text = CAPTION;
+            this.StartPosition = FormStartPosition.CenterScreen;
+            this.ResumeLayout(false);
+            this.PerformLayout();
+        }
+
+        #region Public methods
+
+        /// <summary>
+        /// The reporting tree page's units that a row's UNIT= filter stands for.
+        /// </summary>
+        public List<ReportTreeEntity> GetNodesToUseForFilter(bool norollup, RawTreeDetail frxtreenode)
+        {
+            return this.ucReportingTree.GetNodesToUseForFilter(norollup, frxtreenode);
+        }
+
+        /// <summary>
+        /// Loads the FRx database, showing the progress. A database whose control record is not
+        /// of the version the converter reads is refused with a message. Returns whether it loaded.
+        /// </summary>
+        public bool OpenFRxDatabase(string path)
+        {
+            FRxObjectLoader loader = new FRxObjectLoader(path);
+            if (loader.Control == null || !loader.Control.IsValidForConverter())
+            {
+                MessageBox.Show(this, "The FRx database " + path + " is not of a version that can be converted.", CAPTION);
+                return false;
+            }
+
+            frmProgress progress = new frmProgress();
+            progress.Text = "Loading FRx database...";
+            loader.LoadProgress += (sender, e) => progress.SetProgress(e.Percent, e.Status);
+            progress.Show(this);
+            try
+            {
+                loader.LoadFRxObjects();
+            }
+            finally
+            {
+                progress.Close();
+            }
+
+            _loader = loader;
+            _catalog = null;
+            this.cboCatalogs.Items.Clear();
+            foreach (RawCatalog catalog in loader.Catalogs)
+            {
+                this.cboCatalogs.Items.Add(catalog.CatalogName + " - " + catalog.Description);
+            }
+            this.EnableCommands();
+            return true;
+        }
+
+        /// <summary>
+        /// Opens the target workbook and reads its reporting tree info, its columns and its
+        /// accounts.
+        /// </summary>
+        public void OpenWorkbook(string path)
+        {
+            if (_excel == null)
+                _excel = Interaction.CreateObject("Excel.Application");
+            object workbooks = Interaction.CallByName(_excel, "Workbooks", CallType.Get);
+            _book = Interaction.CallByName(workbooks, "Open", CallType.Method, path);
+
+            _reporttreeinfo = new ReportTreeInfo(_book);
+            ColumnSet columnset = new ColumnSet(_book, "");
+            _geniecolumns = columnset.DataColumns.Cast<ColumnBase>().Concat(columnset.CalcColumns)
+                .Select(c => new ConversionAssistantGenieColumn() { GenieColumnID = c.Name, AssistantName = this.ucColumnLayout.StripIllegalChars(c.DesignDisplayName) })
+                .ToArray();
+            _settings = new ConversionAssistantSettings()
+            {
+                SageIntelligenceProductName = PRODUCT_NAME,
+                AccountNumberColumn = _geniecolumns.FirstOrDefault(c => c.GenieColumnID == _reporttreeinfo.ColumnToApplyMatchRuleTo),
+                AccountDescriptionColumn = _geniecolumns.FirstOrDefault(c => c.GenieColumnID == _reporttreeinfo.ColumnToDescribeAccount),
+                MeasureColumns = _geniecolumns
+            };
+            _accounts = ReadAccounts();
+            _catalog = null;
+            this.EnableCommands();
+        }
+
+        /// <summary>
+        /// Feeds the catalog to the three pages in the order their code needs.
+        /// </summary>
+        public void SelectCatalog(RawCatalog catalog)
+        {
+            _catalog = catalog;
+
+            this.ucReportingTree.SetReportTreeInfo(_reporttreeinfo);
+            this.ucReportingTree.SetAccountsList(_accounts);
+            this.ucReportingTree.SetTree(catalog.TREE);
+
+            this.ucRowFormat.SetCatalog(catalog);
+            this.ucRowFormat.SetAccountSets(_loader.AccountSets);
+            this.ucRowFormat.SetAccountsList(_accounts);
+            this.ucRowFormat.SetRowFormat(catalog.ROWFORMAT);
+
+            this.ucColumnLayout.SetAssistantSettings(_settings);
+            this.ucColumnLayout.SetGenieColumns(_geniecolumns);
+            this.ucColumnLayout.SetColumnLayout(catalog.COLUMNLAYOUT);
+
+            this.EnableCommands();
+        }
+
+        #endregion
+
+        #region Private methods
+
+        /// <summary>
+        /// The distinct accounts of the data sheet, read through the reporting tree info's
+        /// columns for account, company and description. An account is keyed by its number.
+        /// </summary>
+        private List<AccountInfo> ReadAccounts()
+        {
+            object sheet = Interaction.CallByName(_book, "Worksheets", CallType.Get, 1);
+            object rawdata = Interaction.CallByName(sheet, "Range", CallType.Get, "RawData");
+            int firstrow = Convert.ToInt32(Interaction.CallByName(rawdata, "Row", CallType.Get)) + 1;
+            int lastrow = firstrow + Convert.ToInt32(Interaction.CallByName(Interaction.CallByName(rawdata, "Rows", CallType.Get), "Count", CallType.Get)) - 2;
+            int accountcol = ColumnOf(sheet, _reporttreeinfo.ColumnToApplyMatchRuleTo);
+            int companycol = ColumnOf(sheet, _reporttreeinfo.ColumnToSimpleFilterForValue);
+            int descriptioncol = ColumnOf(sheet, _reporttreeinfo.ColumnToDescribeAccount);
+
+            List<AccountInfo> accounts = new List<AccountInfo>();
+            HashSet<string> seen = new HashSet<string>();
+            for (int row = firstrow; row <= lastrow; row++)
+            {
+                string account = CellText(sheet, row, accountcol);
+                string company = CellText(sheet, row, companycol);
+                if (account == "" || !seen.Add(account + "\t" + company))
+                    continue;
+                accounts.Add(new AccountInfo()
+                {
+                    AccountNumber = account,
+                    CompanyCode = company,
+                    AccountDescription = CellText(sheet, row, descriptioncol),
+                    AccountType = "",
+                    AccountNumberCompanyCode = account
+                });
+            }
+            return accounts;
+        }
+
+        private static int ColumnOf(object sheet, string columnName)
+        {
+            if (string.IsNullOrEmpty(columnName))
+                return 0;
+            return Convert.ToInt32(Interaction.CallByName(Interaction.CallByName(sheet, "Range", CallType.Get, columnName), "Column", CallType.Get));
+        }
+
+        private static string CellText(object sheet, int row, int column)
+        {
+            if (column == 0)
+                return "";
+            object value = Interaction.CallByName(Interaction.CallByName(sheet, "Cells", CallType.Get, row, column), "Value", CallType.Get);
+            return value == null ? "" : value.ToString();
+        }
+
+        private void EnableCommands()
+        {
+            this.cboCatalogs.Enabled = _loader != null && _book != null;
+            this.btnAutoLink.Enabled = _catalog != null;
+        }
+
+        private void btnOpenDatabase_Click(object sender, EventArgs e)
+        {
+            using (OpenFileDialog dialog = new OpenFileDialog())
+            {
+                dialog.Title = "Open FRx Database";
+                if (dialog.ShowDialog(this) == DialogResult.OK)
+                    RunCommand(() => OpenFRxDatabase(dialog.FileName));
+            }
+        }
+
+        private void btnOpenWorkbook_Click(object sender, EventArgs e)
+        {
+            using (OpenFileDialog dialog = new OpenFileDialog())
+            {
+                dialog.Title = "Open Workbook";
+                dialog.Filter = "Excel Workbooks (*.xlsx)|*.xlsx";
+                if (dialog.ShowDialog(this) == DialogResult.OK)
+                    RunCommand(() => OpenWorkbook(dialog.FileName));
+            }
+        }
+
+        private void cboCatalogs_SelectedIndexChanged(object sender, EventArgs e)
+        {
+            if (this.cboCatalogs.SelectedIndex >= 0)
+                RunCommand(() => SelectCatalog(_loader.Catalogs[this.cboCatalogs.SelectedIndex]));
+        }
+
+        private void btnAutoLink_Click(object sender, EventArgs e)
+        {
+            RunCommand(() => this.ucRowFormat.AutoLinkAccounts());
+        }
+
+        private void RunCommand(Action command)
+        {
+            try
+            {
+                this.Cursor = Cursors.WaitCursor;
+                command();
+            }
+            catch (Exception ex)
+            {
+                MessageBox.Show(this, ex.Message, CAPTION);
+            }
+            finally
+            {
+                this.Cursor = Cursors.Default;
+            }
+        }
+
+        #endregion
+    }
+}
