@@ -3,6 +3,16 @@ using System.Collections.Generic;
 namespace FRxConversionAssistant
 {
     /// <summary>
+    /// A file of saved work: the processed row format and column layout of one catalog.
+    /// </summary>
+    public class ProcessedWork
+    {
+        public ProcessedRowFormat RowFormat { get; set; }
+
+        public ProcessedColumnLayout ColumnLayout { get; set; }
+    }
+
+    /// <summary>
     /// The saved choices for one row of a row format.
     /// </summary>
     public class ProcessedRowFormatItem

@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
+using System.Xml.Serialization;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
 using Sage.FRxDataObjects;
@@ -20,6 +22,7 @@ namespace FRxConversionAssistant
         const string PRODUCT_NAME = "the report designer";
 
         private FRxObjectLoader _loader;
+        private string _databasepath;
         private object _excel;
         private object _book;
         private ReportTreeInfo _reporttreeinfo;
@@ -33,6 +36,9 @@ namespace FRxConversionAssistant
         private Button btnOpenWorkbook;
         private ComboBox cboCatalogs;
         private Button btnAutoLink;
+        private Button btnConvert;
+        private Button btnSaveWork;
+        private Button btnLoadWork;
         private TabControl tabPages;
         private TabPage tabReportingTree;
         private TabPage tabRowFormat;
@@ -48,6 +54,9 @@ namespace FRxConversionAssistant
             this.btnOpenWorkbook.Click += new EventHandler(btnOpenWorkbook_Click);
             this.cboCatalogs.SelectedIndexChanged += new EventHandler(cboCatalogs_SelectedIndexChanged);
             this.btnAutoLink.Click += new EventHandler(btnAutoLink_Click);
+            this.btnConvert.Click += new EventHandler(btnConvert_Click);
+            this.btnSaveWork.Click += new EventHandler(btnSaveWork_Click);
+            this.btnLoadWork.Click += new EventHandler(btnLoadWork_Click);
         }
 
         private void InitializeComponent()
@@ -57,6 +66,9 @@ namespace FRxConversionAssistant
             this.btnOpenWorkbook = new Button();
             this.cboCatalogs = new ComboBox();
             this.btnAutoLink = new Button();
+            this.btnConvert = new Button();
+            this.btnSaveWork = new Button();
+            this.btnLoadWork = new Button();
             this.tabPages = new TabControl();
             this.tabReportingTree = new TabPage();
             this.tabRowFormat = new TabPage();
@@ -76,9 +88,18 @@ namespace FRxConversionAssistant
             this.btnAutoLink.Text = "Auto-link Accounts";
             this.btnAutoLink.AutoSize = true;
             this.btnAutoLink.Enabled = false;
+            this.btnConvert.Text = "Convert...";
+            this.btnConvert.AutoSize = true;
+            this.btnConvert.Enabled = false;
+            this.btnSaveWork.Text = "Save Work...";
+            this.btnSaveWork.AutoSize = true;
+            this.btnSaveWork.Enabled = false;
+            this.btnLoadWork.Text = "Load Work...";
+            this.btnLoadWork.AutoSize = true;
+            this.btnLoadWork.Enabled = false;
             this.pnlCommands.Dock = DockStyle.Top;
             this.pnlCommands.AutoSize = true;
-            this.pnlCommands.Controls.AddRange(new Control[] { this.btnOpenDatabase, this.btnOpenWorkbook, this.cboCatalogs, this.btnAutoLink });
+            this.pnlCommands.Controls.AddRange(new Control[] { this.btnOpenDatabase, this.btnOpenWorkbook, this.cboCatalogs, this.btnAutoLink, this.btnConvert, this.btnSaveWork, this.btnLoadWork });
 
             this.tabReportingTree.Text = "Reporting Tree";
             this.tabRowFormat.Text = "Row Format";
@@ -138,6 +159,7 @@ namespace FRxConversionAssistant
             }
 
             _loader = loader;
+            _databasepath = path;
             _catalog = null;
             this.cboCatalogs.Items.Clear();
             foreach (RawCatalog catalog in loader.Catalogs)
@@ -199,6 +221,48 @@ namespace FRxConversionAssistant
             this.EnableCommands();
         }
 
+        /// <summary>
+        /// Writes the conversion of the shown catalog into the workbook and saves the workbook.
+        /// </summary>
+        public void ConvertToWorkbook(string mapFromColumnName, string mapToColumnName, string reportName)
+        {
+            new FRxToGenieConverter().Convert(_book, mapFromColumnName, mapToColumnName, reportName, this.ucRowFormat, this.ucColumnLayout, this.ucReportingTree);
+            Interaction.CallByName(_book, "Save", CallType.Method);
+        }
+
+        /// <summary>
+        /// Saves the processed row format and column layout of the shown catalog to a file.
+        /// </summary>
+        public void SaveWork(string path)
+        {
+            ProcessedWork work = new ProcessedWork();
+            work.RowFormat = this.ucRowFormat.GetProcessedRowFormat();
+            work.RowFormat.FRxDB = _databasepath;
+            work.ColumnLayout = this.ucColumnLayout.GetProcessedColumnLayout();
+            using (StreamWriter writer = new StreamWriter(path))
+            {
+                new XmlSerializer(typeof(ProcessedWork)).Serialize(writer, work);
+            }
+        }
+
+        /// <summary>
+        /// Shows the catalog afresh, then restores the saved work of its row format and column
+        /// layout where their IDs match.
+        /// </summary>
+        public void LoadWork(string path)
+        {
+            ProcessedWork work;
+            using (StreamReader reader = new StreamReader(path))
+            {
+                work = (ProcessedWork)new XmlSerializer(typeof(ProcessedWork)).Deserialize(reader);
+            }
+            SelectCatalog(_catalog);
+            if (work.RowFormat != null && work.RowFormat.RowFormatID == _catalog.ROWFORMAT.ID)
+                this.ucRowFormat.LoadProcessedRowFormat(work.RowFormat);
+            if (work.ColumnLayout != null && work.ColumnLayout.ColumnLayoutID == _catalog.COLUMNLAYOUT.ID)
+                this.ucColumnLayout.LoadProcessedColumnLayout(work.ColumnLayout);
+        }
+
         #endregion
 
         #region Private methods
@@ -256,6 +320,9 @@ namespace FRxConversionAssistant
         {
             this.cboCatalogs.Enabled = _loader != null && _book != null;
             this.btnAutoLink.Enabled = _catalog != null;
+            this.btnConvert.Enabled = _catalog != null;
+            this.btnSaveWork.Enabled = _catalog != null;
+            this.btnLoadWork.Enabled = _catalog != null;
         }
 
         private void btnOpenDatabase_Click(object sender, EventArgs e)
@@ -288,6 +355,37 @@ namespace FRxConversionAssistant
         private void btnAutoLink_Click(object sender, EventArgs e)
         {
             RunCommand(() => this.ucRowFormat.AutoLinkAccounts());
+        }
+
+        private void btnConvert_Click(object sender, EventArgs e)
+        {
+            string mapfrom = Interaction.InputBox("Column whose account values are mapped:", CAPTION, _reporttreeinfo.ColumnToApplyMatchRuleTo);
+            string mapto = mapfrom == "" ? "" : Interaction.InputBox("New column that the rows are mapped to:", CAPTION, SafeIDMaker.GetSafeID(_catalog.ROWFORMAT.Name));
+            string reportname = mapto == "" ? "" : Interaction.InputBox("Name of the report:", CAPTION, _catalog.CatalogName);
+            if (reportname != "")
+                RunCommand(() => ConvertToWorkbook(mapfrom, mapto, reportname));
+        }
+
+        private void btnSaveWork_Click(object sender, EventArgs e)
+        {
+            using (SaveFileDialog dialog = new SaveFileDialog())
+            {
+                dialog.Title = "Save Work";
+                dialog.Filter = "Saved Work (*.xml)|*.xml";
+                if (dialog.ShowDialog(this) == DialogResult.OK)
+                    RunCommand(() => SaveWork(dialog.FileName));
+            }
+        }
+
+        private void btnLoadWork_Click(object sender, EventArgs e)
+        {
+            using (OpenFileDialog dialog = new OpenFileDialog())
+            {
+                dialog.Title = "Load Work";
+                dialog.Filter = "Saved Work (*.xml)|*.xml";
+                if (dialog.ShowDialog(this) == DialogResult.OK)
+                    RunCommand(() => LoadWork(dialog.FileName));
+            }
         }
 
         private void RunCommand(Action command)

@@ -1693,11 +1693,17 @@ namespace FRxConversionAssistant
                             {
                                 rowdetail.GenieAccountLINKS.Add(acc.AccountNumberCompanyCode);
                             }
+                            // Rows linked to a worksheet keep their warning image in this cell.
+                            bool haslinkbutton = !(row.Cells[_designeraccountlinkcolindex] is DataGridViewImageCell);
                             if (prfit.LinkedAccounts.Count == 0)
-                                row.Cells[_designeraccountlinkcolindex].Value = NOTLINKED_BUTTON_TEXT;
+                            {
+                                if (haslinkbutton)
+                                    row.Cells[_designeraccountlinkcolindex].Value = NOTLINKED_BUTTON_TEXT;
+                            }
                             else
                             {
-                                row.Cells[_designeraccountlinkcolindex].Value = LINKED_BUTTON_TEXT;
+                                if (haslinkbutton)
+                                    row.Cells[_designeraccountlinkcolindex].Value = LINKED_BUTTON_TEXT;
 
                                 //getting complex here so more comment - could be smarter in not having to remove this and then add
                                 foreach (AccountInfo acc in prfit.LinkedAccounts)

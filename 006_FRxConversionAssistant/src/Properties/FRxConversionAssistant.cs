@@ -136,6 +136,7 @@ namespace FRxConversionAssistant {
     using System;
     using System.Windows.Forms;
     using Sage.FRxConversionAssistant.Helper;
+    using Evdavia.NET.ReportTreeInterfaces;
     
     
     internal class FRxToGenieConverter {
@@ -143,6 +144,49 @@ namespace FRxConversionAssistant {
         #region Public Constructors
         
         public FRxToGenieConverter() {
+        }
+        #endregion
+        
+        #region Public Methods
+        
+        /// <summary>
+        /// Writes the conversion of the pages' catalog into the workbook: the account mappings,
+        /// the row groups grouped by the mapped-to column, the calculated columns (replacing those
+        /// of the same name), the report definition and, beside the workbook's metadata, the
+        /// reporting tree that the report names.
+        /// </summary>
+        public void Convert(object book, string mapFromColumnName, string mapToColumnName, string reportName, ucRowFormat rowFormat, ucColumnLayout columnLayout, ucReportingTree reportingTree) {
+            new MappingHelper().SetMappings(book, mapFromColumnName, mapToColumnName, rowFormat.GetGenieMappings());
+            
+            string dataSheetName = (string)Microsoft.VisualBasic.Interaction.CallByName(Microsoft.VisualBasic.Interaction.CallByName(book, "Worksheets", Microsoft.VisualBasic.CallType.Get, 1), "Name", Microsoft.VisualBasic.CallType.Get);
+            Evdavia.XLBI.RowGroupSet groups = rowFormat.GetGenieRowGroupSet();
+            // The mapped-to column is made by the mappings later, so the set is not read from it.
+            Evdavia.XLBI.RowGroupSet bookGroups = new Evdavia.XLBI.RowGroupSet(book, dataSheetName);
+            bookGroups.GroupByColumn = mapToColumnName;
+            bookGroups.ID = bookGroups.BaseID + "|" + mapToColumnName;
+            bookGroups.DataGroups = groups.DataGroups;
+            bookGroups.CalcGroups = groups.CalcGroups;
+            bookGroups.Save();
+            
+            Evdavia.XLBI.ColumnSet columnSet = new Evdavia.XLBI.ColumnSet(book, dataSheetName);
+            foreach (Evdavia.XLBI.CalcColumn column in columnLayout.GetGenieCalculatedColumns()) {
+                foreach (Evdavia.XLBI.CalcColumn earlier in columnSet.CalcColumns.Where(c => c.Name == column.Name)) {
+                    columnSet.DeleteCalcColumn(earlier);
+                }
+                columnSet.AddCalculatedColumn(column);
+            }
+            columnSet.Save();
+            
+            Evdavia.XLBI.ReportDefinition report = new Evdavia.XLBI.ReportManager(book).GetNewReport(reportName);
+            report.LeftColumns = columnLayout.GetGenieLeftColumns().ToArray();
+            report.MeasureColumns = columnLayout.GetGenieMeasureColumns().ToArray();
+            report.CustomGroupOrderItems = rowFormat.GetGenieReportRows().ToArray();
+            ReportTreeEntity tree = reportingTree.GetGenieTreeRoot();
+            if ((tree != null)) {
+                report.ReportingTreeName = tree.Name + ".xml";
+                tree.Save(new WorkbookHelper().GetReportingTreesPath(book) + report.ReportingTreeName);
+            }
+            report.SaveToWorkbook(book);
         }
         #endregion
     }
