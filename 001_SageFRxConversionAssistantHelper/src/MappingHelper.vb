@@ -40,13 +40,13 @@ Public Class MappingHelper
             size = size + 1
             If (size = 255) Then
                 size = 0
-                Dim name(255) As Char
+                Dim name(254) As Char
                 categoryItemString.CopyTo(i - 255 + 1, name, 0, 255)
 
                 accountCategories.Add(New String(name))
-                If (i + 255 > categoryItemString.Length) Then
+                If (i + 255 >= categoryItemString.Length) Then
                     size = categoryItemString.Length - i - 1
-                    Dim nameTale(size) As Char
+                    Dim nameTale(size - 1) As Char
                     categoryItemString.CopyTo(i + 1, nameTale, 0, size)
                     accountCategories.Add(New String(nameTale))
                     Exit For
