@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.Reflection;
 
@@ -41,9 +42,9 @@ namespace Evdavia.NET.Metadata
         }
 
         #region DataHandling
-        protected void SetData(string SQL)
+        protected void SetData(string SQL, params object[] values)
         {
-            _dt = _GData.GetDataTable(SQL);
+            _dt = _GData.GetDataTable(SQL, values);
             SetFieldValues();
         }
 
@@ -111,6 +112,26 @@ namespace Evdavia.NET.Metadata
         public bool IsLast
         {
             get { return (Count - 1) == _rowptr; }
+        }
+
+        /// <summary>One object per row of a multi-row object, each made by copy at that row.</summary>
+        internal static List<T> EachRow<T>(T rows, Func<T, T> copy) where T : MetadataBase
+        {
+            var list = new List<T>();
+            if (rows.Count > 0)
+            {
+                rows.MoveFirst();
+                while (true)
+                {
+                    list.Add(copy(rows));
+                    if (rows.IsLast)
+                    {
+                        break;
+                    }
+                    rows.MoveNext();
+                }
+            }
+            return list;
         }
 
         #endregion

@@ -23,7 +23,7 @@ namespace System.Data.OleDb
         }
     }
 
-    public class OleDbConnection
+    public class OleDbConnection : IDisposable
     {
         internal readonly SqliteConnection Connection;
 
@@ -37,6 +37,8 @@ namespace System.Data.OleDb
         public void Open() { Connection.Open(); }
 
         public void Close() { Connection.Close(); }
+
+        public void Dispose() { Connection.Dispose(); }
     }
 
     public class OleDbCommand
@@ -51,6 +53,14 @@ namespace System.Data.OleDb
         }
 
         public SqliteParameterCollection Parameters { get { return _command.Parameters; } }
+
+        /// <summary>First value of the first row, or null; runs statements that return no rows too.</summary>
+        public object ExecuteScalar()
+        {
+            var table = new DataTable();
+            Fill(table);
+            return table.Rows.Count > 0 ? table.Rows[0][0] : null;
+        }
 
         /// <summary>Appends the rows to the table, adding the columns it lacks; opens and closes a closed connection.</summary>
         internal int Fill(DataTable table)
@@ -128,6 +138,11 @@ namespace System.Data.OleDb
         public int Fill(DataSet dataSet)
         {
             return _selectCommand.Fill(dataSet.Tables["Table"] ?? dataSet.Tables.Add("Table"));
+        }
+
+        public int Fill(DataTable dataTable)
+        {
+            return _selectCommand.Fill(dataTable);
         }
     }
 }
