@@ -59,6 +59,8 @@ namespace Evdavia.NET.Metadata
         }
 
         [MetaDataField("comparator", typeof(String), true)]
+        public string Comparator { get { return _filtervalue; } set { _filtervalue = value; } } // the value, or the id of the field
+
         public string FilterValue // real value or value of field
         {
             get {

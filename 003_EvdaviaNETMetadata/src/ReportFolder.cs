@@ -53,13 +53,13 @@ namespace Evdavia.NET.Metadata
                 {
                     _reports = new List<Report>();
                     Report r = new Report(SVDConnectionString, _tenantCode);
-                    string sql = "select member_id from [group_detail] inner join report on report.id = [group_detail].member_id where group_id = " + this.ID.ToString();
+                    string sql = "select member_id from [group_detail] inner join report on report.id = [group_detail].member_id where member_type = 1 and group_id = " + this.ID.ToString();
                     DataTable dt = _GData.GetDataTable(sql);
                     Report newreport;
                     foreach (DataRow dr in dt.Rows)
                     {
                         r.MoveFirst();
-                        while (true)
+                        while (r.Count > 0)
                         {
                             if (r.ID == (int)dr["member_id"])
                             {

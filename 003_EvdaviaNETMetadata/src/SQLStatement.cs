@@ -307,7 +307,7 @@ namespace Evdavia.NET.Metadata
         {
             string s = val;
 
-            if (s.StartsWith("'"))
+            if (s.StartsWith("'") && (operatorID == 17 || operatorID == 18))
             {
                 s = s.Replace(",", "','");
             }
@@ -369,7 +369,7 @@ namespace Evdavia.NET.Metadata
 
                 if (dest_table == previousDestTable)
                 {
-                    strSQL += string.Format(" AND {0}.{1} = {2}.{3}", source_table, source_column, dest_table, dest_column);
+                    strSQL += string.Format(" AND {0}.{1} = {2}.{3}", _report.Connection.GetTableNameDelimited(source_table), _report.Connection.GetFieldNameDelimited(source_column), _report.Connection.GetTableNameDelimited(dest_table), _report.Connection.GetFieldNameDelimited(dest_column));
                 }
                 else
                 {
