@@ -99,6 +99,7 @@ namespace Evdavia.NET.Publishing
 
         public void Remove()
         {
+            System.IO.File.Delete(_filePath);
         }
 
         public static string GetFolderPath()
