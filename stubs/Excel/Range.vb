@@ -155,7 +155,7 @@ Public Class Range
     Private Shared Function FromText(text As String) As XLCellValue
         Dim number As Double, logical As Boolean
         If text = "" Then Return Blank.Value
-        If Double.TryParse(text, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture, number) Then Return number
+        If Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, number) Then Return number
         If Boolean.TryParse(text, logical) Then Return logical
         Return text
     End Function
