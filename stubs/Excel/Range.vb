@@ -100,10 +100,7 @@ Public Class Range
         End Set
     End Property
 
-    Public Property Formula As Object
-        Get
-            Return If(XL.FirstCell().HasFormula, "=" & XL.FirstCell().FormulaA1, Value)
-        End Get
+    Public WriteOnly Property Formula As Object
         Set(value As Object)
             Me.Value = value
         End Set

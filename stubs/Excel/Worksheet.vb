@@ -19,10 +19,7 @@ Public Class Worksheet
     End Property
 
     ''' <summary>Excel's XlSheetVisibility: -1 visible, 0 hidden, 2 very hidden.</summary>
-    Public Property Visible As Integer
-        Get
-            Return {-1, 0, 2}(XL.Visibility)
-        End Get
+    Public WriteOnly Property Visible As Integer
         Set(value As Integer)
             XL.Visibility = If(value = 2, XLWorksheetVisibility.VeryHidden, If(value = 0, XLWorksheetVisibility.Hidden, XLWorksheetVisibility.Visible))
         End Set
