@@ -100,10 +100,7 @@ Public Class Range
         End Set
     End Property
 
-    Public Property Formula As Object
-        Get
-            Return If(XL.FirstCell().HasFormula, "=" & XL.FirstCell().FormulaA1, Value)
-        End Get
+    Public WriteOnly Property Formula As Object
         Set(value As Object)
             Me.Value = value
         End Set
@@ -155,7 +152,7 @@ Public Class Range
     Private Shared Function FromText(text As String) As XLCellValue
         Dim number As Double, logical As Boolean
         If text = "" Then Return Blank.Value
-        If Double.TryParse(text, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture, number) Then Return number
+        If Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, number) Then Return number
         If Boolean.TryParse(text, logical) Then Return logical
         Return text
     End Function
