@@ -38,6 +38,14 @@ namespace FRxConversionAssistant
             this.btnCancel = new Button();
             this.lblLinkText = new Label();
             this.SuspendLayout();
+            this.lstAvailable.Name = "lstAvailable";
+            this.lstLinked.Name = "lstLinked";
+            this.btnLink.Name = "btnLink";
+            this.btnUnlink.Name = "btnUnlink";
+            this.btnOK.Name = "btnOK";
+            this.btnCancel.Name = "btnCancel";
+            this.lblLinkText.Name = "lblLinkText";
+            this.Name = "frmAccountLinker";
             this.lblLinkText.SetBounds(12, 9, 560, 20);
             this.lstAvailable.SetBounds(12, 32, 250, 300);
             this.lstAvailable.SelectionMode = SelectionMode.MultiExtended;

@@ -30,6 +30,11 @@ namespace FRxConversionAssistant
             this.btnOK = new Button();
             this.btnCancel = new Button();
             this.SuspendLayout();
+            this.txtCalculation.Name = "txtCalculation";
+            this.lstColumns.Name = "lstColumns";
+            this.btnOK.Name = "btnOK";
+            this.btnCancel.Name = "btnCancel";
+            this.Name = "frmGenieCalculator";
             this.txtCalculation.SetBounds(12, 12, 360, 20);
             this.lstColumns.SetBounds(12, 40, 360, 240);
             this.btnOK.SetBounds(216, 290, 75, 23);

@@ -27,6 +27,10 @@ namespace FRxConversionAssistant
             this.btnOK = new Button();
             this.btnCancel = new Button();
             this.SuspendLayout();
+            this.lstColumns.Name = "lstColumns";
+            this.btnOK.Name = "btnOK";
+            this.btnCancel.Name = "btnCancel";
+            this.Name = "frmGenieColumnPicker";
             this.lstColumns.SetBounds(12, 12, 260, 280);
             this.btnOK.SetBounds(116, 302, 75, 23);
             this.btnOK.Text = "OK";

@@ -77,6 +77,22 @@ namespace FRxConversionAssistant
             this.ucRowFormat = new ucRowFormat();
             this.ucColumnLayout = new ucColumnLayout();
             this.SuspendLayout();
+            this.pnlCommands.Name = "pnlCommands";
+            this.btnOpenDatabase.Name = "btnOpenDatabase";
+            this.btnOpenWorkbook.Name = "btnOpenWorkbook";
+            this.cboCatalogs.Name = "cboCatalogs";
+            this.btnAutoLink.Name = "btnAutoLink";
+            this.btnConvert.Name = "btnConvert";
+            this.btnSaveWork.Name = "btnSaveWork";
+            this.btnLoadWork.Name = "btnLoadWork";
+            this.tabPages.Name = "tabPages";
+            this.tabReportingTree.Name = "tabReportingTree";
+            this.tabRowFormat.Name = "tabRowFormat";
+            this.tabColumnLayout.Name = "tabColumnLayout";
+            this.ucReportingTree.Name = "ucReportingTree";
+            this.ucRowFormat.Name = "ucRowFormat";
+            this.ucColumnLayout.Name = "ucColumnLayout";
+            this.Name = "frmMain";
 
             this.btnOpenDatabase.Text = "Open FRx Database...";
             this.btnOpenDatabase.AutoSize = true;

@@ -22,6 +22,9 @@ namespace FRxConversionAssistant
             this.pbProgress = new ProgressBar();
             this.lblStatus = new Label();
             this.SuspendLayout();
+            this.pbProgress.Name = "pbProgress";
+            this.lblStatus.Name = "lblStatus";
+            this.Name = "frmProgress";
             this.pbProgress.SetBounds(12, 12, 360, 23);
             this.lblStatus.SetBounds(12, 44, 360, 20);
             this.ClientSize = new System.Drawing.Size(384, 76);

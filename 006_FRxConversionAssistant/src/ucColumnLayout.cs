@@ -721,14 +721,14 @@ namespace FRxConversionAssistant
             // cells, so the click and clear handlers never act on them.
             if (column.col_type == "GL" || column.col_type == "CALC")
             {
-                _designercolumnrow.Cells[thiscolindex] = new DataGridViewButtonCell();
+                modHelper.SetCell(_designercolumnrow, thiscolindex, new DataGridViewButtonCell());
                 _designercolumnrow.Cells[thiscolindex].Value = INITIAL_GENIE_COLUMNPICKER_BUTTON_TEXT;
                 DataGridViewButtonCell dgbc = _designercolumnrow.Cells[thiscolindex] as DataGridViewButtonCell;
-                dgbc.FlatStyle = FlatStyle.Popup;
-                _designercalculationrow.Cells[thiscolindex] = new DataGridViewButtonCell();
+                dgbc.FlatStyle = FlatStyle.Flat;
+                modHelper.SetCell(_designercalculationrow, thiscolindex, new DataGridViewButtonCell());
                 _designercalculationrow.Cells[thiscolindex].Value = INITIAL_GENIE_CALCULATOR_BUTTON_TEXT;
                 DataGridViewButtonCell dgbc2 = _designercalculationrow.Cells[thiscolindex] as DataGridViewButtonCell;
-                dgbc2.FlatStyle = FlatStyle.Popup;
+                dgbc2.FlatStyle = FlatStyle.Flat;
             }
             else
             {
@@ -755,7 +755,7 @@ namespace FRxConversionAssistant
                 imgcell.ToolTipText = warnings;
                 // The warning cell is swapped in only when there is something to say; other
                 // columns keep an empty text cell.
-                _converterwarningrow.Cells[thiscolindex] = imgcell;
+                modHelper.SetCell(_converterwarningrow, thiscolindex, imgcell);
             }
         }
 

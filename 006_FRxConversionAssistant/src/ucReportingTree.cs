@@ -132,12 +132,9 @@ namespace FRxConversionAssistant
                 {
                     if (row.Tag == e.Node)
                     {
-                        // MultiSelect is off, so the current cell is deselected before the
+                        // MultiSelect is off, so the earlier selection is cleared before the
                         // matching row is selected.
-                        if (this.dgvwReportingTree.SelectedCells.Count > 0)
-                        {
-                            this.dgvwReportingTree.SelectedCells[0].Selected = false;
-                        }
+                        this.dgvwReportingTree.ClearSelection();
                         row.Selected = true;
                     }
                 }
@@ -708,7 +705,7 @@ namespace FRxConversionAssistant
 
                 // We want the filter as GP, so put it in it's text mode by replacing wild card
                 newrow.Cells.Add(new DataGridViewTextBoxCell());
-                newrow.Cells[4] = new DataGridViewTextBoxCell();
+                modHelper.SetCell(newrow, 4, new DataGridViewTextBoxCell());
                 // Every "&" in the mask becomes "?", giving the filter in its single-character
                 // wildcard text form. For example, "1&&-000" becomes "1??-000". A null mask gives
                 // an empty filter.

@@ -539,7 +539,7 @@ namespace FRxConversionAssistant
                 System.Drawing.Icon warningicon = global::FRxConversionAssistant.Properties.Resources.warningicon1;
                 warnCell.Value = warningicon;
                 warnCell.ImageLayout = DataGridViewImageCellLayout.Zoom;
-                row.Cells[_warningcolindex] = warnCell;
+                modHelper.SetCell(row, _warningcolindex, warnCell);
             }
             if (string.IsNullOrEmpty(warnCell.ToolTipText))
                 warnCell.ToolTipText = "";

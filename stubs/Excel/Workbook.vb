@@ -56,6 +56,10 @@ Public Class Workbook
         Application.SetActive(Me)
     End Sub
 
+    Public Sub Save()
+        SaveAs(mFullName)
+    End Sub
+
     Public Sub SaveAs(Filename As String)
         XL.SaveAs(Filename)
         CustomXMLParts.Save(Filename)

@@ -104,6 +104,18 @@ namespace FRxConversionAssistant {
             }
             return toReturn;
         }
+        
+        /// <summary>
+        /// Puts the cell in place of the row's cell at the index. Mono's WinForms inserts a cell
+        /// set through the indexer, so the cell it pushed along is removed.
+        /// </summary>
+        internal static void SetCell(DataGridViewRow row, int index, DataGridViewCell cell) {
+            int count = row.Cells.Count;
+            row.Cells[index] = cell;
+            if ((row.Cells.Count > count)) {
+                row.Cells.RemoveAt((index + 1));
+            }
+        }
         #endregion
     }
     
