@@ -7,6 +7,15 @@ Public Class Application
     Public ReadOnly Property ActiveWorkbook As Workbook
     ''' <summary>The range that Range.Select chose last.</summary>
     Public ReadOnly Property Selection As Range
+    ''' <summary>
+    ''' -4105 automatic, -4135 manual. ClosedXML computes a formula whenever its value is read, so
+    ''' the mode changes no result.
+    ''' </summary>
+    Public Property Calculation As Integer = -4105
+    ''' <summary>The version of Excel whose behaviour this follows (IFERROR, sort fields).</summary>
+    Public ReadOnly Property Version As String = "16.0"
+    ''' <summary>The range that Range.Copy put on the clipboard, for Paste and Insert.</summary>
+    Friend Property Copied As Range
 
     Friend Sub SetActive(book As Workbook)
         _ActiveWorkbook = book

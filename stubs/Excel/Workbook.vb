@@ -16,6 +16,13 @@ Public Class Workbook
 
     Public ReadOnly Property Application As Application
     Public ReadOnly Property Worksheets As Sheets
+
+    Public ReadOnly Property Parent As Application
+        Get
+            Return Application
+        End Get
+    End Property
+
     Public ReadOnly Property Names As Names
     Public ReadOnly Property CustomDocumentProperties As DocumentProperties
     Public ReadOnly Property CustomXMLParts As New CustomXMLParts()
@@ -64,6 +71,8 @@ Public Class Workbook
 End Class
 
 Public Class Sheets
+    Implements IEnumerable
+
     Private ReadOnly mBook As Workbook
 
     Friend Sub New(book As Workbook)
@@ -99,37 +108,58 @@ Public Class Sheets
         Loop
         Return New Worksheet(mBook, mBook.XL.Worksheets.Add("Sheet" & n, position))
     End Function
+
+    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return mBook.XL.Worksheets.Select(Function(s) New Worksheet(mBook, s)).ToList().GetEnumerator()
+    End Function
 End Class
 
+''' <summary>A workbook's names, its sheets' own ones included, or one sheet's own names.</summary>
 Public Class Names
-    Private ReadOnly mBook As Workbook
+    Implements IEnumerable
 
-    Friend Sub New(book As Workbook)
+    Private ReadOnly mBook As Workbook
+    Private ReadOnly mSheet As IXLWorksheet
+
+    Friend Sub New(book As Workbook, Optional sheet As IXLWorksheet = Nothing)
         mBook = book
+        mSheet = sheet
     End Sub
 
-    ''' <summary>A workbook name, or a sheet's own name written "Sheet!Name"; an unknown one throws.</summary>
+    ''' <summary>
+    ''' A workbook name, or a sheet's own name written "Sheet!Name"; on a sheet, one of its own names.
+    ''' An unknown one throws.
+    ''' </summary>
     Default Public ReadOnly Property Item(Index As String) As Name
         Get
             Dim found As IXLDefinedName = Nothing
             Dim bang As Integer = Index.LastIndexOf("!"c)
-            Dim sheet As IXLWorksheet = Nothing
-            If bang < 0 Then
+            Dim sheet As IXLWorksheet = mSheet
+            If sheet IsNot Nothing Then
+                sheet.DefinedNames.TryGetValue(Index, found)
+            ElseIf bang < 0 Then
                 mBook.XL.DefinedNames.TryGetValue(Index, found)
             ElseIf mBook.XL.Worksheets.TryGetWorksheet(Index.Substring(0, bang).Trim("'"c), sheet) Then
                 sheet.DefinedNames.TryGetValue(Index.Substring(bang + 1), found)
             End If
             If found Is Nothing Then Throw New ArgumentException("No name " & Index & " in the workbook.")
-            Return New Name(found, sheet)
+            Return New Name(mBook, found, sheet)
         End Get
     End Property
+
+    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Dim sheets = If(mSheet Is Nothing, mBook.XL.Worksheets.ToList(), {mSheet}.ToList())
+        Dim found = sheets.SelectMany(Function(s) s.DefinedNames.Select(Function(n) New Name(mBook, n, s)))
+        If mSheet Is Nothing Then found = mBook.XL.DefinedNames.Select(Function(n) New Name(mBook, n, Nothing)).Concat(found)
+        Return found.ToList().GetEnumerator()
+    End Function
 
     ''' <summary>The name, sheet names first, whose range is exactly rng, or Nothing.</summary>
     Friend Function Find(rng As IXLRange) As Name
         For Each definedName In rng.Worksheet.DefinedNames.Concat(mBook.XL.DefinedNames)
             If definedName.Ranges.Count = 1 AndAlso definedName.Ranges.First().RangeAddress.ToString(XLReferenceStyle.A1, True) =
                     rng.RangeAddress.ToString(XLReferenceStyle.A1, True) Then
-                Return New Name(definedName, If(definedName.Scope = XLNamedRangeScope.Worksheet, rng.Worksheet, Nothing))
+                Return New Name(mBook, definedName, If(definedName.Scope = XLNamedRangeScope.Worksheet, rng.Worksheet, Nothing))
             End If
         Next
         Return Nothing
@@ -137,10 +167,12 @@ Public Class Names
 End Class
 
 Public Class Name
+    Private ReadOnly mBook As Workbook
     Private ReadOnly mName As IXLDefinedName
     Private ReadOnly mSheet As IXLWorksheet
 
-    Friend Sub New(definedName As IXLDefinedName, sheet As IXLWorksheet)
+    Friend Sub New(book As Workbook, definedName As IXLDefinedName, sheet As IXLWorksheet)
+        mBook = book
         mName = definedName
         mSheet = sheet
     End Sub
@@ -156,6 +188,13 @@ Public Class Name
     Public ReadOnly Property Value As String
         Get
             Return "=" & mName.RefersTo.TrimStart("="c)
+        End Get
+    End Property
+
+    ''' <summary>The range the name refers to; a name that refers to no single range throws.</summary>
+    Public ReadOnly Property RefersToRange As Range
+        Get
+            Return New Range(mBook, mName.Ranges.Single())
         End Get
     End Property
 

@@ -1,13 +1,31 @@
-' Stand-in for Excel's Worksheet object (Excel's COM object model) over a ClosedXML worksheet.
+' Stand-in for Excel's Worksheet and Outline objects (Excel's COM object model) over a ClosedXML
+' worksheet.
 Public Class Worksheet
     Friend ReadOnly XL As IXLWorksheet
 
     Friend Sub New(book As Workbook, sheet As IXLWorksheet)
         Parent = book
         XL = sheet
+        Outline = New Outline(sheet.Outline)
+        Sort = New Sort()
     End Sub
 
     Public ReadOnly Property Parent As Workbook
+    Public ReadOnly Property Outline As Outline
+    Public ReadOnly Property Sort As Sort
+
+    Public ReadOnly Property Application As Application
+        Get
+            Return Parent.Application
+        End Get
+    End Property
+
+    ''' <summary>The sheet's own names.</summary>
+    Public ReadOnly Property Names As Names
+        Get
+            Return New Names(Parent, XL)
+        End Get
+    End Property
 
     Public Property Name As String
         Get
@@ -34,11 +52,19 @@ Public Class Worksheet
         End Get
     End Property
 
-    ''' <summary>Whole rows such as "3:3".</summary>
-    Public ReadOnly Property Rows(RowIndex As String) As Range
+    ''' <summary>Whole rows such as 3 or "3:5"; with no index, all rows, counted by row.</summary>
+    Public ReadOnly Property Rows(Optional RowIndex As Object = Nothing) As Range
         Get
-            Dim bounds = RowIndex.Split(":"c)
+            If RowIndex Is Nothing Then Return New Range(Parent, Cells.XL, Global.Excel.Range.CountBy.Rows)
+            Dim bounds = CStr(RowIndex).Split(":"c)
             Return New Range(Parent, XL.Range(CInt(bounds(0)), 1, CInt(bounds(bounds.Length - 1)), XLHelper.MaxColumnNumber))
+        End Get
+    End Property
+
+    ''' <summary>A whole column by number, or whole columns such as "C:D".</summary>
+    Public ReadOnly Property Columns(Index As Object) As Range
+        Get
+            Return New Range(Parent, If(TypeOf Index Is String, XL.Range(CStr(Index)), XL.Column(CInt(Index)).AsRange()))
         End Get
     End Property
 
@@ -76,4 +102,44 @@ Public Class Worksheet
     Public Sub [Select]()
         XL.SetTabActive()
     End Sub
+
+    ''' <summary>Pastes what Range.Copy put on the clipboard at the selection.</summary>
+    Public Sub Paste()
+        Application.Copied.PasteTo(Application.Selection)
+    End Sub
+
+    Public Sub Calculate()
+        XL.RecalculateAllFormulas()
+    End Sub
+End Class
+
+Public Class Outline
+    Private ReadOnly mOutline As IXLOutline
+
+    Friend Sub New(outline As IXLOutline)
+        mOutline = outline
+    End Sub
+
+    ''' <summary>ClosedXML applies no outline styles of its own, so this only keeps what is set.</summary>
+    Public Property AutomaticStyles As Boolean
+
+    ''' <summary>0 (xlAbove) puts a group's summary row above it, 1 (xlBelow) below.</summary>
+    Public Property SummaryRow As Integer
+        Get
+            Return If(mOutline.SummaryVLocation = XLOutlineSummaryVLocation.Top, 0, 1)
+        End Get
+        Set(value As Integer)
+            mOutline.SummaryVLocation = If(value = 0, XLOutlineSummaryVLocation.Top, XLOutlineSummaryVLocation.Bottom)
+        End Set
+    End Property
+
+    ''' <summary>-4131 (xlLeft) or -4152 (xlRight).</summary>
+    Public Property SummaryColumn As Integer
+        Get
+            Return If(mOutline.SummaryHLocation = XLOutlineSummaryHLocation.Left, -4131, -4152)
+        End Get
+        Set(value As Integer)
+            mOutline.SummaryHLocation = If(value = -4131, XLOutlineSummaryHLocation.Left, XLOutlineSummaryHLocation.Right)
+        End Set
+    End Property
 End Class
