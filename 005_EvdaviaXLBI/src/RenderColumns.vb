@@ -728,10 +728,11 @@ Public Class RenderColumns
         'We need to restore quotes here too
         strFinalCalc = objCT.GetUntokenizedExpressionFromExpressionUsingCurrentTokens(strFinalCalc)
 
-        If Not renderColumn.NativeColumnSetColumn Is Nothing AndAlso TypeOf renderColumn.NativeColumnSetColumn Is CalcColumn Then
+        If String.IsNullOrEmpty(recursiveCalc) AndAlso TypeOf renderColumn.NativeColumnSetColumn Is CalcColumn Then
             If CType(renderColumn.NativeColumnSetColumn, CalcColumn).IsVariance Then
                 ' Variance calcs are negated and scaled by the sign control, so flipping XLG_SC
-                ' reverses them as well.
+                ' reverses them as well. Only the outermost call wraps, not the one that expands a
+                ' calc column outside the report.
                 strFinalCalc = "-XLG_SC*(" & strFinalCalc & ")"
             End If
         End If

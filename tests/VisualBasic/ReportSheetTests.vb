@@ -1,0 +1,185 @@
+Imports Evdavia.NET.ReportTreeInterfaces
+
+' Under Mono, CreateObject loads every assembly of the test folder to find the ProgId; two test
+' classes doing so at once can miss the Excel stand-in.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The report jobs on workbooks opened through the Excel stand-in: a data sheet and report sheets
+''' laid out as the renderer lays them out (columns as RenderColumns orders them).
+''' </summary>
+Public Class ReportSheetTests
+
+    Private Shared ReadOnly Columns As String() = {"ID", "Region", "Product", "Account", "Label", "Amount"}
+    Private Shared ReadOnly Source As Object()() = {
+        New Object() {"1", "North", "A", "Sales", "one", 10},
+        New Object() {"2", "North", "B", "Sales", "two", 20},
+        New Object() {"3", "South", "A", "Costs", "three", 5},
+        New Object() {"4", "South", "C", "Costs", "four", 7},
+        New Object() {"5", "North", "A", "Costs", "five", 3}}
+    Private Const AmountFormula As String = "=MID(XLG_WIF_PRM,(XLG_WI_COL-1)*4+XLG_WI_COL,4)*XLG_SC*(INDEX(Data!Amount,MATCH(ID,Data!ID,0),1))"
+
+    Private Shared Function Plus(ParamArray rows As Object()()) As Object()()
+        Return Source.Concat(rows).ToArray()
+    End Function
+
+    Private Shared Function DataBook(rows As Object()()) As XLWorkbook
+        Dim xl As New XLWorkbook()
+        Dim data = xl.Worksheets.Add("Data")
+        For c = 1 To Columns.Length
+            data.Cell(1, c).Value = Columns(c - 1)
+            data.DefinedNames.Add(Columns(c - 1), "Data!$" & XLHelper.GetColumnLetterFromNumber(c) & ":$" & XLHelper.GetColumnLetterFromNumber(c))
+            For r = 1 To rows.Length
+                data.Cell(r + 1, c).Value = XLCellValue.FromObject(rows(r - 1)(c - 1))
+            Next
+        Next
+        data.DefinedNames.Add("RawDataCols", "Data!$A:$F")
+        data.DefinedNames.Add("RawData", "Data!$A$1:$F$" & (rows.Length + 1))
+        Return xl
+    End Function
+
+    ''' <summary>
+    ''' A report sheet over the data sheet's rows with the given IDs, grouped by the first levels of
+    ''' Region, Product, Account: columns A hidden ID, B sign, C what-if factors, D ID, E-G the group
+    ''' columns, H Label (first visible), I Amount; row 1 what-if slots, 2 headings, 3 template, 5 on data.
+    ''' </summary>
+    Private Shared Function WithReport(xl As XLWorkbook, sheetName As String, levels As Integer, ParamArray ids As String()) As XLWorkbook
+        Dim ws = xl.Worksheets.Add(sheetName)
+        Dim names = {"XLGENIE_HIDDENID", "XLG_SC", "XLG_WIF_PRM"}.Concat(Columns).ToList()
+        For c = 1 To names.Count
+            ws.DefinedNames.Add(names(c - 1), Whole(sheetName, c))
+        Next
+        For n = 1 To levels
+            ws.DefinedNames.Add("XLGENIE_GROUPBY" & n, Whole(sheetName, 4 + n))
+        Next
+        For Each named In {("XLGENIE_ID_COL", 4), ("XLGENIE_FIRST_VISIBLE_COL", 8), ("XLGENIE_FIRST_MEASURE_COL", 9)}
+            ws.DefinedNames.Add(named.Item1, Whole(sheetName, named.Item2))
+        Next
+        For Each named In {("XLG_WI_COL", 1), ("XLGENIE_COLUMNHEADINGS_ROW", 2), ("XLGENIE_DATAROW_TEMPLATE_ROW", 3), ("XLGENIE_DATASTART_ROW", 5)}
+            ws.DefinedNames.Add(named.Item1, sheetName & "!$" & named.Item2 & ":$" & named.Item2)
+        Next
+        ws.DefinedNames.Add("XLGENIE_SOURCE_ID_COL", "Data!$A:$A")
+        ws.DefinedNames.Add("XLGENIE_SOURCE_MAINGROUPBY_COL", "Data!$B:$B")
+        ws.Cell(1, 9).Value = 1
+        ws.Cell(2, 8).Value = "Label"
+        ws.Cell(2, 9).Value = "Amount"
+        DataRow(ws, 3, 0)
+        Dim data = xl.Worksheet("Data")
+        Dim rows = Enumerable.Range(2, data.LastRowUsed().RowNumber() - 1).Select(
+            Function(r) Enumerable.Range(1, Columns.Length).Select(Function(c) data.Cell(r, c).Value.ToString()).ToArray())
+        AddGroups(ws, rows.Where(Function(x) ids.Contains(x(0))), 1, levels, 5)
+        Return xl
+    End Function
+
+    Private Shared Function Whole(sheetName As String, column As Integer) As String
+        Dim letter = XLHelper.GetColumnLetterFromNumber(column)
+        Return sheetName & "!$" & letter & ":$" & letter
+    End Function
+
+    ''' <summary>A data row's sign, factors and formulas; the group-by cells of its levels stay empty.</summary>
+    Private Shared Sub DataRow(ws As IXLWorksheet, r As Integer, levels As Integer)
+        ws.Cell(r, 2).Value = 1
+        ws.Cell(r, 3).Value = "1.00|"
+        For c = 5 + levels To 8
+            ws.Cell(r, c).FormulaA1 = "=INDEX(Data!" & Columns(c - 4) & ",MATCH(ID,Data!ID,0),1)"
+        Next
+        ws.Cell(r, 9).FormulaA1 = AmountFormula
+        ws.Cell(r, 9).Style.Border.SetLeftBorder(XLBorderStyleValues.Thin).Border.SetRightBorder(XLBorderStyleValues.Thin)
+    End Sub
+
+    ''' <summary>Header rows (bold, the group's subtotal) with their groups or data rows below, boxed.</summary>
+    Private Shared Function AddGroups(ws As IXLWorksheet, rows As IEnumerable(Of String()), level As Integer, levels As Integer, r As Integer) As Integer
+        For Each g In rows.GroupBy(Function(x) x(level)).OrderBy(Function(x) x.Key)
+            Dim header = r
+            ws.Row(r).OutlineLevel = level - 1
+            ws.Row(r).Style.Font.Bold = True
+            ws.Cell(r, 2).Value = 1
+            ws.Cell(r, 8).Value = ExcelReportRenderer.GetGroupingDescIndented(g.Key, level)
+            r += 1
+            If level < levels Then
+                r = AddGroups(ws, g, level + 1, levels, r)
+            Else
+                For Each x In g.OrderBy(Function(y) y(0))
+                    DataRow(ws, r, levels)
+                    ws.Cell(r, 1).Value = x(0)
+                    ws.Cell(r, 4).Value = x(0)
+                    ws.Row(r).OutlineLevel = levels
+                    r += 1
+                Next
+                ws.Range(header + 1, 9, r - 1, 9).Style.Border.OutsideBorder = XLBorderStyleValues.Thin
+            End If
+            ws.Cell(header, 9).FormulaA1 = "=SUBTOTAL(9,I" & (header + 1) & ":I" & (r - 1) & ")"
+        Next
+        Return r
+    End Function
+
+    Private Shared Function Open(xl As XLWorkbook) As Object
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".xlsx")
+        xl.SaveAs(path)
+        Return CreateObject("Excel.Application").Workbooks.Open(path)
+    End Function
+
+    Private Shared Function ReportSheet(levels As Integer, rows As Object()(), ParamArray ids As String()) As Object
+        Return Open(WithReport(DataBook(rows), "Report", levels, ids)).Worksheets("Report")
+    End Function
+
+    ''' <summary>From the data start row down: "outline level:hidden ID:first visible text" per row.</summary>
+    Private Shared Function Layout(sheet As Object) As String()
+        Dim last As Integer = sheet.UsedRange.Rows(sheet.UsedRange.Rows.Count).Row
+        Return Enumerable.Range(5, last - 4).Select(Function(r) sheet.Rows(r).OutlineLevel & ":" & sheet.Cells(r, 1).Value & ":" & sheet.Cells(r, 8).Value).ToArray()
+    End Function
+
+    Private Shared Function Definition(groupBy As String(), ParamArray measures As String()) As ReportDefinition
+        Dim report As New ReportDefinition()
+        For Each name In {"Region", "Product", "Account", "Label"}
+            report.AddLeftColumn(New ReportColumn With {.Name = name, .Width = If(name = "Label", "20", "0")})
+        Next
+        For Each name In groupBy
+            report.AddGroupByColumn(New ReportColumn With {.Name = name})
+        Next
+        For Each name In measures
+            report.AddMeasureColumn(New ReportColumn With {.Name = name, .Width = "12"})
+        Next
+        Return report
+    End Function
+
+    Private Shared Function DataColumnSet(book As Object) As ColumnSet
+        Dim columnSet As New ColumnSet(book, "Data")
+        columnSet.AddIdentifierColumn(columnSet.DataColumns(0))
+        Return columnSet
+    End Function
+
+    <Fact>
+    Public Sub RenderColumnsOrdersTheColumnsAndBuildsTheirFormulas()
+        Dim book = Open(DataBook(Source))
+        Dim layout As New RenderColumns(book.Worksheets("Data"), Definition({"Region"}, "Amount"), DataColumnSet(book), True, False)
+
+        Assert.Equal({"XLGENIE_HIDDENID", "XLG_SC", "XLG_WIF_PRM"}.Concat(Columns), layout.ColumnList.Select(Function(c) c.NamedRangeName))
+        Assert.Equal({True, True, True, False, False, False, False, False, False}, layout.ColumnList.Select(Function(c) c.Hidden))
+        Assert.Equal({0, 0, 0, 0, 0, 0, 0, -1, -1}, layout.ColumnList.Select(Function(c) CInt(c.Width)))
+        Assert.Equal({"RawText", "StaticValue", "StaticValue", "RawText", "RawTextXREF", "RawTextXREF", "RawTextXREF", "RawTextXREF", "RawNumber"},
+                     layout.ColumnList.Select(Function(c) c.ColType.ToString()))
+        Assert.Equal({4, 5, 8, 9}, {layout.IdentifierColumn, layout.GroupByColumnForLevel(1), layout.FirstVisibleColumn, layout.FirstMeasureColumn}.Select(Function(c) CInt(c.ColumnNumber)))
+        Assert.Equal({"1", "1.00|"}, layout.ColumnList.Skip(1).Take(2).Select(Function(c) c.Value))
+        Assert.Equal(AmountFormula, layout.ColumnList.Last().ValueCalc)
+        Assert.Equal({"Amount"}, layout.SubtotalledColumns.Select(Function(c) c.NamedRangeName))
+    End Sub
+
+    <Fact>
+    Public Sub RenderColumnsSignsAVarianceOnceAndWithoutWhatIfsBySignAlone()
+        Dim book = Open(DataBook(Source))
+        Dim columnSet = DataColumnSet(book)
+        For Each calc In {("Twice", "Amount*2"), ("Var", "Amount-Twice")}
+            Dim column = columnSet.GetNewCalcColumn()
+            columnSet.AddCalculatedColumn(column)
+            column.Name = calc.Item1
+            column.IsVariance = calc.Item1 = "Var"
+            column.Calculation = calc.Item2
+        Next
+        Dim layout As New RenderColumns(book.Worksheets("Data"), Definition({"Region"}, "Amount", "Var"), columnSet, False, False)
+
+        Assert.Equal({"=XLG_SC*(INDEX(Data!Amount,MATCH(ID,Data!ID,0),1))", "-XLG_SC*(Amount-(Amount*2))"},
+                     layout.ColumnList.Skip(layout.FirstMeasureColumn.ColumnNumber - 1).Select(Function(c) c.ValueCalc))
+    End Sub
+
+End Class
