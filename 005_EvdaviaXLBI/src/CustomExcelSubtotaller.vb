@@ -331,7 +331,7 @@ Public Class CustomExcelSubtotaller
                                 For Each SummaryColumn In subtotalCols
 
                                     '=SUBTOTAL(9,B3:B9)
-                                    workSheet.Range(GetXLCol(SummaryColumn) & SUBTOTAL_bottom_row - 1).Formula = _
+                                    workSheet.Range(GetXLCol(SummaryColumn) & SUBTOTAL_bottom_row).Formula = _
                                     "=SUBTOTAL(9," & _
                                     GetXLCol(SummaryColumn) & SUBTOTAL_top_row & ":" & _
                                     GetXLCol(SummaryColumn) & SUBTOTAL_bottom_row - 1 & ")"
@@ -360,7 +360,7 @@ Public Class CustomExcelSubtotaller
                     workSheet.Range(SUBTOTAL_top_row & ":" & SUBTOTAL_bottom_row - 1).Group()
                     If Not subtotalCols Is Nothing Then
                         For Each SummaryColumn In subtotalCols
-                            workSheet.Range(GetXLCol(SummaryColumn) & SUBTOTAL_bottom_row - 1).Formula = _
+                            workSheet.Range(GetXLCol(SummaryColumn) & SUBTOTAL_bottom_row).Formula = _
                             "=SUBTOTAL(9," & _
                             GetXLCol(SummaryColumn) & SUBTOTAL_top_row & ":" & _
                             GetXLCol(SummaryColumn) & SUBTOTAL_bottom_row - 1 & ")"

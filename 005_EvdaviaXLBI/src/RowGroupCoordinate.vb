@@ -34,7 +34,7 @@ Public Class RowGroupCoordinate
             IsRawData = mblnIsRawData
         End Get
         Set(ByVal Value As Boolean)
-            mblnIsRawData = False
+            mblnIsRawData = Value
         End Set
     End Property
 

@@ -182,4 +182,47 @@ Public Class ReportSheetTests
                      layout.ColumnList.Skip(layout.FirstMeasureColumn.ColumnNumber - 1).Select(Function(c) c.ValueCalc))
     End Sub
 
+    <Fact>
+    Public Sub ReportSheetInfoListsTheMainGroups()
+        Dim sheet = ReportSheet(2, Source, "1", "2", "3", "4", "5")
+        Assert.Equal({"North", "South"}, New ReportSheetInfo(sheet).Groups)
+        Assert.ThrowsAny(Of Exception)(Function() New ReportSheetInfo(sheet.Parent.Worksheets("Data")))
+    End Sub
+
+    ''' <summary>Subtotals rows 10-13 (ID, region in C, product in D, amount in F) grouped by C, or C and D.</summary>
+    Private Shared Function Subtotalled(position As CustomExcelSubtotaller.SubtotalPosition, ParamArray groupBy As Long()) As String()
+        Dim xl As New XLWorkbook()
+        Dim ws = xl.Worksheets.Add("Sheet1")
+        For Each row In {(1, "N", "A", 10), (2, "N", "A", 20), (3, "N", "B", 5), (4, "S", "A", 7)}
+            ws.Cell(9 + row.Item1, 1).Value = row.Item1
+            ws.Cell(9 + row.Item1, 3).Value = row.Item2
+            ws.Cell(9 + row.Item1, 4).Value = row.Item3
+            ws.Cell(9 + row.Item1, 6).Value = row.Item4
+        Next
+        Dim sheet = Open(xl).Worksheets(1)
+        Call New CustomExcelSubtotaller().Subtotal(sheet, 10, 13, groupBy, position, {6L})
+        Dim last As Integer = sheet.UsedRange.Rows(sheet.UsedRange.Rows.Count).Row
+        Assert.Equal(6, sheet.UsedRange.Columns.Count)
+        Return Enumerable.Range(10, last - 9).Select(Function(r) String.Join(" ", sheet.Rows(r).OutlineLevel, sheet.Cells(r, 1).Value,
+            sheet.Cells(r, 3).Value, sheet.Cells(r, 4).Value, sheet.Cells(r, 6).Formula, sheet.Cells(r, 6).Value)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub SubtotalPutsHeaderRowsAboveTheirGroups()
+        Assert.Equal({"1  N  =SUBTOTAL(9,F11:F13) 35", "2 1 N A 10 10", "2 2 N A 20 20", "2 3 N B 5 5", "1  S  =SUBTOTAL(9,F15:F15) 7", "2 4 S A 7 7"},
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, 3))
+        Assert.Equal({"1  N  =SUBTOTAL(9,F11:F15) 35", "2   A =SUBTOTAL(9,F12:F13) 30", "3 1 N A 10 10", "3 2 N A 20 20", "2   B =SUBTOTAL(9,F15:F15) 5",
+                      "3 3 N B 5 5", "1  S  =SUBTOTAL(9,F17:F18) 7", "2   A =SUBTOTAL(9,F18:F18) 7", "3 4 S A 7 7"},
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, 3, 4))
+    End Sub
+
+    <Fact>
+    Public Sub SubtotalPutsBottomSubtotalsOnTheirOwnRows()
+        Assert.Equal({"2 1 N A 10 10", "2 2 N A 20 20", "2 3 N B 5 5", "1  N  =SUBTOTAL(9,F10:F12) 35", "2 4 S A 7 7", "1  S  =SUBTOTAL(9,F14:F14) 7"},
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Bottom, 3))
+        Assert.Equal({"3 1 N A 10 10", "3 2 N A 20 20", "2   A =SUBTOTAL(9,F10:F11) 30", "3 3 N B 5 5", "2   B =SUBTOTAL(9,F13:F13) 5",
+                      "1  N  =SUBTOTAL(9,F10:F14) 35", "3 4 S A 7 7", "2   A =SUBTOTAL(9,F16:F16) 7", "1  S  =SUBTOTAL(9,F16:F17) 7"},
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Bottom, 3, 4))
+    End Sub
+
 End Class
