@@ -348,6 +348,7 @@ Public Class Range
     ''' computed first and moved with their rows, blanks last; outline levels stay with the rows.
     ''' </summary>
     Friend Sub SortRows(keys As IEnumerable(Of (Column As Integer, Ascending As Boolean)), matchCase As Boolean, header As Boolean)
+        XL.Worksheet.RecalculateAllFormulas()
         Dim rows = InUse
         If header Then rows = rows.Range(2, 1, rows.RowCount(), rows.ColumnCount())
         rows.SortColumns.Clear()
