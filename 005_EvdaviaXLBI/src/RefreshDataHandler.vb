@@ -432,7 +432,7 @@ Public Class RefreshDataHandler
 
                 If (boolNoDataInnerGroups = False) Then
                     ' if there are 3 levels 
-                    If (marrGroupByCols.Length = 3 And newNod.NodeLevel > 1 And newNod.NodeLevel < marrGroupByCols.Length) _
+                    If (marrGroupByCols.Length = 3 And newNod.NodeLevel > 1 And newNod.NodeLevel <= marrGroupByCols.Length) _
                         Or (marrGroupByCols.Length = 2 And newNod.NodeLevel > 1 And newNod.NodeLevel <= marrGroupByCols.Length) Then
 
                         Dim blnAdd As Boolean = True
@@ -865,9 +865,7 @@ Public Class RefreshDataHandler
             arrSrcFilterCol = mobjRng_SourceFilterColumn.Value
         End If
 
-        ' Starting at the second element means the first source row, sheet row 2, is never taken
-        ' as new.
-        For lngSR = LBound(arrSource) + 1 To UBound(arrSource)
+        For lngSR = LBound(arrSource) To UBound(arrSource)
             isInReport = False
             blnCustomFltrOK = True
 
@@ -998,8 +996,9 @@ Public Class RefreshDataHandler
             lngLastHeaderRow = lngLastHeaderRow + 1
         Next
 
-        ' sort the new rows by each group by column
-        For Each lngGrpByCol As Long In mlstGroupByCols
+        ' sort the new rows by each group by column, innermost first, so that the stable sorts
+        ' leave the outermost column as the main key
+        For Each lngGrpByCol As Long In Enumerable.Reverse(mlstGroupByCols)
             mobjRepSheet.Range(mobjRepSheet.Cells(lngLastNewDataRow, 1), mobjRepSheet.Cells(lngLastHeaderRow - 1, mobjRepSheet.UsedRange.Columns.Count)).Sort(Key1:=mobjRepSheet.Range(GetXLCol(lngGrpByCol) & lngLastNewDataRow), Order1:=1)
         Next
 

@@ -49,13 +49,14 @@ Public Class ReportSheetTests
         For c = 1 To names.Count
             ws.DefinedNames.Add(names(c - 1), Whole(sheetName, c))
         Next
+        ws.DefinedNames.Add("XLG_WI_COL", sheetName & "!$A$1:$Z$1")
         For n = 1 To levels
             ws.DefinedNames.Add("XLGENIE_GROUPBY" & n, Whole(sheetName, 4 + n))
         Next
         For Each named In {("XLGENIE_ID_COL", 4), ("XLGENIE_FIRST_VISIBLE_COL", 8), ("XLGENIE_FIRST_MEASURE_COL", 9)}
             ws.DefinedNames.Add(named.Item1, Whole(sheetName, named.Item2))
         Next
-        For Each named In {("XLG_WI_COL", 1), ("XLGENIE_COLUMNHEADINGS_ROW", 2), ("XLGENIE_DATAROW_TEMPLATE_ROW", 3), ("XLGENIE_DATASTART_ROW", 5)}
+        For Each named In {("XLGENIE_COLUMNHEADINGS_ROW", 2), ("XLGENIE_DATAROW_TEMPLATE_ROW", 3), ("XLGENIE_DATASTART_ROW", 5)}
             ws.DefinedNames.Add(named.Item1, sheetName & "!$" & named.Item2 & ":$" & named.Item2)
         Next
         ws.DefinedNames.Add("XLGENIE_SOURCE_ID_COL", "Data!$A:$A")
@@ -71,9 +72,10 @@ Public Class ReportSheetTests
         Return xl
     End Function
 
+    ''' <summary>A whole column; the sign and factor columns, used in arithmetic, only rows 1-60.</summary>
     Private Shared Function Whole(sheetName As String, column As Integer) As String
         Dim letter = XLHelper.GetColumnLetterFromNumber(column)
-        Return sheetName & "!$" & letter & ":$" & letter
+        Return sheetName & "!$" & letter & If(column < 4 And column > 1, "$1:$" & letter & "$60", ":$" & letter)
     End Function
 
     ''' <summary>A data row's sign, factors and formulas; the group-by cells of its levels stay empty.</summary>
@@ -126,7 +128,7 @@ Public Class ReportSheetTests
     ''' <summary>From the data start row down: "outline level:hidden ID:first visible text" per row.</summary>
     Private Shared Function Layout(sheet As Object) As String()
         Dim last As Integer = sheet.UsedRange.Rows(sheet.UsedRange.Rows.Count).Row
-        Return Enumerable.Range(5, last - 4).Select(Function(r) sheet.Rows(r).OutlineLevel & ":" & sheet.Cells(r, 1).Value & ":" & sheet.Cells(r, 8).Value).ToArray()
+        Return Enumerable.Range(5, last - 4).Select(Function(r) CStr(sheet.Rows(r).OutlineLevel & ":" & sheet.Cells(r, 1).Value & ":" & sheet.Cells(r, 8).Value)).ToArray()
     End Function
 
     Private Shared Function Definition(groupBy As String(), ParamArray measures As String()) As ReportDefinition
@@ -223,6 +225,48 @@ Public Class ReportSheetTests
         Assert.Equal({"3 1 N A 10 10", "3 2 N A 20 20", "2   A =SUBTOTAL(9,F10:F11) 30", "3 3 N B 5 5", "2   B =SUBTOTAL(9,F13:F13) 5",
                       "1  N  =SUBTOTAL(9,F10:F14) 35", "3 4 S A 7 7", "2   A =SUBTOTAL(9,F16:F16) 7", "1  S  =SUBTOTAL(9,F16:F17) 7"},
                      Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Bottom, 3, 4))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshDataMovesNewSourceRowsIntoTheirGroups()
+        Dim sheet = ReportSheet(1, Plus(New Object() {"6", "North", "C", "Costs", "six", 8}), "1", "2", "3", "4", "5")
+        Dim handler As New RefreshDataHandler(sheet)
+        handler.RefreshData()
+
+        Assert.Equal(RefreshDataHandler.RefreshResultTypes.DataChanged, handler.RefreshResult)
+        Assert.Equal({"1::North", "2:1:one", "2:2:two", "2:5:five", "2:6:six", "1::South", "2:3:three", "2:4:four"}, Layout(sheet))
+        Assert.Equal({"=SUBTOTAL(9,I6:I9)", "=SUBTOTAL(9,I11:I12)"}, {sheet.Range("I5").Formula, sheet.Range("I10").Formula})
+        Assert.Equal({1, -4142, 1, 1}, {sheet.Range("I9").Borders(9).LineStyle, sheet.Range("I8").Borders(9).LineStyle,
+                                         sheet.Range("I6:I9").Borders(7).LineStyle, sheet.Range("I6").Borders(8).LineStyle})
+        Dim again As New RefreshDataHandler(sheet)
+        again.RefreshData()
+        Assert.Equal(RefreshDataHandler.RefreshResultTypes.DataUnchanged, again.RefreshResult)
+    End Sub
+
+    <Fact>
+    Public Sub RefreshDataAddsANewSubgroupUnderItsGroup()
+        Dim sheet = ReportSheet(2, Plus(New Object() {"6", "North", "C", "Costs", "six", 8}), "1", "2", "3", "4", "5")
+        Call New RefreshDataHandler(sheet).RefreshData()
+
+        Assert.Equal({"1::North", "2::  A", "3:1:one", "3:5:five", "2::  B", "3:2:two", "2::  C", "3:6:six",
+                      "1::South", "2::  A", "3:3:three", "2::  C", "3:4:four"}, Layout(sheet))
+        Assert.Equal("=SUBTOTAL(9,I6:I12)", sheet.Range("I5").Formula)
+        Assert.StartsWith("=SUBTOTAL(9,I12", sheet.Range("I11").Formula)
+    End Sub
+
+    <Fact>
+    Public Sub RefreshDataTakesTheFirstSourceRowAndKeepsThirdLevelGroupsWhole()
+        Dim sheet = ReportSheet(1, Source, "2", "3", "4", "5")
+        Call New RefreshDataHandler(sheet).RefreshData()
+        Assert.Equal({"1::North", "2:1:one", "2:2:two", "2:5:five", "1::South", "2:3:three", "2:4:four"}, Layout(sheet))
+
+        sheet = ReportSheet(3, Plus(New Object() {"6", "North", "C", "Costs", "six", 8}, New Object() {"7", "North", "A", "Sales", "seven", 9},
+                                    New Object() {"8", "North", "C", "Sales", "eight", 4}, New Object() {"9", "North", "B", "Sales", "nine", 2},
+                                    New Object() {"90", "North", "B", "Costs", "ninety", 1}), "1", "2", "3", "4", "5")
+        Call New RefreshDataHandler(sheet).RefreshData()
+        Assert.Equal({"1::North", "2::  A", "3::    Costs", "4:5:five", "3::    Sales", "4:1:one", "4:7:seven", "2::  B", "3::    Sales", "4:2:two", "4:9:nine",
+                      "3::    Costs", "4:90:ninety", "2::  C", "3::    Costs", "4:6:six", "3::    Sales", "4:8:eight",
+                      "1::South", "2::  A", "3::    Costs", "4:3:three", "2::  C", "3::    Costs", "4:4:four"}, Layout(sheet))
     End Sub
 
 End Class
