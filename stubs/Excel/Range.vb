@@ -283,7 +283,14 @@ Public Class Range
     ''' </summary>
     Public Sub Delete(Optional Shift As Object = Nothing)
         If IsWholeColumns Then
+            ' ClosedXML rewrites every name when columns go and fails on one that holds no range,
+            ' such as a text; those names are set aside and put back.
+            Dim book = XL.Worksheet.Workbook
+            Dim texts = book.Worksheets.Select(Function(s) s.DefinedNames).Concat({book.DefinedNames}).SelectMany(
+                Function(names) names.Where(Function(n) n.Ranges.Count = 0).Select(Function(n) (Names:=names, n.Name, n.RefersTo))).ToList()
+            texts.ForEach(Sub(t) t.Names.Delete(t.Name))
             XL.Worksheet.Columns(Column, XL.RangeAddress.LastAddress.ColumnNumber).Delete()
+            texts.ForEach(Sub(t) t.Names.Add(t.Name, t.RefersTo))
         ElseIf IsWholeRows Then
             XL.Worksheet.Rows(Row, LastRow).Delete()
         Else
