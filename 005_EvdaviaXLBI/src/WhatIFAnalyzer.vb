@@ -127,9 +127,8 @@ Public Class WhatIFAnalyzer
                 ' start a group nor extend one.
                 blnIsGroupBase = Val(CStr(mobjRepSheet.Cells(objEnumerator, objSeperatorColumn.Column).Value)) = 1
                 If blnIsGroupBase Or Val(CStr(mobjRepSheet.Cells(objEnumerator, objSeperatorColumn.Column).Value)) = -1 Then
-                    ' A finished group is kept only when its data block spans more than one
-                    ' row.
-                    If (objCurrentGrouping IsNot Nothing) AndAlso (objCurrentGrouping.DataEndRow > objCurrentGrouping.DataStartRow) Then mlstGroupings.Add(objCurrentGrouping)
+                    ' A finished group is kept when it has at least one data row.
+                    If (objCurrentGrouping IsNot Nothing) AndAlso (objCurrentGrouping.DataEndRow >= objCurrentGrouping.DataStartRow) Then mlstGroupings.Add(objCurrentGrouping)
                     objCurrentGrouping = New WhatIFGrouping
                     objCurrentGrouping.Description = mobjRepSheet.Cells(objEnumerator, objVisibleColumn.Column).Value
                     objCurrentGrouping.GroupRow = objEnumerator

@@ -267,6 +267,70 @@ Public Class ReportSheetTests
         Assert.Equal({"1::North", "2::  A", "3::    Costs", "4:5:five", "3::    Sales", "4:1:one", "4:7:seven", "2::  B", "3::    Sales", "4:2:two", "4:9:nine",
                       "3::    Costs", "4:90:ninety", "2::  C", "3::    Costs", "4:6:six", "3::    Sales", "4:8:eight",
                       "1::South", "2::  A", "3::    Costs", "4:3:three", "2::  C", "3::    Costs", "4:4:four"}, Layout(sheet))
+        Assert.Equal({"=SUBTOTAL(9,I6:I22)", "=SUBTOTAL(9,I13:I17)", "=SUBTOTAL(9,I19:I22)"}, {sheet.Range("I5").Formula, sheet.Range("I12").Formula, sheet.Range("I18").Formula})
+    End Sub
+
+    <Fact>
+    Public Sub RemoveDeletedDataDeletesTheRowsWhoseIDLeftTheSource()
+        Dim sheet = ReportSheet(1, Source, "1", "2", "3", "4", "5")
+        sheet.Parent.Worksheets("Data").Rows(6).Delete()
+        Dim handler As New RefreshDataHandler(sheet)
+        Assert.True(handler.HasDeletedData)
+        handler.RemoveDeletedData()
+
+        Assert.Equal({"1::North", "2:1:one", "2:2:two", "1::South", "2:3:three", "2:4:four"}, Layout(sheet))
+        Assert.Equal("=SUBTOTAL(9,I6:I7)", sheet.Range("I5").Formula)
+        Assert.False(New RefreshDataHandler(sheet).HasDeletedData)
+    End Sub
+
+    <Fact>
+    Public Sub RefreshDataTakesOnlyTheAccountsOfTheSheetsReportingTreeUnit()
+        Dim repos = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim tree As New ReportTreeEntity With {.ID = "ALL"}
+        tree.AddChild(New ReportTreeEntity With {.ID = "SALES", .BusinessRule = "S"})
+        tree.Save(IO.Path.Combine(repos, "ReportTrees", "tree.xml"))
+        Dim xl = WithReport(DataBook(Plus(New Object() {"6", "North", "C", "Costs", "six", 8}, New Object() {"7", "South", "C", "Sales", "seven", 9})),
+                            "Report", 1, "1", "2", "3", "4", "5")
+        xl.DefinedNames.Add("ENG_BI_REPOS_PATH", """" & repos & """")
+        xl.Worksheet("Report").DefinedNames.Add("XLGENIE_REPTREE_FILENAME", """tree.xml""")
+        xl.Worksheet("Report").DefinedNames.Add("XLGENIE_REPTREE_UNIT_ID", """SALES""")
+        Dim book = Open(xl)
+        Call New ReportTreeInfo(book, "Account", "Region", {}, "Label").Save()
+        Dim sheet = book.Worksheets("Report")
+        Call New RefreshDataHandler(sheet).RefreshData()
+
+        Assert.Equal({"1::North", "2:1:one", "2:2:two", "2:5:five", "1::South", "2:3:three", "2:4:four", "2:7:seven"}, Layout(sheet))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshWorkbookDataRefreshesTheVisibleReportsOnly()
+        Dim ids = {"1", "2", "3", "4", "5"}
+        Dim xl = WithReport(WithReport(DataBook(Plus(New Object() {"6", "North", "C", "Costs", "six", 8})), "Report", 1, ids), "Hidden", 1, ids)
+        xl.Worksheet("Hidden").Hide()
+        Dim book = Open(xl)
+        Call New WorkbookDataRefresher(book).RefreshWorkbookData()
+
+        Assert.Contains("2:6:six", Layout(book.Worksheets("Report")))
+        Assert.DoesNotContain("2:6:six", Layout(book.Worksheets("Hidden")))
+    End Sub
+
+    <Fact>
+    Public Sub WhatIFAnalyzerWritesTheFactorsOfAGroupsDataRows()
+        Dim sheet = ReportSheet(1, Source, "1", "2", "3", "4", "5")
+        Dim analyzer As New WhatIFAnalyzer(sheet)
+        Assert.Equal({"Amount:1"}, analyzer.AnalyzableColumns.Select(Function(c) c.Description & ":" & c.Column))
+        Assert.Equal({"North:5:6:8", "South:9:10:11"}, analyzer.AnalyzableGroups.Select(Function(g) String.Join(":", g.Description, g.GroupRow, g.DataStartRow, g.DataEndRow)))
+
+        Assert.True(analyzer.WhatIFAnalyzeGroupColumn(analyzer.AnalyzableGroups(0), analyzer.AnalyzableColumns(0), 15))
+        Assert.True(analyzer.WhatIFAnalyzeGroup(analyzer.AnalyzableGroups(1), -20))
+        Assert.Equal({"", "1.15|", "1.15|", "1.15|", "", "0.80|0.80", "0.80|0.80"}, Enumerable.Range(5, 7).Select(Function(r) "" & sheet.Cells(r, 3).Value))
+        Assert.Equal(-4105, sheet.Application.Calculation)
+    End Sub
+
+    <Fact>
+    Public Sub WhatIFAnalyzerKeepsAGroupWithOneDataRow()
+        Dim analyzer As New WhatIFAnalyzer(ReportSheet(1, Source, "2", "3", "4"))
+        Assert.Equal({"North:5:6:6", "South:7:8:9"}, analyzer.AnalyzableGroups.Select(Function(g) String.Join(":", g.Description, g.GroupRow, g.DataStartRow, g.DataEndRow)))
     End Sub
 
 End Class
