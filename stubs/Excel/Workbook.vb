@@ -147,6 +147,12 @@ Public Class Names
         End Get
     End Property
 
+    ''' <summary>A name of the workbook, or of the sheet, for what RefersToR1C1 gives, such as ="text".</summary>
+    Public Function Add(Name As String, RefersToR1C1 As String) As Name
+        Dim names = If(mSheet Is Nothing, mBook.XL.DefinedNames, mSheet.DefinedNames)
+        Return New Name(mBook, names.Add(Name, ClosedXML.Parser.FormulaConverter.ToA1(RefersToR1C1.TrimStart("="c), 1, 1)), mSheet)
+    End Function
+
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Dim sheets = If(mSheet Is Nothing, mBook.XL.Worksheets.ToList(), {mSheet}.ToList())
         Dim found = sheets.SelectMany(Function(s) s.DefinedNames.Select(Function(n) New Name(mBook, n, s)))
@@ -189,6 +195,13 @@ Public Class Name
         Get
             Return "=" & mName.RefersTo.TrimStart("="c)
         End Get
+    End Property
+
+    ''' <summary>Sets what the name refers to, written in R1C1 style: =R1C2:R9C2 or ="text".</summary>
+    Public WriteOnly Property RefersToR1C1 As String
+        Set(value As String)
+            mName.RefersTo = ClosedXML.Parser.FormulaConverter.ToA1(value.TrimStart("="c), 1, 1)
+        End Set
     End Property
 
     ''' <summary>The range the name refers to; a name that refers to no single range throws.</summary>

@@ -271,6 +271,17 @@ Public Class ReportSheetTests
     End Sub
 
     <Fact>
+    Public Sub RefreshDataListsTheSourcesDistinctValuesInTheGlobalNames()
+        Dim book = Open(WithReport(DataBook(Source), "Report", 1, "1", "2", "3", "4", "5"))
+        Dim columnSet As New ColumnSet(book, "Data")
+        columnSet.GlobalReportVariables = {New ReportVariable With {.Name = "@@GLOBAL_REGIONS", .Calculation = "DISTINCTLIST($$SOURCE.Region, ', ')"}}
+        columnSet.Save()
+        Call New RefreshDataHandler(book.Worksheets("Report")).RefreshData()
+
+        Assert.Equal("=""North, South""", book.Names("XLGENIE_GLOBAL_REGIONS").Value)
+    End Sub
+
+    <Fact>
     Public Sub RemoveDeletedDataDeletesTheRowsWhoseIDLeftTheSource()
         Dim sheet = ReportSheet(1, Source, "1", "2", "3", "4", "5")
         sheet.Parent.Worksheets("Data").Rows(6).Delete()
