@@ -2,14 +2,17 @@
 ' of a ClosedXML range.
 Public Class Font
     Private ReadOnly mStyle As IXLStyle
+    ''' <summary>The first cell's style, which is read: a ClosedXML range's own style is not its cells'.</summary>
+    Private ReadOnly mFirst As IXLStyle
 
-    Friend Sub New(style As IXLStyle)
+    Friend Sub New(style As IXLStyle, first As IXLStyle)
         mStyle = style
+        mFirst = first
     End Sub
 
     Public Property Bold As Boolean
         Get
-            Return mStyle.Font.Bold
+            Return mFirst.Font.Bold
         End Get
         Set(value As Boolean)
             mStyle.Font.Bold = value
@@ -18,7 +21,7 @@ Public Class Font
 
     Public Property Name As String
         Get
-            Return mStyle.Font.FontName
+            Return mFirst.Font.FontName
         End Get
         Set(value As String)
             mStyle.Font.FontName = value
@@ -27,7 +30,7 @@ Public Class Font
 
     Public Property Size As Double
         Get
-            Return mStyle.Font.FontSize
+            Return mFirst.Font.FontSize
         End Get
         Set(value As Double)
             mStyle.Font.FontSize = value

@@ -177,7 +177,7 @@ Public Class Range
 
     Public ReadOnly Property Font As Font
         Get
-            Return New Font(Style)
+            Return New Font(Style, XL.FirstCell().Style)
         End Get
     End Property
 

@@ -252,6 +252,8 @@ Public Class ReportSheetTests
                       "1::South", "2::  A", "3:3:three", "2::  C", "3:4:four"}, Layout(sheet))
         Assert.Equal("=SUBTOTAL(9,I6:I12)", sheet.Range("I5").Formula)
         Assert.StartsWith("=SUBTOTAL(9,I12", sheet.Range("I11").Formula)
+        Assert.Equal({True, False}, {sheet.Range("H11").Font.Bold, sheet.Range("H12").Font.Bold})
+        Assert.Equal({"Arial", "8"}, {sheet.Range("H12").Font.Name, CStr(sheet.Range("H12").Font.Size)})
     End Sub
 
     <Fact>
