@@ -72,7 +72,10 @@ Public Class ReportSheetTests
         Return xl
     End Function
 
-    ''' <summary>A whole column; the sign and factor columns, used in arithmetic, only rows 1-60.</summary>
+    ''' <summary>
+    ''' A whole column; but the sign and factor columns, which formulas multiply by, only rows 1-60:
+    ''' ClosedXML works a name in arithmetic over all its cells (it does not intersect it with the row).
+    ''' </summary>
     Private Shared Function Whole(sheetName As String, column As Integer) As String
         Dim letter = XLHelper.GetColumnLetterFromNumber(column)
         Return sheetName & "!$" & letter & If(column < 4 And column > 1, "$1:$" & letter & "$60", ":$" & letter)
