@@ -230,7 +230,10 @@ Public Class Range
         End Set
     End Property
 
-    Public WriteOnly Property Formula As Object
+    Public Property Formula As Object
+        Get
+            Return If(XL.FirstCell().HasFormula, "=" & XL.FirstCell().FormulaA1, Value)
+        End Get
         Set(value As Object)
             Me.Value = value
         End Set

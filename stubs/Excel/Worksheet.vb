@@ -37,7 +37,10 @@ Public Class Worksheet
     End Property
 
     ''' <summary>Excel's XlSheetVisibility: -1 visible, 0 hidden, 2 very hidden.</summary>
-    Public WriteOnly Property Visible As Integer
+    Public Property Visible As Integer
+        Get
+            Return {-1, 0, 2}(XL.Visibility)
+        End Get
         Set(value As Integer)
             XL.Visibility = If(value = 2, XLWorksheetVisibility.VeryHidden, If(value = 0, XLWorksheetVisibility.Hidden, XLWorksheetVisibility.Visible))
         End Set
