@@ -18,7 +18,7 @@ Public Class ReportRegionCell
 
     ''' <summary>
     ''' Stored by member name in the "type" attribute, so renaming a member breaks existing
-    ''' templates. No member is 0, so a new cell's ValueType matches none of them until it is set.
+    ''' templates.
     ''' </summary>
     Public Enum CellValueType
         Blank = 1
@@ -44,8 +44,9 @@ Public Class ReportRegionCell
 
     Public Sub New()
         ' XmlSerializer runs this constructor too, so a stored cell without a columnspan attribute
-        ' reads back spanning one column.
+        ' reads back spanning one column, and one without a type as text.
         ColumnSpan = 1
+        ValueType = CellValueType.Text
     End Sub
 
     <XmlAttribute("type")> _

@@ -168,4 +168,17 @@ Public Class EngineWorkbookTests
         Assert.True(WorkbookInspector.DoesGenieMasterDataExist(plain))
     End Sub
 
+    <Fact>
+    Public Sub ReportWithAHeaderCellIsSaved()
+        Dim book = DataBook()
+        Dim report = New ReportManager(book).GetNewReport("Headed")
+        report.HeaderRegion = New ReportRegion()
+        Dim row As New ReportRegionRow()
+        row.AddCell(New ReportRegionCell With {.Value = "Sales by region"})
+        report.HeaderRegion.AddRow(row)
+        report.SaveToWorkbook(book)
+        Dim cell = New ReportManager(book).GetExistingReport("Headed").HeaderRegion.Rows.Single().Cells.Single()
+        Assert.Equal({"Sales by region", "Text"}, {cell.Value, cell.ValueType.ToString()})
+    End Sub
+
 End Class
