@@ -530,14 +530,14 @@ Public Class VariableEvaluator
                 ' without end.
                 valuestr = Evaluate(workbook, sourceSheetName, GetVariableByName(c.Calc, variableList), variableList)
             Else
-                If c.Func.ToUpper = "FIRSTVALUEOF" Then
+                If UCase(c.Func) = "FIRSTVALUEOF" Then
 
                     ' Reads the value straight from the source sheet instead of writing a
                     ' formula. It takes the cell under the header of the range named after
                     ' $$SOURCE.
                     valuestr = workbook.Worksheets(sourceSheetName).Range(c.FuncArg1.Replace("$$SOURCE.", "")).Cells(2, 1).Value
                 Else
-                    If c.Func.ToUpper = "MONTHADD" Then
+                    If UCase(c.Func) = "MONTHADD" Then
                         Dim srcDateString As String, srcDateDate As Date
                         '@@XZXXXX variables are values just like firstrow sources
                         srcDateString = Evaluate(workbook, sourceSheetName, GetVariableByName(c.FuncArg1, variableList), variableList)
@@ -559,7 +559,7 @@ Public Class VariableEvaluator
                         valuestr = DateAdd(DateInterval.Month, CLng(c.FuncArg2), srcDateDate)
 
                     Else
-                        If c.Func.ToUpper = "FORMATDATE" Then
+                        If UCase(c.Func) = "FORMATDATE" Then
 
                             Dim srcDateString As String, srcDateDate As Date
                             'as for MONTHADD, FORMATDATE's first parameter is really a formula, but it may be a source data column which is a date

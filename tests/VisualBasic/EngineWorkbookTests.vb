@@ -169,6 +169,14 @@ Public Class EngineWorkbookTests
     End Sub
 
     <Fact>
+    Public Sub VariableFaultCases()
+        Dim book = DataBook()
+        Dim vars = New List(Of ReportVariable) From {Variable("@@ROWS", "COUNTA($$SOURCE.Region)-1")}
+        ' A formula that is no pseudo-function is computed as it stands.
+        Assert.Equal("4", VariableEvaluator.Evaluate(book, "Data", vars(0), vars))
+    End Sub
+
+    <Fact>
     Public Sub ReportWithAHeaderCellIsSaved()
         Dim book = DataBook()
         Dim report = New ReportManager(book).GetNewReport("Headed")
