@@ -1,3 +1,7 @@
+' CreateObject finds the stand-in under Mono by loading each assembly beside the tests; from several
+' test classes at once that fails now and then, so the tests of this assembly run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Workbooks for the engine's tests, as the engine finds them: a first sheet "Data" of rows with
 ''' RawData, RawDataCols (whole columns) and one sheet name per column, made with ClosedXML (the
