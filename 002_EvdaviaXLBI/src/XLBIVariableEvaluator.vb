@@ -408,10 +408,10 @@ Public Class Variable
             mstrFuncArg1 = rangeCalc
             mstrFuncArg2 = columnCalc
 
-            ' The formula is only a name built from the variable name, so @@GLOBAL_X gives
-            ' XLGENIE_GLOBAL_X. The range and column are kept in FuncArg1 and FuncArg2 for
-            ' callers.
-            toReturn = "XLGENIE_GLOBAL_" & Replace(Me.Name, "@@GLOBAL_", "", , , CompareMethod.Binary)
+            ' The formula is only a name built from the variable name as the renderer builds it,
+            ' so @@GLOBAL_MY X gives XLGENIE_GLOBAL_MY_X. The range and column are kept in
+            ' FuncArg1 and FuncArg2 for callers.
+            toReturn = SafeIDMaker.GetSafeID("XLGENIE_GLOBAL_" & Replace(Me.Name, "@@GLOBAL_", "", , , CompareMethod.Binary))
             calcNoWhere = toReturn
         End If
 

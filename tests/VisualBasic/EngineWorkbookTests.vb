@@ -170,10 +170,13 @@ Public Class EngineWorkbookTests
 
     <Fact>
     Public Sub VariableFaultCases()
-        Dim book = DataBook()
-        Dim vars = New List(Of ReportVariable) From {Variable("@@ROWS", "COUNTA($$SOURCE.Region)-1")}
+        Dim book = DataBook(Sub(made) made.DefinedNames.Add("XLGENIE_GLOBAL_MY_REGIONS", """North, South, East"""))
+        Dim vars = New List(Of ReportVariable) From {
+            Variable("@@ROWS", "COUNTA($$SOURCE.Region)-1"), Variable("@@GLOBAL_MY REGIONS", "DISTINCTLIST($$SOURCE.Region, ', ')")}
         ' A formula that is no pseudo-function is computed as it stands.
         Assert.Equal("4", VariableEvaluator.Evaluate(book, "Data", vars(0), vars))
+        ' A global list is read under the name that the renderer gives it.
+        Assert.Equal("North, South, East", VariableEvaluator.Evaluate(book, "Data", vars(1), vars))
     End Sub
 
     <Fact>
