@@ -10,7 +10,7 @@ Public Class StringTemplateEvaluator
             If InStr(s, "{" & v.Name & "}", CompareMethod.Text) > 0 Then
                 Dim rs As String
                 rs = VariableEvaluator.Evaluate(workbook, sourceSheetName, v, variableList)
-                s = Replace(s, "{" & v.Name & "}", rs)
+                s = Replace(s, "{" & v.Name & "}", rs, , , CompareMethod.Text)
             End If
         Next
         EvaluateStringTemplate = s

@@ -172,11 +172,14 @@ Public Class EngineWorkbookTests
     Public Sub VariableFaultCases()
         Dim book = DataBook(Sub(made) made.DefinedNames.Add("XLGENIE_GLOBAL_MY_REGIONS", """North, South, East"""))
         Dim vars = New List(Of ReportVariable) From {
-            Variable("@@ROWS", "COUNTA($$SOURCE.Region)-1"), Variable("@@GLOBAL_MY REGIONS", "DISTINCTLIST($$SOURCE.Region, ', ')")}
+            Variable("@@ROWS", "COUNTA($$SOURCE.Region)-1"), Variable("@@GLOBAL_MY REGIONS", "DISTINCTLIST($$SOURCE.Region, ', ')"),
+            Variable("@@CONST_TITLE", "Sales")}
         ' A formula that is no pseudo-function is computed as it stands.
         Assert.Equal("4", VariableEvaluator.Evaluate(book, "Data", vars(0), vars))
         ' A global list is read under the name that the renderer gives it.
         Assert.Equal("North, South, East", VariableEvaluator.Evaluate(book, "Data", vars(1), vars))
+        ' A placeholder is replaced in whatever case it is written.
+        Assert.Equal("Sales report", StringTemplateEvaluator.EvaluateStringTemplate(book, "Data", "{@@const_Title} report", vars))
     End Sub
 
     <Fact>
