@@ -16,11 +16,17 @@ Public Class EngineWorkbookTests
         columns.AddIdentifierColumn(entity)
         Dim half = columns.GetNewCalcColumn()
         half.Name = "Half"
+        half.AliasName = "H"
         columns.AddCalculatedColumn(half)
-        half.Calculation = "Amount/2"
+        half.Calculation = "Amount*2"
         Dim badCalc = Assert.Throws(Of ColumnCalculationInvalidException)(Sub() half.Calculation = "Amount/Qty")
         Assert.Contains("Invalid column(s) Qty", badCalc.Message)
         Assert.Throws(Of Exception)(Sub() columns.DeleteDataColumn(amount))
+        Dim halfUpdated = columns.GetNewCalcColumn()
+        halfUpdated.Name = "Half"
+        halfUpdated.AliasName = "H"
+        halfUpdated.Calculation = "Amount/2"
+        columns.UpdateCalcColumn(halfUpdated)
         columns.DeleteDataColumn(columns.DataColumns(0))
         columns.Save()
 
@@ -36,11 +42,11 @@ Public Class EngineWorkbookTests
         Assert.Equal("Amount/2", loaded.CalcColumns.Single().Calculation)
 
         columns.DeleteIdentifierColumn(entity)
+        columns.DeleteCalcColumn(halfUpdated)
         columns.SaveToFile()
         Dim fromFile As New ColumnSet()
         fromFile.LoadFromFile(IO.Path.Combine(folder, "Book_columnset.xml"))
-        Assert.Empty(fromFile.IdentifierColumns)
-        Assert.Equal("Half", fromFile.CalcColumns.Single().Name)
+        Assert.Equal({0, 0, 3}, {fromFile.IdentifierColumns.Length, fromFile.CalcColumns.Length, fromFile.DataColumns.Length})
     End Sub
 
     <Fact>
