@@ -408,10 +408,10 @@ Public Class Variable
             mstrFuncArg1 = rangeCalc
             mstrFuncArg2 = columnCalc
 
-            ' The formula is only a name built from the variable name, so @@GLOBAL_X gives
-            ' XLGENIE_GLOBAL_X. The range and column are kept in FuncArg1 and FuncArg2 for
-            ' callers.
-            toReturn = "XLGENIE_GLOBAL_" & Replace(Me.Name, "@@GLOBAL_", "", , , CompareMethod.Binary)
+            ' The formula is only a name built from the variable name as the renderer builds it,
+            ' so @@GLOBAL_MY X gives XLGENIE_GLOBAL_MY_X. The range and column are kept in
+            ' FuncArg1 and FuncArg2 for callers.
+            toReturn = SafeIDMaker.GetSafeID("XLGENIE_GLOBAL_" & Replace(Me.Name, "@@GLOBAL_", "", , , CompareMethod.Binary))
             calcNoWhere = toReturn
         End If
 
@@ -530,14 +530,14 @@ Public Class VariableEvaluator
                 ' without end.
                 valuestr = Evaluate(workbook, sourceSheetName, GetVariableByName(c.Calc, variableList), variableList)
             Else
-                If c.Func.ToUpper = "FIRSTVALUEOF" Then
+                If UCase(c.Func) = "FIRSTVALUEOF" Then
 
                     ' Reads the value straight from the source sheet instead of writing a
                     ' formula. It takes the cell under the header of the range named after
                     ' $$SOURCE.
                     valuestr = workbook.Worksheets(sourceSheetName).Range(c.FuncArg1.Replace("$$SOURCE.", "")).Cells(2, 1).Value
                 Else
-                    If c.Func.ToUpper = "MONTHADD" Then
+                    If UCase(c.Func) = "MONTHADD" Then
                         Dim srcDateString As String, srcDateDate As Date
                         '@@XZXXXX variables are values just like firstrow sources
                         srcDateString = Evaluate(workbook, sourceSheetName, GetVariableByName(c.FuncArg1, variableList), variableList)
@@ -559,7 +559,7 @@ Public Class VariableEvaluator
                         valuestr = DateAdd(DateInterval.Month, CLng(c.FuncArg2), srcDateDate)
 
                     Else
-                        If c.Func.ToUpper = "FORMATDATE" Then
+                        If UCase(c.Func) = "FORMATDATE" Then
 
                             Dim srcDateString As String, srcDateDate As Date
                             'as for MONTHADD, FORMATDATE's first parameter is really a formula, but it may be a source data column which is a date
