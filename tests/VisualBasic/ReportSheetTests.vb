@@ -1,9 +1,5 @@
 Imports Evdavia.NET.ReportTreeInterfaces
 
-' Under Mono, CreateObject loads every assembly of the test folder to find the ProgId; two test
-' classes doing so at once can miss the Excel stand-in.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' The report jobs on workbooks opened through the Excel stand-in: a data sheet and report sheets
 ''' laid out as the renderer lays them out (columns as RenderColumns orders them).
