@@ -59,12 +59,7 @@ namespace FRxConversionAssistant
 
         public void SetColumns(ConversionAssistantGenieColumn[] columns)
         {
-            _columns = columns ?? new ConversionAssistantGenieColumn[0];
-            lstColumns.Items.Clear();
-            foreach (ConversionAssistantGenieColumn column in _columns)
-            {
-                lstColumns.Items.Add(column.AssistantName);
-            }
+            _columns = frmGenieColumnPicker.ListColumns(lstColumns, columns);
         }
 
         public void SetCalculation(string calculation)

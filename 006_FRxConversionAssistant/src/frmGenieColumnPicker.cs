@@ -54,12 +54,21 @@ namespace FRxConversionAssistant
 
         public void SetColumns(ConversionAssistantGenieColumn[] columns)
         {
-            _columns = columns ?? new ConversionAssistantGenieColumn[0];
-            lstColumns.Items.Clear();
-            foreach (ConversionAssistantGenieColumn column in _columns)
+            _columns = ListColumns(lstColumns, columns);
+        }
+
+        /// <summary>
+        /// Lists the columns' assistant names; returns the columns, none for null.
+        /// </summary>
+        internal static ConversionAssistantGenieColumn[] ListColumns(ListBox list, ConversionAssistantGenieColumn[] columns)
+        {
+            columns = columns ?? new ConversionAssistantGenieColumn[0];
+            list.Items.Clear();
+            foreach (ConversionAssistantGenieColumn column in columns)
             {
-                lstColumns.Items.Add(column.AssistantName);
+                list.Items.Add(column.AssistantName);
             }
+            return columns;
         }
 
         public ConversionAssistantGenieColumn SelectedColumn
