@@ -284,32 +284,33 @@ namespace FRxConversionAssistant
         #region Private methods
 
         /// <summary>
-        /// The distinct accounts of the data sheet, read through the reporting tree info's
-        /// columns for account, company and description. An account is keyed by its number.
+        /// The distinct accounts of the data sheet's RawData, read through the reporting tree
+        /// info's columns for account, company and description. An account is keyed by its number.
         /// </summary>
         private List<AccountInfo> ReadAccounts()
         {
             object sheet = Interaction.CallByName(_book, "Worksheets", CallType.Get, 1);
             object rawdata = Interaction.CallByName(sheet, "Range", CallType.Get, "RawData");
-            int firstrow = Convert.ToInt32(Interaction.CallByName(rawdata, "Row", CallType.Get)) + 1;
-            int lastrow = firstrow + Convert.ToInt32(Interaction.CallByName(Interaction.CallByName(rawdata, "Rows", CallType.Get), "Count", CallType.Get)) - 2;
-            int accountcol = ColumnOf(sheet, _reporttreeinfo.ColumnToApplyMatchRuleTo);
-            int companycol = ColumnOf(sheet, _reporttreeinfo.ColumnToSimpleFilterForValue);
-            int descriptioncol = ColumnOf(sheet, _reporttreeinfo.ColumnToDescribeAccount);
+            object[,] values = (object[,])Interaction.CallByName(rawdata, "Value", CallType.Get);
+            int firstcolumn = Convert.ToInt32(Interaction.CallByName(rawdata, "Column", CallType.Get));
+            int accountcol = ColumnOf(sheet, _reporttreeinfo.ColumnToApplyMatchRuleTo, firstcolumn);
+            int companycol = ColumnOf(sheet, _reporttreeinfo.ColumnToSimpleFilterForValue, firstcolumn);
+            int descriptioncol = ColumnOf(sheet, _reporttreeinfo.ColumnToDescribeAccount, firstcolumn);
 
             List<AccountInfo> accounts = new List<AccountInfo>();
             HashSet<string> seen = new HashSet<string>();
-            for (int row = firstrow; row <= lastrow; row++)
+            // The first row of RawData holds the headings.
+            for (int row = values.GetLowerBound(0) + 1; row <= values.GetUpperBound(0); row++)
             {
-                string account = CellText(sheet, row, accountcol);
-                string company = CellText(sheet, row, companycol);
+                string account = CellText(values, row, accountcol);
+                string company = CellText(values, row, companycol);
                 if (account == "" || !seen.Add(account + "\t" + company))
                     continue;
                 accounts.Add(new AccountInfo()
                 {
                     AccountNumber = account,
                     CompanyCode = company,
-                    AccountDescription = CellText(sheet, row, descriptioncol),
+                    AccountDescription = CellText(values, row, descriptioncol),
                     AccountType = "",
                     AccountNumberCompanyCode = account
                 });
@@ -317,18 +318,21 @@ namespace FRxConversionAssistant
             return accounts;
         }
 
-        private static int ColumnOf(object sheet, string columnName)
+        /// <summary>
+        /// The named column's index within RawData, which starts at firstColumn; 0 for no name.
+        /// </summary>
+        private static int ColumnOf(object sheet, string columnName, int firstColumn)
         {
             if (string.IsNullOrEmpty(columnName))
                 return 0;
-            return Convert.ToInt32(Interaction.CallByName(Interaction.CallByName(sheet, "Range", CallType.Get, columnName), "Column", CallType.Get));
+            return Convert.ToInt32(Interaction.CallByName(Interaction.CallByName(sheet, "Range", CallType.Get, columnName), "Column", CallType.Get)) - firstColumn + 1;
         }
 
-        private static string CellText(object sheet, int row, int column)
+        private static string CellText(object[,] values, int row, int column)
         {
             if (column == 0)
                 return "";
-            object value = Interaction.CallByName(Interaction.CallByName(sheet, "Cells", CallType.Get, row, column), "Value", CallType.Get);
+            object value = values[row, column];
             return value == null ? "" : value.ToString();
         }
 
