@@ -239,6 +239,7 @@ namespace FRxConversionAssistant
             dgvwColumnLayout.CellClick += new DataGridViewCellEventHandler(dgvwColumnLayout_CellClick);
             dgvwColumnLayout.KeyDown += new KeyEventHandler(dgvwColumnLayout_KeyDown);
             dgvwColumnLayout.CellMouseClick += new DataGridViewCellMouseEventHandler(dgvwColumnLayout_CellMouseClick);
+            modHelper.ShowCellToolTips(dgvwColumnLayout);
             dgvwColumnLayout.Scroll += new ScrollEventHandler(dgvwColumnLayout_Scroll);
             dgvwHeader.Scroll += new ScrollEventHandler(dgvwHeader_Scroll);
             dgvwColumnLayout.ColumnWidthChanged += new DataGridViewColumnEventHandler(dgvwColumnLayout_ColumnWidthChanged);
@@ -407,8 +408,8 @@ namespace FRxConversionAssistant
 
         /// <summary>
         /// Rows or columns that don't parse, or that fall outside the grid, are skipped rather than
-        /// failing the load. A header with row number n is written to grid row n-1. Column number c
-        /// goes to grid column c, because grid column 0 is the title column.
+        /// failing the load. A header with row number n is written to grid row n, which is titled
+        /// n. Column number c goes to grid column c, because grid column 0 is the title column.
         /// </summary>
         private void LoadHeaders()
         {
@@ -419,7 +420,7 @@ namespace FRxConversionAssistant
             {
                 if (int.TryParse(cd.Row_Number, out rownumparsed) && int.TryParse(cd.Column_Number, out colnumparsed) &&
                 rownumparsed < dgvwHeader.Rows.Count && colnumparsed < dgvwHeader.Columns.Count)
-                    dgvwHeader.Rows[rownumparsed - 1].Cells[colnumparsed].Value = cd.Description == null ? "" : cd.Description;
+                    dgvwHeader.Rows[rownumparsed].Cells[colnumparsed].Value = cd.Description == null ? "" : cd.Description;
             }
         }
 
@@ -473,10 +474,10 @@ namespace FRxConversionAssistant
         private void dgvwColumnLayout_CellClick(object sender, DataGridViewCellEventArgs e)
         {
             DataGridView thisgrid = sender as DataGridView;
-            if (thisgrid.SelectedCells.Count > 0 && thisgrid.SelectedCells[0] is DataGridViewButtonCell)
+            if (e.RowIndex >= 0 && e.ColumnIndex >= 0 && thisgrid[e.ColumnIndex, e.RowIndex] is DataGridViewButtonCell)
             {
-                int selectedindex = thisgrid.SelectedCells[0].ColumnIndex;
-                DataGridViewButtonCell cell = thisgrid.SelectedCells[0] as DataGridViewButtonCell;
+                int selectedindex = e.ColumnIndex;
+                DataGridViewButtonCell cell = thisgrid[e.ColumnIndex, e.RowIndex] as DataGridViewButtonCell;
                 RawColumnDetail rcd = cell.OwningColumn.Tag as RawColumnDetail;
                 if (cell.OwningRow == _designercolumnrow)
                 {
@@ -746,7 +747,7 @@ namespace FRxConversionAssistant
             {
                 DataGridViewImageCell imgcell = new DataGridViewImageCell();
                 System.Drawing.Icon warningIcon = FRxConversionAssistant.Properties.Resources.warningicon1;
-                imgcell.Value = warningIcon;
+                imgcell.Value = warningIcon.ToBitmap();
                 imgcell.ImageLayout = DataGridViewImageCellLayout.Zoom;
                 // Each warning was added with a leading line break, so only the first one is
                 // trimmed to avoid a blank first line.
@@ -854,6 +855,12 @@ namespace FRxConversionAssistant
         public void SetColumnLayout(RawColumnLayout columnLayout)
         {
             _columnLayout = columnLayout;
+            foreach (RawColumnDetail rcd in columnLayout.COLUMNS)
+            {
+                rcd.GenieColumn = "";
+                rcd.GenieCalculation = "";
+                rcd.GenieColumnOrCalcColumnID = "";
+            }
             LoadColumnLayout(columnLayout);
         }
 
@@ -1125,8 +1132,7 @@ namespace FRxConversionAssistant
         /// </summary>
         public void LoadProcessedColumnLayout(ProcessedColumnLayout pcl)
         {
-            // The rebuild clears the grid cells, but it does not clear the mapping fields already
-            // on each RawColumnDetail.
+            // The rebuild clears the grid cells and the mapping fields on each RawColumnDetail.
             ReloadColumnLayout();
             foreach (DataGridViewColumn thisform in dgvwColumnLayout.Columns)
             {

@@ -224,6 +224,7 @@ namespace FRxConversionAssistant
             InitializeComponent();
             dgvwRowFormat.CellClick += new DataGridViewCellEventHandler(dgvwRowFormat_CellClick);
             dgvwRowFormat.CellMouseClick += new DataGridViewCellMouseEventHandler(dgvwRowFormat_CellMouseClick);
+            modHelper.ShowCellToolTips(dgvwRowFormat);
         }
 
         private void dgvwRowFormat_CellMouseClick(object sender, DataGridViewCellMouseEventArgs e)
@@ -279,6 +280,8 @@ namespace FRxConversionAssistant
         public void SetRowFormat(RawRowFormat rowFormat)
         {
             _rowformat = rowFormat;
+            foreach (RawRowFormatDetail rowdetail in rowFormat.ROWS)
+                rowdetail.GenieAccountLINKS.Clear();
             LoadRowFormat(rowFormat);
         }
 
@@ -310,10 +313,10 @@ namespace FRxConversionAssistant
         private void dgvwRowFormat_CellClick(object sender, DataGridViewCellEventArgs e)
         {
             DataGridView dataGridView = sender as DataGridView;
-            if (dataGridView.SelectedCells.Count > 0
-                && dataGridView.SelectedCells[0] is DataGridViewButtonCell) //it's the account linker!
+            if (e.RowIndex >= 0 && e.ColumnIndex >= 0
+                && dataGridView[e.ColumnIndex, e.RowIndex] is DataGridViewButtonCell) //it's the account linker!
             {
-                DataGridViewButtonCell linkButton = dataGridView.SelectedCells[0] as DataGridViewButtonCell;
+                DataGridViewButtonCell linkButton = dataGridView[e.ColumnIndex, e.RowIndex] as DataGridViewButtonCell;
                 RawRowFormatDetail rowdetail = (linkButton.OwningRow.Tag as RawRowFormatDetail);
                 frmAccountLinker linker = new frmAccountLinker();
                 List<AccountInfo> rowaccountlist = new List<AccountInfo>();
@@ -537,7 +540,7 @@ namespace FRxConversionAssistant
             {
                 warnCell = new DataGridViewImageCell();
                 System.Drawing.Icon warningicon = global::FRxConversionAssistant.Properties.Resources.warningicon1;
-                warnCell.Value = warningicon;
+                warnCell.Value = warningicon.ToBitmap();
                 warnCell.ImageLayout = DataGridViewImageCellLayout.Zoom;
                 modHelper.SetCell(row, _warningcolindex, warnCell);
             }
@@ -638,12 +641,11 @@ namespace FRxConversionAssistant
                             (relatedrows.Contains("=") && !(relatedrows.ToUpper().StartsWith("UNIT="))))
                         {
                             // The calculation cell is replaced by an image cell.
-                            // GetGenieRowGroupSet and GetGenieReportRows cast this cell to a text
-                            // box cell, so these rows come out as null there and produce no
-                            // calculation.
+                            // GetGenieRowGroupSet and GetGenieReportRows treat such a row as one
+                            // with an empty calculation.
                             designerrelaterowscol = new DataGridViewImageCell();
                             System.Drawing.Icon warningicon = global::FRxConversionAssistant.Properties.Resources.warningicon1;
-                            designerrelaterowscol.Value = warningicon;
+                            designerrelaterowscol.Value = warningicon.ToBitmap();
                             ((DataGridViewImageCell)designerrelaterowscol).ImageLayout = DataGridViewImageCellLayout.Zoom;
                             if (relatedrows.Contains("IF"))
                                 designerrelaterowscol.ToolTipText = "IF/THEN/ELSE within row format calculations cannot be converted with this utility, it is recommended for this logic to be applied to your report after conversion using Excel formulas.";
@@ -780,7 +782,7 @@ namespace FRxConversionAssistant
                     {
                         DataGridViewImageCell warnCell = new DataGridViewImageCell();
                         System.Drawing.Icon warningicon = global::FRxConversionAssistant.Properties.Resources.warningicon1;
-                        warnCell.Value = warningicon;
+                        warnCell.Value = warningicon.ToBitmap();
                         warnCell.ImageLayout = DataGridViewImageCellLayout.Zoom;
                         warnCell.ToolTipText = notsupportedreason;
                         row.Cells.Add(warnCell);
@@ -977,11 +979,11 @@ namespace FRxConversionAssistant
                             || rowdetail.Format_Code_CodeString == "TOT" //total calc
                             || rowdetail.Format_Code_CodeString == "CAL") //calculation
                     {
-                        DataGridViewTextBoxCell desigCalcCol = row.Cells[_designerrelatedrowscalcindex] as DataGridViewTextBoxCell;
+                        DataGridViewCell desigCalcCol = row.Cells[_designerrelatedrowscalcindex];
                         if (desigCalcCol != null)
                         {
-                            // a row with an empty designer calc gets a zero calculation
-                            if (desigCalcCol.Value == null || desigCalcCol.Value.ToString().Trim() == "")
+                            // a row with an empty designer calc, or a warning image in its place, gets a zero calculation
+                            if (desigCalcCol is DataGridViewImageCell || desigCalcCol.Value == null || desigCalcCol.Value.ToString().Trim() == "")
                             {
                                 if (rowdetail.Description != null && rowdetail.Description != "")
                                 {

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -20,16 +21,17 @@ namespace Tests
     public class AssistantTests : IDisposable
     {
         // Catalog INC: a header, two GL rows (Costs limited to tree unit East), a calculation, a
-        // total of one row and a worksheet-linked row; a GL and a CALC column; the tree East with
-        // its unit NY.
+        // total of one row, a worksheet-linked row and an IF calculation; a GL and a CALC column;
+        // the tree East with its unit NY. Catalog BAL has the same specs.
         private const string Specs = @"
 insert into Control values ('6.7', '11027');
 insert into Catalog (CatalogID, CatalogName, Description, CompanyCode, Spec_Set, RowFormat, ColumnLayout, TreeType, ReportingTree)
-  values (1, 'INC', 'Income', 'C1', 'P', 'INCROW', 'INCCOL', 1, 'GEO');
+  values (1, 'INC', 'Income', 'C1', 'P', 'INCROW', 'INCCOL', 1, 'GEO'), (2, 'BAL', 'Balance', 'C1', 'P', 'INCROW', 'INCCOL', 1, 'GEO');
 insert into [Row] (ID, Spec_Set, Name) values (4, 'P', 'INCROW');
 insert into Row_Detail (ID, Row_Number, Row_Label, Description, Format_Code, Related_Rows, CR_Balance) values
   (4, 100, 'REV', 'Revenue', 5, '', 0), (4, 200, 'SAL', 'Sales', 0, '', 1), (4, 300, 'CST', 'Costs', 0, 'UNIT=EAST', 0),
-  (4, 400, 'PRF', 'Profit', 3, '@SAL-@CST', 1), (4, 500, 'SAL2', 'Sales again', 2, '200', 0), (4, 600, 'BUD', 'Budget', 0, '', 0);
+  (4, 400, 'PRF', 'Profit', 3, '@SAL-@CST', 1), (4, 500, 'SAL2', 'Sales again', 2, '200', 0), (4, 600, 'BUD', 'Budget', 0, '', 0),
+  (4, 700, 'BIG', 'Big sales', 3, 'IF @SAL>100 THEN @SAL ELSE 0', 0);
 insert into Row_Link_Control (ID, Name, Type) values (4, 'GL', 1);
 insert into Row_Link_Detail (ID, Type, Row_Number, Link_Counter, Range, Link, ToLink, NegSign) values
   (4, 1, 200, 1, 1, '4000', '4099', 0), (4, 1, 300, 1, 0, '5', null, 0), (4, 1, 600, 1, 0, '@WKS:B2', null, 0);
@@ -151,11 +153,20 @@ insert into TreeRow_Link_Detail (ID, Type, Row_Number, Link_Counter, Link) value
             timer.Start();
         }
 
+        /// <summary>Shows the grid's page and presses and releases the mouse on the cell, as a user does.</summary>
         private static void Click(DataGridView grid, DataGridViewCell cell)
         {
-            grid.CurrentCell = cell;
-            typeof(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance | BindingFlags.NonPublic)
-                .Invoke(grid, new object[] { new DataGridViewCellEventArgs(cell.ColumnIndex, cell.RowIndex) });
+            TabPage page = (TabPage)grid.Parent.Parent;
+            ((TabControl)page.Parent).SelectedTab = page;
+            Rectangle bounds = grid.GetCellDisplayRectangle(cell.ColumnIndex, cell.RowIndex, false);
+            MouseEventArgs press = new MouseEventArgs(MouseButtons.Left, 1, bounds.X + bounds.Width / 2, bounds.Y + bounds.Height / 2, 0);
+            foreach (string handler in new[] { "OnMouseDown", "OnMouseUp" })
+                typeof(DataGridView).GetMethod(handler, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(grid, new object[] { press });
+        }
+
+        private static IEnumerable<Control> Within(Control control)
+        {
+            return control.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(Within(c)));
         }
 
         private static T Child<T>(Form form, string name) where T : Control
@@ -214,13 +225,25 @@ insert into TreeRow_Link_Detail (ID, Type, Row_Number, Link_Counter, Link) value
             Assert.Empty(Find<ComboBox>("cboCatalogs").Items);
 
             Assert.True(_main.OpenFRxDatabase(Database()));
-            Assert.Equal(new object[] { "INC - Income" }, Find<ComboBox>("cboCatalogs").Items.Cast<object>());
+            Assert.Equal(new object[] { "INC - Income", "BAL - Balance" }, Find<ComboBox>("cboCatalogs").Items.Cast<object>());
         }
 
         [Fact]
         public void TheWorkbookGivesColumnsAndAccountsAndTheTreePagePreviewsAUnit()
         {
             ShowCatalog();
+
+            // Each page is shown and its grids painted, warning images and all; FRx header row 1 is the row titled 1.
+            TabControl tabs = Find<TabControl>("tabPages");
+            foreach (TabPage page in tabs.TabPages)
+            {
+                tabs.SelectedTab = page;
+                foreach (DataGridView grid in Within(page).OfType<DataGridView>())
+                    using (Bitmap bitmap = new Bitmap(grid.Width, grid.Height))
+                        grid.DrawToBitmap(bitmap, new Rectangle(Point.Empty, grid.Size));
+            }
+            DataGridViewRow headerRow = Find<DataGridView>("dgvwHeader").Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells[0].Value == "1");
+            Assert.Equal("Double", headerRow.Cells[3].Value);
 
             Assert.Equal(new[] { "Account", "Description" }, Find<ucColumnLayout>("ucColumnLayout").GetGenieLeftColumns().Select(c => c.Name));
             Assert.Equal(new[] { "4000", "4010", "4020", "5000", "5100", "6000" }, Mappings()["FRXCONVERTER_UNUSED"]);
@@ -329,15 +352,27 @@ insert into TreeRow_Link_Detail (ID, Type, Row_Number, Link_Counter, Link) value
         [Fact]
         public void ConvertingWritesTheCatalogIntoTheSavedWorkbook()
         {
+            Func<object, Dictionary<string, object>> propertiesOf = saved => ((System.Collections.IEnumerable)Interaction.CallByName(saved, "CustomDocumentProperties", CallType.Get))
+                .Cast<object>().ToDictionary(p => (string)Interaction.CallByName(p, "Name", CallType.Get), p => Interaction.CallByName(p, "Value", CallType.Get));
             ShowCatalog();
             Find<Button>("btnAutoLink").PerformClick();
             MapColumns();
 
+            // Picked again after another, the catalog converts with nothing linked or mapped: every account in one category.
+            Find<ComboBox>("cboCatalogs").SelectedIndex = 1;
+            Find<ComboBox>("cboCatalogs").SelectedIndex = 0;
+            _main.ConvertToWorkbook("Account", "FRxRow", "Fresh");
+            object book = Open(Path.Combine(_folder, "Target.xlsx"));
+            Assert.Empty(new ReportManager(book).GetExistingReport("Fresh").MeasureColumns);
+            string categories = string.Concat(propertiesOf(book).Where(p => p.Key.StartsWith("ExcelGenieAccountCategories")).OrderBy(p => p.Key).Select(p => p.Value));
+            Assert.Single(categories.Split('\n').Select(line => line.Substring(0, 36)).Distinct());
+
+            Find<Button>("btnAutoLink").PerformClick();
+            MapColumns();
             _main.ConvertToWorkbook("Account", "FRxRow", "Income");
 
-            object book = Open(Path.Combine(_folder, "Target.xlsx"));
-            Dictionary<string, object> properties = ((System.Collections.IEnumerable)Interaction.CallByName(book, "CustomDocumentProperties", CallType.Get))
-                .Cast<object>().ToDictionary(p => (string)Interaction.CallByName(p, "Name", CallType.Get), p => Interaction.CallByName(p, "Value", CallType.Get));
+            book = Open(Path.Combine(_folder, "Target.xlsx"));
+            Dictionary<string, object> properties = propertiesOf(book);
             Assert.Equal("Account", properties["EvdaviaMapper_MapColumnName"]);
             Assert.Equal("FRxRow", properties["EvdaviaMapper_NewColumnMappedName"]);
             Assert.Contains("<-!----!---!-->4010", (string)properties["ExcelGenieAccountCategories0"]);
@@ -352,7 +387,9 @@ insert into TreeRow_Link_Detail (ID, Type, Row_Number, Link_Counter, Link) value
             ReportDefinition report = new ReportManager(book).GetExistingReport("Income");
             Assert.Equal(new[] { "Account", "Description" }, report.LeftColumns.Select(c => c.Name));
             Assert.Equal(new[] { "Amount", "ONEZEROZEROTWO" }, report.MeasureColumns.Select(c => c.Name));
-            Assert.Equal(new[] { "ONEZEROZERO", "TWOZEROZERO", "THREEZEROZERO", "FOURZEROZERO", "SIXZEROZERO" }, report.CustomGroupOrderItems.Select(g => g.ID));
+            Assert.Equal(new[] { "ONEZEROZERO", "TWOZEROZERO", "THREEZEROZERO", "FOURZEROZERO", "SIXZEROZERO", "SEVENZEROZERO" }, report.CustomGroupOrderItems.Select(g => g.ID));
+            // The IF row's group, like every group the report names, is in the saved row group set.
+            Assert.Empty(report.CustomGroupOrderItems.Select(g => g.ID).Except(groups.DataGroups.Select(g => g.ID).Concat(groups.CalcGroups.Select(g => g.ID))));
             Assert.Equal("GEO.xml", report.ReportingTreeName);
 
             Evdavia.NET.ReportTreeInterfaces.ReportTreeEntity tree = new Evdavia.NET.ReportTreeInterfaces.ReportTreeEntity(
@@ -380,7 +417,7 @@ insert into TreeRow_Link_Detail (ID, Type, Row_Number, Link_Counter, Link) value
             Assert.Contains("<FRxDB>", File.ReadAllText(work));
             // The worksheet-linked row keeps its warning image, and the tree page keeps every account.
             DataGridViewRow budget = RowFormatRow("600");
-            Assert.IsType<System.Drawing.Icon>(budget.Cells[budget.Cells.Count - 1].Value);
+            Assert.IsType<Bitmap>(budget.Cells[budget.Cells.Count - 1].Value);
             Assert.Equal(new[] { "C1 5000 Costs A", "C1 6000 Other" }, PreviewOf("EAST"));
         }
     }

@@ -116,6 +116,21 @@ namespace FRxConversionAssistant {
                 row.Cells.RemoveAt((index + 1));
             }
         }
+        
+        /// <summary>
+        /// Shows the tooltip text of the cell under the mouse in a tooltip of the grid's own, in
+        /// place of the grid's cell tooltips: Mono's WinForms shows those only for error texts.
+        /// </summary>
+        internal static void ShowCellToolTips(DataGridView grid) {
+            ToolTip tip = new ToolTip();
+            grid.ShowCellToolTips = false;
+            grid.CellMouseEnter += (sender, e) => {
+                if (((e.RowIndex >= 0) && (e.ColumnIndex >= 0) && !string.IsNullOrEmpty(grid[e.ColumnIndex, e.RowIndex].ToolTipText))) {
+                    tip.Show(grid[e.ColumnIndex, e.RowIndex].ToolTipText, grid, grid.PointToClient((Cursor.Position + new System.Drawing.Size(0, 20))));
+                }
+            };
+            grid.CellMouseLeave += (sender, e) => tip.Hide(grid);
+        }
         #endregion
     }
     
