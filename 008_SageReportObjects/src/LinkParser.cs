@@ -100,9 +100,8 @@ namespace Sage.ReportObjects
                     // and a nonempty term).
                     if (Continue | ReadingLinks & Link.Length > 0)
                     {
-                        // Skips a term when the expression starts with a sign character, so no
-                        // empty entry is stored for it.
-                        if (z > 0) // Added to remove negative sign.
+                        // Skips the empty term before a leading sign, so no empty entry is stored.
+                        if (Link.Length > 0) // Added to remove negative sign.
                         {
                             string tosplit = Strings.Trim(Link.ToString());
                             
@@ -194,13 +193,14 @@ namespace Sage.ReportObjects
                         
                     
                 }
-                else if (ToCheckSmallcaps.Contains("TO"))
+                else if (ToCheckSmallcaps.Contains(" TO "))
                 {
                     string strippedbrackets = ToCheckSmallcaps.Replace("(", "");
                     strippedbrackets = strippedbrackets.Replace(")", "");
-                    strippedbrackets = strippedbrackets.Replace(" ", "");
+                    // Only " TO " with its spaces parts a range, so codes may hold the letters TO.
+                    strippedbrackets = strippedbrackets.Replace(" TO ", ",").Replace(" ", "");
 
-                    int posOfTO = strippedbrackets.IndexOf("TO");
+                    int posOfTO = strippedbrackets.IndexOf(",");
                     RangeLink range = new RangeLink();
 
                     // When "TO" is first, RangeFrom stays null.
@@ -209,9 +209,9 @@ namespace Sage.ReportObjects
                         range.RangeFrom = strippedbrackets.Substring(0, posOfTO);
                     }
 
-                    if (posOfTO + 2 <= strippedbrackets.Length)
+                    if (posOfTO + 1 <= strippedbrackets.Length)
                     {
-                        range.RangeTo = strippedbrackets.Substring(posOfTO + 2);
+                        range.RangeTo = strippedbrackets.Substring(posOfTO + 1);
                     }
 
                     range.NegSign = negativesign;

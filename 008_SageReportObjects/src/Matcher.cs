@@ -477,11 +477,12 @@ namespace Sage.ReportObjects
 
             foreach (char c in _caseinsensitivealphabetrankhash.Keys)
             {
-                // Each letter becomes its upper case ASCII code as digits, so 'A' becomes "065"
-                // and 'K' becomes "75"; letters ranked below 10 get a leading zero.
-                ArithmeticFrom = ArithmeticFrom.Replace(c.ToString(), (_caseinsensitivealphabetrankhash[c] < 10 ? "0" : "") + _asciicharscaseinsensitivehash[c].ToString());
-                ArithmeticTo = ArithmeticTo.Replace(c.ToString(), (_caseinsensitivealphabetrankhash[c] < 10 ? "0" : "") + _asciicharscaseinsensitivehash[c].ToString());
-                ArithmeticCheck = ArithmeticCheck.Replace(c.ToString(), (_caseinsensitivealphabetrankhash[c] < 10 ? "0" : "") + _asciicharscaseinsensitivehash[c].ToString());
+                // Digits stay as they are (ranks 0 to 9) and each letter, of either case, becomes
+                // its rank after them as two digits, so 'A' becomes "10" and 'Z' "35".
+                string digits = (_caseinsensitivealphabetrankhash[c] + 10).ToString();
+                ArithmeticFrom = ArithmeticFrom.Replace(c.ToString(), digits);
+                ArithmeticTo = ArithmeticTo.Replace(c.ToString(), digits);
+                ArithmeticCheck = ArithmeticCheck.Replace(c.ToString(), digits);
             }
 
             // Letters widen the strings, so the lengths are compared again before truncating.

@@ -30,6 +30,13 @@ namespace Tests
             Assert.False(code.NegSign);
             Assert.True(code.IsMatch("4000-100"));
             Assert.False(code.IsMatch("400"));
+
+            // Every letter counts as two digits, so codes keep their order across letters.
+            Assert.True(new RowLINK("(J000 TO K999)").Parts.Single().IsMatch("J500"));
+            Assert.True(new RowLINK("(A000 TO Z999)").Parts.Single().IsMatch("B100"));
+            var stock = Assert.IsType<RangeLink>(new RowLINK("(STOCK1 TO STOCK5)").Parts.Single());
+            Assert.True(stock.IsMatch("STOCK3"));
+            Assert.False(stock.IsMatch("STOCK7"));
         }
 
         [Fact]
@@ -48,6 +55,11 @@ namespace Tests
             var links = new LinkParser().GetLinks("(100)-(200),(300)");
             Assert.Equal(new[] { "100", "200" }, links.Cast<FullOrPartLink>().Select(l => l.PartOrFullLinkText));
             Assert.Equal(new[] { false, true }, links.Select(l => l.NegSign));
+
+            // A leading sign is the first term's sign; only " TO " with its spaces makes a range.
+            links = new LinkParser().GetLinks("-(MOTOR)+(STOCK)");
+            Assert.Equal(new[] { "MOTOR", "STOCK" }, links.Cast<FullOrPartLink>().Select(l => l.PartOrFullLinkText));
+            Assert.Equal(new[] { true, false }, links.Select(l => l.NegSign));
         }
 
         [Fact]
