@@ -149,7 +149,7 @@ namespace Evdavia.NET.Metadata
                     }
 
 
-                    strWHEREClause += rf.FieldName + " " + rf.Operator + " " + GetValueWrappedWithRoundBracketsIfNecessary(strFilterValue, rf.OperatorID) + "";
+                    strWHEREClause += rf.FieldName + " " + GetOperatorWithValue(rf.Operator, strFilterValue, rf.OperatorID) + "";
 
 
                     if (rf.UseCloseBracket)
@@ -201,7 +201,7 @@ namespace Evdavia.NET.Metadata
 
                     strParamValue = report.Connection.GetValueSQLStatementPrepared(strParamValue, rp.FieldADODBDataType);
 
-                    strWHEREClause += rp.FieldName + " " + rp.Operator + " " + GetValueWrappedWithRoundBracketsIfNecessary(strParamValue, rp.OperatorID) + "";
+                    strWHEREClause += rp.FieldName + " " + GetOperatorWithValue(rp.Operator, strParamValue, rp.OperatorID) + "";
 
 
                     if (rp.UseCloseBracket)
@@ -262,7 +262,7 @@ namespace Evdavia.NET.Metadata
                         strAggregateFilterValue = report.Connection.GetValueSQLStatementPrepared(strAggregateFilterValue, raf.FilterValueADODBDataType);
                     }
 
-                    strHAVINGClause += raf.AggregatorType + "(" + raf.FieldName + ") " + raf.Operator + " " + GetValueWrappedWithRoundBracketsIfNecessary(strAggregateFilterValue, raf.OperatorID) + "";
+                    strHAVINGClause += raf.AggregatorType + "(" + raf.FieldName + ") " + GetOperatorWithValue(raf.Operator, strAggregateFilterValue, raf.OperatorID) + "";
 
 
                     if (raf.UseCloseBracket)
@@ -303,7 +303,9 @@ namespace Evdavia.NET.Metadata
 
         }
 
-        private string GetValueWrappedWithRoundBracketsIfNecessary(string val, int operatorID)
+        // The operator with its value: an In list in round brackets, the value put into a placeholder such
+        // as <<%PARAM%>> (its % inside the quotes), and no value after Is Null or Is Not Null.
+        private string GetOperatorWithValue(string op, string val, int operatorID)
         {
             string s = val;
 
@@ -326,9 +328,18 @@ namespace Evdavia.NET.Metadata
                 case 20:
                     s = "(" + s + ")";
                     break;
+                case 14:
+                case 15:
+                    return op;
             }
 
-            return s;
+            if (op.Contains("PARAM"))
+            {
+                string[] parts = op.Split(new string[] { " <<", "PARAM", ">>" }, StringSplitOptions.None);
+                int quote = s.StartsWith("'") ? 1 : 0;
+                return parts[0] + " " + s.Insert(s.Length - quote, parts[2]).Insert(quote, parts[1]);
+            }
+            return op + " " + s;
         }
 
 

@@ -27,9 +27,10 @@ insert into report_entity (id, report_id, report_entity_type_id, entity_id, sequ
   (5, 1, 3, 100, 1, 1, 'Smith, John', 0, 0, 0, 0, 0), (6, 1, 3, 103, 2, 17, 'East,West', 0, 0, -1, 0, -1),
   (7, 1, 3, 100, 3, 7, '103', 1, 0, 0, -1, -1), (8, 1, 4, 101, 1, 2, '0', 0, 0, 0, 0, 0),
   (9, 1, 7, 101, 1, 2, '1000', 0, 3, 0, 0, 0),
-  (10, 2, 1, 11, 0, 0, null, 0, 0, 0, 0, 0), (11, 2, 2, 100, 1, 0, null, 0, 0, 0, 0, 0);
+  (10, 2, 1, 11, 0, 0, null, 0, 0, 0, 0, 0), (11, 2, 2, 100, 1, 0, null, 0, 0, 0, 0, 0),
+  (12, 1, 3, 100, 4, 10, 'mit', 0, 0, 0, 0, 0), (13, 1, 3, 103, 5, 14, '', 0, 0, -1, 0, 0);
 create table Orders (Customer TEXT, Amount INTEGER, Region TEXT);
-insert into Orders values ('Smith, John', 2000, 'North'), ('Acme', 50, 'East');
+insert into Orders values ('Smith, John', 2000, 'North'), ('Acme', 50, 'East'), ('Jones', 1500, null);
 ";
 
         private static readonly string Path = TestDatabase.Create("metadata_schema.sql", Reports);
@@ -72,9 +73,11 @@ insert into Orders values ('Smith, John', 2000, 'North'), ('Acme', 50, 'East');
 
             Assert.Equal("SELECT \r\n[Orders].[Customer],\r\n[Orders].[Amount],\r\n'=B2*2'\r\nFROM Orders" +
                 "\r\nWHERE \r\n(([Orders].[Customer] = 'Smith, John'\r\nOR [Orders].[Region] In ('East','West') )" +
-                "\r\nAND ([Orders].[Customer] <> [Orders].[Region] )\r\nAND [Orders].[Amount] > 100\r\n)" +
+                "\r\nAND ([Orders].[Customer] <> [Orders].[Region] )\r\nAND [Orders].[Customer] Like '%mit%'" +
+                "\r\nOR [Orders].[Region] Is Null\r\nAND [Orders].[Amount] > 100\r\n)" +
                 "\r\nGROUP BY\r\n[Orders].[Customer],\r\n[Orders].[Amount],\r\n'=B2*2'\r\nHAVING \r\n(SUM([Orders].[Amount]) > 1000\r\n)", sql);
-            Assert.Equal("Smith, John", new GData("Data Source=" + Path).GetDataTable(sql).Rows.Cast<System.Data.DataRow>().Single()["Customer"]);
+            Assert.Equal(new[] { "Jones", "Smith, John" }, new GData("Data Source=" + Path).GetDataTable(sql).Rows
+                .Cast<System.Data.DataRow>().Select(r => (string)r["Customer"]).OrderBy(c => c));
             Assert.Equal("FROM ([Orders]\r\nINNER JOIN [Customers]\r\n  ON [Orders].[CustID] = [Customers].[ID] AND [Orders].[Region] = [Customers].[Region])" +
                 "\r\nLEFT JOIN [Order Products]\r\n  ON [Orders].[ProdID] = [Order Products].[ID]", joined.FROMClause);
             Assert.Equal("", joined.WHEREClause + joined.GROUPBYClause + joined.HAVINGClause);
