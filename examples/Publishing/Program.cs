@@ -28,7 +28,8 @@ class Program
         book.SaveAs(path);
 
         var reopened = new WorkbookPublishingInfo(new Excel.Application().Workbooks.Open(path));
-        Console.WriteLine(path + ": " + reopened.PublishingDirectiveLinksCount + " publishing link(s), sheet Sheet1 -> "
-            + ((WorksheetPublishingDirectiveLink)reopened.GetPublishingDirectiveLink(0)).PublishingDirectiveName);
+        var link = (WorksheetPublishingDirectiveLink)reopened.GetPublishingDirectiveLink(0);
+        Console.WriteLine(path + ": " + reopened.PublishingDirectiveLinksCount + " publishing link(s), sheet " + link.SheetName + " -> "
+            + link.PublishingDirectiveName);
     }
 }
