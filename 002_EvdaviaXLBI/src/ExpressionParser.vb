@@ -96,7 +96,7 @@ Public Class ExpressionParser
         strChars = Split(strBuildFormula, "|")
 
         For Each operand As String In strChars
-            If Not String.IsNullOrEmpty(operand) Then
+            If Not String.IsNullOrEmpty(Trim(operand)) Then
                 lstResult.Add(Trim(operand))
             End If
         Next

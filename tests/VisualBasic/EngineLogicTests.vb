@@ -38,13 +38,16 @@ Public Class EngineLogicTests
         Assert.False(byName.Parse("Tax*Margin").Success)
         Dim byAlias As New ColumnCalculationParser(columns, ColumnCalculationParser.ColumnPropertyUsedInCalc.ColumnAlias)
         Assert.Equal({"Cost"}, byAlias("Sales/2").Select(Function(c) c.Name))
+        ' The blank between ")" and "/" names no column, so Sales and Tax, which have no alias, are not used.
+        Assert.Equal({"Cost"}, byAlias("(Sales - Sales) / Sales").Select(Function(c) c.Name))
 
         Dim north As New DataGroup With {.ID = "N1", .Name = "North"}
         Dim south As New DataGroup With {.ID = "S1", .Name = "South"}
         Dim total As New CalcGroup With {.ID = "T1", .Name = "Total"}
-        Dim groups As New List(Of RowGroupBase) From {north, south, total}
+        Dim groups As New List(Of RowGroupBase) From {north, south, total, New DataGroup With {.Name = "No ID"}}
         Dim groupParser As New CalcGroupParser(groups)
         Assert.Equal({"S1", "T1"}, groupParser("T1-(S1*2)").Select(Function(g) g.ID))
+        Assert.Equal({"N1", "T1"}, groupParser("(T1 - N1) / T1").Select(Function(g) g.ID))
     End Sub
 
     <Fact>
