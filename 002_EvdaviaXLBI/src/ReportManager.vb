@@ -28,25 +28,26 @@ Public Class ReportManager
     End Sub
 
     ''' <summary>
-    ''' Returns everything before the last backslash. Mid is 1-based and LastIndexOf is 0-based, so
-    ''' the index works as the length: "C:\a\b.xlsm" gives index 4 and "C:\a". The input must
-    ''' contain a backslash, because with none the length is -1 and Mid throws.
+    ''' Returns everything before the last directory separator (a backslash on Windows). Mid is
+    ''' 1-based and LastIndexOf is 0-based, so the index works as the length: "C:\a\b.xlsm" gives
+    ''' index 4 and "C:\a". The input must contain a separator, because with none the length is -1
+    ''' and Mid throws.
     ''' </summary>
     Private Function GetPathFromFile(ByVal fileName As String) As String
 
         GetPathFromFile = fileName
-        GetPathFromFile = Mid(GetPathFromFile, 1, GetPathFromFile.LastIndexOf("\"))
+        GetPathFromFile = Mid(GetPathFromFile, 1, GetPathFromFile.LastIndexOf(IO.Path.DirectorySeparatorChar))
 
     End Function
     ''' <summary>
-    ''' Returns everything after the last backslash. Adding 1 turns the 0-based index into Mid's
-    ''' 1-based position, and another 1 skips the backslash: "C:\a\b.xlsm" gives start 6 and
-    ''' "b.xlsm". With no backslash the start is 1 and the whole string comes back.
+    ''' Returns everything after the last directory separator. Adding 1 turns the 0-based index
+    ''' into Mid's 1-based position, and another 1 skips the separator: "C:\a\b.xlsm" gives start 6
+    ''' and "b.xlsm". With no separator the start is 1 and the whole string comes back.
     ''' </summary>
     Private Function GetFileFromPath(ByVal fileName As String) As String
 
         GetFileFromPath = fileName
-        GetFileFromPath = Mid(GetFileFromPath, GetFileFromPath.LastIndexOf("\") + 2)
+        GetFileFromPath = Mid(GetFileFromPath, GetFileFromPath.LastIndexOf(IO.Path.DirectorySeparatorChar) + 2)
 
     End Function
     ''' <summary>
@@ -68,7 +69,7 @@ Public Class ReportManager
         'If first time workbook being saved, don't attempt to import anything, as the
         'path name is undefined
 
-        If mobjWB.FullName.ToString.IndexOf("\") = -1 Then Exit Sub
+        If mobjWB.FullName.ToString.IndexOf(IO.Path.DirectorySeparatorChar) = -1 Then Exit Sub
 
         strPath = GetPathFromFile(mobjWB.FullName)
         prefix = GetFileFromPath(mobjWB.FullName)

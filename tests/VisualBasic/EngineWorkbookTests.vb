@@ -123,6 +123,15 @@ Public Class EngineWorkbookTests
         Dim fromFile As New ReportDefinition()
         fromFile.LoadFromFile(file)
         Assert.Equal({"Quarterly", "Region"}, {fromFile.Name, fromFile.LeftColumns.Single().Name})
+
+        ' A definition saved beside the workbook is imported under the name in its file name, and the file renamed.
+        Dim folder = IO.Path.GetDirectoryName(book.FullName)
+        fromFile.SaveToFile(IO.Path.Combine(folder, "Book_report_Yearly.xml"))
+        manager = New ReportManager(book)
+        book.Save()
+        Dim reopened As New ReportManager(Open(book.FullName))
+        Assert.Equal({"Quarterly", "Yearly"}, reopened.GetReportNameList())
+        Assert.True(IO.File.Exists(IO.Path.Combine(folder, "Book_xxxreport_Yearly.xml")))
     End Sub
 
     <Fact>
