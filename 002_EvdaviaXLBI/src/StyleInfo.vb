@@ -138,7 +138,7 @@ Public Class StyleInfo
         Me.Border = IIf(strBorder = "", Nothing, strBorder)
 
         ' Alpha is dropped. For example, R=255, G=8, B=0 gives "#FF0800".
-        If Not String.IsNullOrEmpty(styleInfoDetailToParseInfoFrom.BackColor.ToString) Then strBackColor &= "#" & GetByteAsHexString(styleInfoDetailToParseInfoFrom.BackColor.R) & GetByteAsHexString(styleInfoDetailToParseInfoFrom.BackColor.G) & GetByteAsHexString(styleInfoDetailToParseInfoFrom.BackColor.B)
+        If Not styleInfoDetailToParseInfoFrom.BackColor.IsEmpty Then strBackColor &= "#" & GetByteAsHexString(styleInfoDetailToParseInfoFrom.BackColor.R) & GetByteAsHexString(styleInfoDetailToParseInfoFrom.BackColor.G) & GetByteAsHexString(styleInfoDetailToParseInfoFrom.BackColor.B)
         ' Unlike Font and Border, a skipped color leaves an empty string rather than Nothing,
         ' so the attribute is still written, empty. HAlign and VAlign behave the same way.
         Me.BackColor = strBackColor

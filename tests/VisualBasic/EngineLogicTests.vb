@@ -67,6 +67,10 @@ Public Class EngineLogicTests
         Assert.Equal(StyleInfoDetail.Border.thin, parsed.LeftBorder)
         Assert.Equal(Drawing.Color.FromArgb(255, 8, 0).ToArgb(), parsed.BackColor.ToArgb())
         Assert.Equal(StyleInfoDetail.HAlign.Right, parsed.TextHAlign)
+
+        Dim noColour As New StyleInfo(New StyleInfoDetail() With {.FontFamily = "Arial"})
+        Assert.Equal("", noColour.BackColor)
+        Assert.True(New StyleInfoDetail(noColour).BackColor.IsEmpty)
     End Sub
 
     <Fact>

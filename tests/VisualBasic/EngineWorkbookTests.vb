@@ -126,12 +126,14 @@ Public Class EngineWorkbookTests
 
         ' A definition saved beside the workbook is imported under the name in its file name, and the file renamed.
         Dim folder = IO.Path.GetDirectoryName(book.FullName)
+        fromFile.ReportHeadingStyle = New StyleInfo(New StyleInfoDetail With {.FontFamily = "Arial"})
         fromFile.SaveToFile(IO.Path.Combine(folder, "Book_report_Yearly.xml"))
         manager = New ReportManager(book)
         book.Save()
         Dim reopened As New ReportManager(Open(book.FullName))
         Assert.Equal({"Quarterly", "Yearly"}, reopened.GetReportNameList())
         Assert.True(IO.File.Exists(IO.Path.Combine(folder, "Book_xxxreport_Yearly.xml")))
+        Assert.True(New StyleInfoDetail(reopened.GetExistingReport("Yearly").ReportHeadingStyle).BackColor.IsEmpty)
     End Sub
 
     <Fact>
