@@ -11,23 +11,23 @@ Namespace Global.Evdavia.NET.ReportingTrees
         ''' Tests the account in matchCol of each row from firstRow to lastRow against the unit and,
         ''' unless noRollup, its descendant units: the unit's rule must match, and its company code,
         ''' unless empty, @ANY or @@ANY, must equal the row's company (the treeInfo column
-        ''' ColumnToSimpleFilterForValue), ignoring case. For each matching row the values of
-        ''' returnCols are added to matches; the matching accounts are returned.
+        ''' ColumnToSimpleFilterForValue, where one is named), ignoring case. For each matching row
+        ''' the values of returnCols are added to matches; the matching accounts are returned.
         ''' </summary>
         Public Shared Function FindWorksheetMatches(ByVal sheet As Object, ByVal matchCol As Long, ByVal firstRow As Long, ByVal lastRow As Long,
                                                     ByVal unit As ReportTreeEntity, ByVal returnCols As Integer(), ByVal matches As List(Of String()),
                                                     ByVal noRollup As Boolean, ByVal treeInfo As Global.Evdavia.XLBI.ReportTreeInfo) As List(Of String)
             Dim lstUnits As New List(Of ReportTreeEntity)
             Dim lstAccounts As New List(Of String)
-            Dim lngCompanyCol As Long = sheet.Range(treeInfo.ColumnToSimpleFilterForValue).Column
+            Dim lngCompanyCol As Long = If(treeInfo.ColumnToSimpleFilterForValue = "", 0, sheet.Range(treeInfo.ColumnToSimpleFilterForValue).Column)
 
             AddUnits(unit, noRollup, lstUnits)
 
             For lngRow As Long = firstRow To lastRow
                 Dim strAccount As String = CStr(sheet.Cells(lngRow, matchCol).Value)
-                Dim strCompany As String = CStr(sheet.Cells(lngRow, lngCompanyCol).Value)
+                Dim strCompany As String = If(lngCompanyCol = 0, Nothing, CStr(sheet.Cells(lngRow, lngCompanyCol).Value))
                 For Each objUnit As ReportTreeEntity In lstUnits
-                    If IsUnitMatch(objUnit, strAccount, strCompany) Then
+                    If IsUnitMatch(objUnit, strAccount, strCompany, lngCompanyCol = 0) Then
                         Dim arrValues(returnCols.Length - 1) As String
                         For i As Integer = 0 To returnCols.Length - 1
                             arrValues(i) = CStr(sheet.Cells(lngRow, returnCols(i)).Value)
@@ -50,9 +50,9 @@ Namespace Global.Evdavia.NET.ReportingTrees
             Next
         End Sub
 
-        Private Shared Function IsUnitMatch(ByVal unit As ReportTreeEntity, ByVal account As String, ByVal company As String) As Boolean
+        Private Shared Function IsUnitMatch(ByVal unit As ReportTreeEntity, ByVal account As String, ByVal company As String, ByVal noCompany As Boolean) As Boolean
             If Not unit.MatchRule.IsMatch(account) Then Return False
-            If String.IsNullOrEmpty(unit.CompanyCode) OrElse unit.CompanyCode = "@ANY" OrElse unit.CompanyCode = "@@ANY" Then Return True
+            If noCompany OrElse String.IsNullOrEmpty(unit.CompanyCode) OrElse unit.CompanyCode = "@ANY" OrElse unit.CompanyCode = "@@ANY" Then Return True
             Return String.Equals(unit.CompanyCode, company, StringComparison.OrdinalIgnoreCase)
         End Function
 

@@ -299,19 +299,22 @@ Public Class ReportSheetTests
     Public Sub RefreshDataTakesOnlyTheAccountsOfTheSheetsReportingTreeUnit()
         Dim repos = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
         Dim tree As New ReportTreeEntity With {.ID = "ALL"}
-        tree.AddChild(New ReportTreeEntity With {.ID = "SALES", .BusinessRule = "S"})
+        tree.AddChild(New ReportTreeEntity With {.ID = "SALES", .BusinessRule = "S", .CompanyCode = "South"})
         tree.Save(IO.Path.Combine(repos, "ReportTrees", "tree.xml"))
-        Dim xl = WithReport(DataBook(Plus(New Object() {"6", "North", "C", "Costs", "six", 8}, New Object() {"7", "South", "C", "Sales", "seven", 9})),
-                            "Report", 1, "1", "2", "3", "4", "5")
-        xl.DefinedNames.Add("ENG_BI_REPOS_PATH", """" & repos & """")
-        xl.Worksheet("Report").DefinedNames.Add("XLGENIE_REPTREE_FILENAME", """tree.xml""")
-        xl.Worksheet("Report").DefinedNames.Add("XLGENIE_REPTREE_UNIT_ID", """SALES""")
-        Dim book = Open(xl)
-        Call New ReportTreeInfo(book, "Account", "Region", {}, "Label").Save()
-        Dim sheet = book.Worksheets("Report")
-        Call New RefreshDataHandler(sheet).RefreshData()
+        ' With no company column the unit's company is not checked; its rule still applies.
+        For Each companyColumn In {"Region", ""}
+            Dim xl = WithReport(DataBook(Plus(New Object() {"6", "North", "C", "Costs", "six", 8}, New Object() {"7", "South", "C", "Sales", "seven", 9})),
+                                "Report", 1, "1", "2", "3", "4", "5")
+            xl.DefinedNames.Add("ENG_BI_REPOS_PATH", """" & repos & """")
+            xl.Worksheet("Report").DefinedNames.Add("XLGENIE_REPTREE_FILENAME", """tree.xml""")
+            xl.Worksheet("Report").DefinedNames.Add("XLGENIE_REPTREE_UNIT_ID", """SALES""")
+            Dim book = Open(xl)
+            Call New ReportTreeInfo(book, "Account", companyColumn, {}, "Label").Save()
+            Dim sheet = book.Worksheets("Report")
+            Call New RefreshDataHandler(sheet).RefreshData()
 
-        Assert.Equal({"1::North", "2:1:one", "2:2:two", "2:5:five", "1::South", "2:3:three", "2:4:four", "2:7:seven"}, Layout(sheet))
+            Assert.Equal({"1::North", "2:1:one", "2:2:two", "2:5:five", "1::South", "2:3:three", "2:4:four", "2:7:seven"}, Layout(sheet))
+        Next
     End Sub
 
     <Fact>
