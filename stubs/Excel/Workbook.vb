@@ -70,6 +70,7 @@ Public Class Workbook
     Public Sub SaveAs(Filename As String)
         XL.SaveAs(Filename)
         CustomXMLParts.Save(Filename)
+        CustomDocumentProperties.Save(Filename)
         mFullName = IO.Path.GetFullPath(Filename)
     End Sub
 End Class
@@ -246,6 +247,27 @@ Public Class DocumentProperties
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return mBook.XL.CustomProperties.Select(Function(p) New DocumentProperty(mBook, p)).ToList().GetEnumerator()
     End Function
+
+    ''' <summary>
+    ''' Writes the text properties of the saved package at path again, each carriage return as the
+    ''' reference &amp;#xD;, which reading keeps; ClosedXML writes a bare line end, read back as vbLf.
+    ''' </summary>
+    Friend Sub Save(path As String)
+        Using package = SpreadsheetDocument.Open(path, True)
+            Dim part = package.CustomFilePropertiesPart
+            If part Is Nothing Then Return
+            Dim doc As New XmlDocument()
+            Using stream = part.GetStream()
+                doc.Load(stream)
+            End Using
+            For Each text As XmlElement In doc.GetElementsByTagName("lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
+                text.InnerText = Item(text.ParentNode.Attributes("name").Value).Value
+            Next
+            Using stream = part.GetStream(IO.FileMode.Create), writer = XmlWriter.Create(stream, New XmlWriterSettings With {.NewLineHandling = NewLineHandling.Entitize})
+                doc.Save(writer)
+            End Using
+        End Using
+    End Sub
 End Class
 
 Public Class DocumentProperty

@@ -31,6 +31,8 @@ Public Class AssistantHelperTests
         Assert.Equal("Cash", guidAndCategory(1))
         Dim line = guidAndCategory(0) & "<-!----!---!-->"
         Assert.Equal(line & "1000|01" & vbCrLf & line & "1010|01", props("ExcelGenieAccountCategories0"))
+        book.SaveAs(TempBook())
+        Assert.Equal(props, Properties(CreateObject("Excel.Application").Workbooks.Open(book.FullName)))
     End Sub
 
     <Fact>
