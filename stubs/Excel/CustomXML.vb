@@ -36,17 +36,15 @@ Public Class CustomXMLParts
         End Using
     End Sub
 
-    ''' <summary>Replaces the custom XML parts of the saved package at path with these.</summary>
-    Friend Sub Save(path As String)
-        Using package = SpreadsheetDocument.Open(path, True)
-            Dim book = package.WorkbookPart
-            book.DeleteParts(book.CustomXmlParts.ToList())
-            For Each part In mParts
-                Using stream = book.AddCustomXmlPart(CustomXmlPartType.CustomXml).GetStream(IO.FileMode.Create)
-                    part.Document.Save(stream)
-                End Using
-            Next
-        End Using
+    ''' <summary>Replaces the custom XML parts of the saved package with these.</summary>
+    Friend Sub Save(package As SpreadsheetDocument)
+        Dim book = package.WorkbookPart
+        book.DeleteParts(book.CustomXmlParts.ToList())
+        For Each part In mParts
+            Using stream = book.AddCustomXmlPart(CustomXmlPartType.CustomXml).GetStream(IO.FileMode.Create)
+                part.Document.Save(stream)
+            End Using
+        Next
     End Sub
 End Class
 

@@ -69,8 +69,10 @@ Public Class Workbook
 
     Public Sub SaveAs(Filename As String)
         XL.SaveAs(Filename)
-        CustomXMLParts.Save(Filename)
-        CustomDocumentProperties.Save(Filename)
+        Using package = SpreadsheetDocument.Open(Filename, True)
+            CustomXMLParts.Save(package)
+            CustomDocumentProperties.Save(package)
+        End Using
         mFullName = IO.Path.GetFullPath(Filename)
     End Sub
 End Class
@@ -249,23 +251,21 @@ Public Class DocumentProperties
     End Function
 
     ''' <summary>
-    ''' Writes the text properties of the saved package at path again, each carriage return as the
+    ''' Writes the text properties of the saved package again, each carriage return as the
     ''' reference &amp;#xD;, which reading keeps; ClosedXML writes a bare line end, read back as vbLf.
     ''' </summary>
-    Friend Sub Save(path As String)
-        Using package = SpreadsheetDocument.Open(path, True)
-            Dim part = package.CustomFilePropertiesPart
-            If part Is Nothing Then Return
-            Dim doc As New XmlDocument()
-            Using stream = part.GetStream()
-                doc.Load(stream)
-            End Using
-            For Each text As XmlElement In doc.GetElementsByTagName("lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
-                text.InnerText = Item(text.ParentNode.Attributes("name").Value).Value
-            Next
-            Using stream = part.GetStream(IO.FileMode.Create), writer = XmlWriter.Create(stream, New XmlWriterSettings With {.NewLineHandling = NewLineHandling.Entitize})
-                doc.Save(writer)
-            End Using
+    Friend Sub Save(package As SpreadsheetDocument)
+        Dim part = package.CustomFilePropertiesPart
+        If part Is Nothing Then Return
+        Dim doc As New XmlDocument()
+        Using stream = part.GetStream()
+            doc.Load(stream)
+        End Using
+        For Each text As XmlElement In doc.GetElementsByTagName("lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes")
+            text.InnerText = Item(text.ParentNode.Attributes("name").Value).Value
+        Next
+        Using stream = part.GetStream(IO.FileMode.Create), writer = XmlWriter.Create(stream, New XmlWriterSettings With {.NewLineHandling = NewLineHandling.Entitize})
+            doc.Save(writer)
         End Using
     End Sub
 End Class
