@@ -1086,8 +1086,8 @@ namespace FRxConversionAssistant
         /// <summary>
         /// Rewrites a row-format calculation into a Designer calculation. Operator characters + - *
         /// / ( ) are copied as they are; every run of other characters between them is treated as
-        /// one operand and trimmed. Example: "10+20" with rows labelled 10 and 20 having Row_Number
-        /// 3 and 7 becomes "THREE+SEVEN".
+        /// one operand and trimmed, and a run of spaces alone is dropped. Example: "10+20" with rows
+        /// labelled 10 and 20 having Row_Number 3 and 7 becomes "THREE+SEVEN".
         /// </summary>
         private string GetCalculation(string FRxCalculation, bool isCALcalc)
         {
@@ -1116,6 +1116,9 @@ namespace FRxConversionAssistant
                         }
                     }
                     val = val.Trim();
+                    // spaces between two operators are no operand
+                    if (val == "")
+                        continue;
 
                     //keep going through rows searching for a correct match
                     foreach (RawRowFormatDetail rowformatdetail in _rowformat.ROWS)

@@ -128,10 +128,10 @@ insert into TreeRow_Link_Detail (ID, Type, Row_Number, Link_Counter, Link) value
         }
 
         /// <summary>Opens the database and the workbook and picks the catalog, as a user does.</summary>
-        private void ShowCatalog()
+        private void ShowCatalog(string sql = "")
         {
             _main.Show();
-            Assert.True(_main.OpenFRxDatabase(Database()));
+            Assert.True(_main.OpenFRxDatabase(Database(sql)));
             _main.OpenWorkbook(Workbook());
             Find<ComboBox>("cboCatalogs").SelectedIndex = 0;
             Assert.Empty(_messages);
@@ -337,13 +337,15 @@ insert into TreeRow_Link_Detail (ID, Type, Row_Number, Link_Counter, Link) value
         [Fact]
         public void RowGroupsFollowTheRowFormat()
         {
-            ShowCatalog();
+            ShowCatalog("insert into Row_Detail (ID, Row_Number, Row_Label, Description, Format_Code, Related_Rows) values (4, 800, 'TOT', 'Total', 2, 'SAL+ (CST) ');");
             ucRowFormat rowFormat = Find<ucRowFormat>("ucRowFormat");
 
             RowGroupSet groups = rowFormat.GetGenieRowGroupSet();
             Assert.Equal(new[] { "TWOZEROZERO:True", "THREEZEROZERO:False", "SIXZEROZERO:False" }, groups.DataGroups.Select(g => g.ID + ":" + g.SwitchSign));
             CalcGroup profit = groups.CalcGroups.Single(g => g.ID == "FOURZEROZERO");
             Assert.True(profit.SwitchSign);
+            // Spaces next to a parenthesis are no row.
+            Assert.Equal("TWOZEROZERO+(THREEZEROZERO)", groups.CalcGroups.Single(g => g.ID == "EIGHTZEROZERO").Calculation);
             // The total of a single row is left out of the report.
             Assert.False((bool)RowFormatRow("500").Cells[0].Value);
             Assert.DoesNotContain("FIVEZEROZERO", rowFormat.GetGenieReportRows().Select(r => r.ID));
