@@ -489,6 +489,7 @@ namespace FRxConversionAssistant
                     {
                         SetGenieColumn(thisgrid.Columns[selectedindex], genieColumnPicker.SelectedColumn);
                     }
+                    genieColumnPicker.Dispose();
                 }
                 if (cell.OwningRow == _designercalculationrow)
                 {
@@ -503,6 +504,7 @@ namespace FRxConversionAssistant
                     {
                         SetGenieCalculation(thisgrid.Columns[selectedindex], genieCalculator.Calculation, genieCalculator.GenieCalculation);
                     }
+                    genieCalculator.Dispose();
                 }
             }
         }

@@ -347,6 +347,7 @@ namespace FRxConversionAssistant
                     else
                         linkButton.Value = NOTLINKED_BUTTON_TEXT;
                 }
+                linker.Dispose();
             }
         }
 
@@ -810,7 +811,7 @@ namespace FRxConversionAssistant
             //create extra row headers for additional links as designated by the report owner
             if (rowFormat.LINKS.Count > 1)//because the first link is already there you only get other then one
             {
-                int currentcol = _rowlinkcol;
+                int currentcol = 9; // I, the column after H
                 for (int i=1; i < rowFormat.LINKS.Count; i++)
                 {
                     this.dgvwRowFormat.Columns.Add(new DataGridViewColumn()
@@ -1015,9 +1016,10 @@ namespace FRxConversionAssistant
                             {
                                 CalcGroup grp = new CalcGroup();
                                 grp.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
-                                // Unlike the zero-calculation branch, this name gets no
-                                // duplicate-description spaces.
-                                grp.Name = rowdetail.Description;
+                                // Like the other groups, the name gets one space for each earlier
+                                // row with the same description.
+                                grp.Name = rowdetail.Description + new string(' ',
+                                    _rowformat.ROWS.Take(_rowformat.ROWS.IndexOf(rowdetail)).Count(x => x.Description == rowdetail.Description));
                                 grp.Name = FixDescriptionForGenieUISpacerBug(grp.Name);
                                 grp.SwitchSign = rowdetail.CR_Balance != null && rowdetail.CR_Balance.ToUpper() == "TRUE";
                                 grp.HandleDivByZero = true;
