@@ -82,10 +82,11 @@ namespace Sage.ReportObjects
                     }
                     else if (linkText[z] == Char.Parse(","))
                     {
+                        // A comma ends the term like a sign does, but the next term keeps the
+                        // current sign: a sign in front of a list of links applies to each of them.
+                        Continue = true;
                         firsttimearounnd = isnegative;
-                        // After the first comma everything goes into Links, so terms after a comma
-                        // are not split into further link objects.
-                        ReadingLinks = true;
+                        negativeSignFound = true;
                     }
                 }
                 

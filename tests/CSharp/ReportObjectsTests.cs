@@ -51,10 +51,10 @@ namespace Tests
             Assert.Equal("/A", type.Attribute);
             Assert.False(type.IsMatch("REV"));
 
-            // The first comma ends the terms: what follows it makes no further link objects.
+            // A comma parts terms too, and a sign in front of a list applies to each of its links.
             var links = new LinkParser().GetLinks("(100)-(200),(300)");
-            Assert.Equal(new[] { "100", "200" }, links.Cast<FullOrPartLink>().Select(l => l.PartOrFullLinkText));
-            Assert.Equal(new[] { false, true }, links.Select(l => l.NegSign));
+            Assert.Equal(new[] { "100", "200", "300" }, links.Cast<FullOrPartLink>().Select(l => l.PartOrFullLinkText));
+            Assert.Equal(new[] { false, true, true }, links.Select(l => l.NegSign));
 
             // A leading sign is the first term's sign; only " TO " with its spaces makes a range.
             links = new LinkParser().GetLinks("-(MOTOR)+(STOCK)");
