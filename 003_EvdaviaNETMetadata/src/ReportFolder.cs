@@ -26,7 +26,7 @@ namespace Evdavia.NET.Metadata
             : base(svdConnectionString)
         {
             _tenantCode = tenantCode;
-            SetData("select [groups].id, [groups].name from [groups] inner join [group_detail] on [group_detail].[group_id] = [groups].id where member_type = 1 and [group_id]=" + reportFolderID.ToString());
+            SetData("select distinct [groups].id, [groups].name from [groups] inner join [group_detail] on [group_detail].[group_id] = [groups].id where member_type = 1 and [group_id]=" + reportFolderID.ToString());
         }
 
         internal ReportFolder(string svdConnectionString, DataRow dr, string tenantCode)

@@ -50,11 +50,11 @@ namespace Evdavia.NET.Metadata
                     else
                     {
                         strSELECTClause += dr["source"].ToString();
+                        // The GROUP BY list leaves out the Excel expressions, which are constants.
+                        strSELECTClause_withoutraw += (strSELECTClause_withoutraw != "" ? ",\r\n" : "") + dr["source"].ToString();
 
                     }
                 }
-
-                strSELECTClause_withoutraw = strSELECTClause;
 
 
                 strSELECTClause = "SELECT \r\n" + strSELECTClause;
@@ -284,7 +284,7 @@ namespace Evdavia.NET.Metadata
 
 
                 //extract the group by statement (uses the select list)
-                if (report.AggregateFilters.Count > 0)
+                if (report.AggregateFilters.Count > 0 && strSELECTClause_withoutraw != "")
                 {
                     strGROUPBYClause = "\r\nGROUP BY\r\n" + strSELECTClause_withoutraw;
                 }

@@ -75,7 +75,7 @@ insert into Orders values ('Smith, John', 2000, 'North'), ('Acme', 50, 'East'), 
                 "\r\nWHERE \r\n(([Orders].[Customer] = 'Smith, John'\r\nOR [Orders].[Region] In ('East','West') )" +
                 "\r\nAND ([Orders].[Customer] <> [Orders].[Region] )\r\nAND [Orders].[Customer] Like '%mit%'" +
                 "\r\nOR [Orders].[Region] Is Null\r\nAND [Orders].[Amount] > 100\r\n)" +
-                "\r\nGROUP BY\r\n[Orders].[Customer],\r\n[Orders].[Amount],\r\n'=B2*2'\r\nHAVING \r\n(SUM([Orders].[Amount]) > 1000\r\n)", sql);
+                "\r\nGROUP BY\r\n[Orders].[Customer],\r\n[Orders].[Amount]\r\nHAVING \r\n(SUM([Orders].[Amount]) > 1000\r\n)", sql);
             Assert.Equal(new[] { "Jones", "Smith, John" }, new GData("Data Source=" + Path).GetDataTable(sql).Rows
                 .Cast<System.Data.DataRow>().Select(r => (string)r["Customer"]).OrderBy(c => c));
             Assert.Equal("FROM ([Orders]\r\nINNER JOIN [Customers]\r\n  ON [Orders].[CustID] = [Customers].[ID] AND [Orders].[Region] = [Customers].[Region])" +
