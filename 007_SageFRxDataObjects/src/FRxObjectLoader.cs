@@ -473,9 +473,9 @@ namespace Sage.FRxDataObjects
                 RaiseLoadProgress("Loading catalog [" + catalog["Description"] + "]", percentdone);
                 LoadCatalog(catalog["CatalogID"].ToString());
 
-                // Uses count before it is incremented. With 4 catalogs the values reported after
-                // each are 0, 25, 50 and 75.
-                percentdone = (int)(((double)count / (double)totalfiles) * 100);
+                // Counts this catalog as done. With 4 catalogs the values reported after each are
+                // 25, 50, 75 and 100.
+                percentdone = (int)(((double)(count + 1) / (double)totalfiles) * 100);
                 if (percentdone > 100)
                 {
                     percentdone = 100;
