@@ -3,6 +3,8 @@ using System.Xml.Serialization;
 using System.Collections;
 using Microsoft.Win32;
 using System.IO;
+using System.Security.Cryptography;
+using System.Text;
 using Evdavia.NET.Publishing.Interfaces;
 
 namespace Evdavia.NET.Publishing
@@ -120,7 +122,34 @@ namespace Evdavia.NET.Publishing
         public string SMTPEmailAddr { get; set; }
         public string SMTPOutgoingMailServer { get; set; }        
         public string SMTPLogonUserName { get; set; }
+        [XmlIgnore]
         public string SMTPPassword { get; set; }
+
+        /// <summary>
+        /// The SMTP password as the settings file holds it. The file is shared by the machine's
+        /// users, so the password is protected for the user who saves it. A value this user cannot
+        /// unprotect, as in a file saved before passwords were protected, is taken as it stands.
+        /// </summary>
+        [XmlElement("SMTPPassword")]
+        public string ProtectedSMTPPassword
+        {
+            get { return SMTPPassword == null ? null : Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(SMTPPassword), null, DataProtectionScope.CurrentUser)); }
+            set
+            {
+                try
+                {
+                    SMTPPassword = Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(value), null, DataProtectionScope.CurrentUser));
+                }
+                catch (FormatException)
+                {
+                    SMTPPassword = value;
+                }
+                catch (CryptographicException)
+                {
+                    SMTPPassword = value;
+                }
+            }
+        }
         public int PortNumber { get; set; }
         public bool useSSL { get; set; }
         public MailServerOption _MailServerOption { get; set; }

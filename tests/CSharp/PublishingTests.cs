@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using Evdavia.NET.Publishing;
 using Evdavia.NET.Publishing.Interfaces;
 using Xunit;
@@ -38,11 +39,18 @@ namespace Tests
             settings.SMTPOutgoingMailServer = "smtp.example";
             settings.PortNumber = 587;
             settings.useSSL = true;
+            settings.SMTPPassword = "s3cret";
             settings.Save();
+            Assert.DoesNotContain("s3cret", File.ReadAllText(EmailSettings.GetFilePath()));
             var loaded = new EmailSettings("");
             Assert.Equal("smtp.example", loaded.SMTPOutgoingMailServer);
             Assert.Equal(587, loaded.PortNumber);
             Assert.True(loaded.useSSL);
+            Assert.Equal("s3cret", loaded.SMTPPassword);
+
+            // A file saved with the password as it stands still reads.
+            File.WriteAllText(EmailSettings.GetFilePath(), Regex.Replace(loaded.XML, "<SMTPPassword>.*</SMTPPassword>", "<SMTPPassword>old</SMTPPassword>"));
+            Assert.Equal("old", new EmailSettings("").SMTPPassword);
 
             loaded.Remove();
             Assert.False(File.Exists(EmailSettings.GetFilePath()));
