@@ -255,8 +255,10 @@ Public Class ExpressionParser
                     ' "(a+(b*c))" the group "b*c" is checked first.
                     Dim firstOpenBracketPos As Integer = arrOpenBracketPos(arrOpenBracketPos.Length - 1)
                     Dim firstCloseBracketPos As Integer = arrCloseBracketPos.Where(Function(xpos) _
-                                                                                        xpos > firstOpenBracketPos).Min(Function(xpos) _
+                                                                                        xpos > firstOpenBracketPos).DefaultIfEmpty(-1).Min(Function(xpos) _
                                                                                                         xpos)
+                    ' A '(' with no ')' after it follows a ')' that came before its '('.
+                    If firstCloseBracketPos < 0 Then Exit While
 
                     validOperand = strCheckFormula.Substring(firstOpenBracketPos + 1, firstCloseBracketPos - firstOpenBracketPos - 1)
                     validOperand = validOperand.Replace(" ", "")
@@ -316,6 +318,13 @@ Public Class ExpressionParser
                     bIdentifiedInvalidExpr = True
                 End If
             End While
+
+            ' Brackets in order collapse the whole expression into one group. A ')' before its
+            ' '(' leaves text outside it, as in "a)+(b", which becomes "expr+expr".
+            If strCheckFormula <> "expr" AndAlso Not bIdentifiedMissingOpenBracket Then
+                parseResult.Errors.Add(New ParseError() With {.Type = ParseError.ErrorType.InvalidExpression, .ErrorData = ""})
+                parseResult.Success = False
+            End If
         End If
         Return parseResult
     End Function

@@ -17,6 +17,9 @@ Public Class EngineLogicTests
         Assert.Equal({"MissingOpeningBrackets:1"}, Errors("Sales-Cost)"))
         Assert.Equal({"MissingOperand:"}, Errors("(Sales+)*Cost"))
         Assert.Equal({"InvalidExpression:"}, Errors("Sales*()"))
+        ' Totals match, but a ')' comes before its '('.
+        Assert.Equal({"InvalidExpression:"}, Errors("Sales))-((Cost"))
+        Assert.Equal({"InvalidExpression:"}, Errors("Sales)-(Cost"))
         Assert.Equal({"InvalidOperand:Margin"}, Errors("Sales-Margin"))
         Assert.Equal({"InvalidCharacter:%", "InvalidCharacter:%"}, Errors("Sales%+Cost%"))
     End Sub
