@@ -99,9 +99,9 @@ Public Class ReportManager
 
             ' Renaming takes the file out of the "_report_" pattern, so the next construction does
             ' not import it again. It runs after the save, so a file that fails to load or save
-            ' keeps its name and is tried again. RenameFile takes a bare name, which is why
-            ' GetFileFromPath is used.
-            My.Computer.FileSystem.RenameFile(s, Replace(GetFileFromPath(s), "_report_", "_xxxreport_"))
+            ' keeps its name and is tried again. A file renamed by an earlier import is
+            ' overwritten, since its definition is in the workbook already.
+            My.Computer.FileSystem.MoveFile(s, IO.Path.Combine(strPath, Replace(GetFileFromPath(s), "_report_", "_xxxreport_")), True)
 
         Next
 

@@ -134,6 +134,10 @@ Public Class EngineWorkbookTests
         Assert.Equal({"Quarterly", "Yearly"}, reopened.GetReportNameList())
         Assert.True(IO.File.Exists(IO.Path.Combine(folder, "Book_xxxreport_Yearly.xml")))
         Assert.True(New StyleInfoDetail(reopened.GetExistingReport("Yearly").ReportHeadingStyle).BackColor.IsEmpty)
+        ' The same file placed again is imported again, over the earlier renamed one.
+        fromFile.SaveToFile(IO.Path.Combine(folder, "Book_report_Yearly.xml"))
+        Assert.Equal({"Quarterly", "Yearly"}, New ReportManager(book).GetReportNameList())
+        Assert.Equal({IO.Path.Combine(folder, "Book_xxxreport_Yearly.xml")}, IO.Directory.GetFiles(folder, "*.xml"))
     End Sub
 
     <Fact>
