@@ -304,12 +304,12 @@ Public Class Variable
             Dim monthCalc As String
             Dim dayCalc As String
 
-            ' Worked example: March plus 10 months gives MONTH+n = 13, so the year is YEAR - 1
-            ' + CEILING(13/12, 1) = YEAR + 1, and the month is MOD(13,12) = 1, January. March
-            ' minus 3 gives 0, so the year is YEAR - 1 + 0 and the month is 0 + 12, December
-            ' of the year before. Negative totals use a negative significance, so CEILING
-            ' rounds away from zero.
-            yearCalc = "YEAR({0}) + IF(SIGN(MONTH({0})+{1})>=0,-1,0) + CEILING(((MONTH({0})+{1})/12), SIGN(MONTH({0})+{1})*1)"
+            ' Worked example: March plus 10 months gives MONTH+n = 13, so the year is YEAR +
+            ' INT(12/12) = YEAR + 1, and the month is MOD(13,12) = 1, January. March minus 3
+            ' gives 0, so the year is YEAR + INT(-1/12) = YEAR - 1 and the month is 0 + 12,
+            ' December of the year before. INT rounds down, so March minus 15 gives -12 and
+            ' YEAR + INT(-13/12) = YEAR - 2.
+            yearCalc = "YEAR({0}) + INT((MONTH({0})+{1}-1)/12)"
 
             monthCalc = "MOD(MONTH({0})+{1}, 12) + IF(MOD(MONTH({0})+{1}, 12)=0,12,0)"
             ' Gives the last day of the target month, so a MONTHADD formula always lands on a
@@ -615,9 +615,10 @@ Public Class VariableEvaluator
         'progressively replace calc within that calc as we move up to the variable that we want
         variableList.Reverse()
         For Each inner In variableList
+            inner.FinalCalc = inner.CalcAsExcelFormula
             For Each outer In variableList
                 If outer.Name <> inner.Name Then
-                    inner.FinalCalc = Replace(inner.CalcAsExcelFormula, outer.Name, outer.CalcAsExcelFormula)
+                    inner.FinalCalc = Replace(inner.FinalCalc, outer.Name, outer.CalcAsExcelFormula)
                 End If
             Next
         Next

@@ -116,7 +116,7 @@ Public Class EngineLogicTests
         Dim start As New Variable With {.Name = "@@START"}
         start.Calc = "FIRSTVALUEOF($$SOURCE.Period)"
         Dim monthAdd = Formula("MONTHADD(@@START,2)", start)
-        Assert.StartsWith("DATE(YEAR(INDEX(Data!Period, 2, 1)) + IF(SIGN(MONTH(INDEX(Data!Period, 2, 1))+2)>=0,-1,0)", monthAdd)
+        Assert.StartsWith("DATE(YEAR(INDEX(Data!Period, 2, 1)) + INT((MONTH(INDEX(Data!Period, 2, 1))+2-1)/12)", monthAdd)
         Assert.Contains("MOD(MONTH(INDEX(Data!Period, 2, 1))+2, 12)", monthAdd)
     End Sub
 

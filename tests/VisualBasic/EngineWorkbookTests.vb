@@ -201,6 +201,13 @@ Public Class EngineWorkbookTests
         Assert.Equal("North, South, East", VariableEvaluator.Evaluate(book, "Data", vars(1), vars))
         ' A placeholder is replaced in whatever case it is written.
         Assert.Equal("Sales report", StringTemplateEvaluator.EvaluateStringTemplate(book, "Data", "{@@const_Title} report", vars))
+        ' A formula over a variable that uses two others gets both, and MONTHADD back to a December lands in the year before.
+        vars = New List(Of ReportVariable) From {
+            Variable("@@START", "FIRSTVALUEOF($$SOURCE.Period)"), Variable("@@EARLIER", "MONTHADD(@@START, -13)"), Variable("@@PRIOR", "(@@EARLIER)"),
+            Variable("@@HALF", "(@@BOTH/5)"), Variable("@@BOTH", "(@@NORTH+@@SOUTH)"),
+            Variable("@@NORTH", "SUM($$SOURCE.Amount) WHERE $$SOURCE.Region='North'"), Variable("@@SOUTH", "SUM($$SOURCE.Amount) WHERE $$SOURCE.Region='South'")}
+        Assert.Equal("35", VariableEvaluator.Evaluate(book, "Data", vars(3), vars))
+        Assert.Equal(CStr(#12/31/2008#.ToOADate()), VariableEvaluator.Evaluate(book, "Data", vars(2), vars))
     End Sub
 
     <Fact>
