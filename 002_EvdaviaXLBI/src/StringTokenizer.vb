@@ -162,6 +162,12 @@ Public Class StringTokenizer
                     End If
                 End If
             Next
+            ' A delimiter with no closing one is kept as text, and the next pass starts outside a
+            ' string.
+            If blnInValueDelimitedString Then
+                mstrExpressionTokenized &= strCurrentValue
+                blnInValueDelimitedString = False
+            End If
         Loop
     End Sub
 

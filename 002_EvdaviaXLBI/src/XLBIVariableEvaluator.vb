@@ -104,13 +104,14 @@ Public Class Variable
 
         calcNoWhere = calcText
 
-        ' Only calcNoWhere is tokenized. The WHERE split, the function detection and the
-        ' argument parsing below all read calcText, so quoted text is still visible to them.
+        ' The WHERE split, the function detection and the argument parsing below read the
+        ' tokenized text, so a WHERE, AND or comma inside quotes is taken as text. The formula
+        ' and the arguments get the quoted text back at the end.
         calcTokens = New StringTokenizer(calcNoWhere, "'", "''")
 
         calcNoWhere = calcTokens.ExpressionTokenized
 
-        varCalcOriginalCaseParts = Split(calcText, "WHERE", , CompareMethod.Text)
+        varCalcOriginalCaseParts = Split(calcNoWhere, "WHERE", , CompareMethod.Text)
 
         calcFirstPart = LTrim(varCalcOriginalCaseParts(0))
         ' wherePart is filled only when the text splits into exactly two parts around WHERE.
@@ -168,7 +169,7 @@ Public Class Variable
 
         calcFirstPart = Replace(calcFirstPart, calcVerysFirstPart & "(", "", , , CompareMethod.Text)
         ' Every closing bracket is removed, not only the last one, so arguments cannot carry
-        ' brackets of their own.
+        ' brackets of their own outside quotes.
         calcFirstPart = Replace(calcFirstPart, ")", "", , , CompareMethod.Text)
         strFunctionArgs = calcFirstPart
 
@@ -219,8 +220,8 @@ Public Class Variable
 
                         rhscondvalue = Trim(rhscondvalue)
                         ' Drops the first "(" and the last character. For example ('A','B')
-                        ' becomes 'A','B', and then the values 'A' and 'B', so listed values
-                        ' cannot contain commas.
+                        ' becomes 'A','B', and then the values 'A' and 'B'. Quoted values are
+                        ' tokens here, so a comma inside quotes stays in its value.
                         rhscondvalue = Replace(rhscondvalue, "(", "", , 1, CompareMethod.Text)
                         rhscondvalue = Mid(rhscondvalue, 1, rhscondvalue.Length - 1)
                         inValues = Split(rhscondvalue, ",", , CompareMethod.Binary)
@@ -428,8 +429,8 @@ Public Class Variable
 
         ' Arguments handed to callers lose every single quote, because Evaluate uses them as
         ' range addresses, variable names and month counts.
-        mstrFuncArg1 = Replace(mstrFuncArg1, "'", "", , , CompareMethod.Binary)
-        mstrFuncArg2 = Replace(mstrFuncArg2, "'", "", , , CompareMethod.Binary)
+        mstrFuncArg1 = Replace(calcTokens.GetUntokenizedExpressionFromExpressionUsingCurrentTokens(mstrFuncArg1), "'", "", , , CompareMethod.Binary)
+        mstrFuncArg2 = Replace(calcTokens.GetUntokenizedExpressionFromExpressionUsingCurrentTokens(If(mstrFuncArg2, "")), "'", "", , , CompareMethod.Binary)
 
         Return calcNoWhere
     End Function
