@@ -314,26 +314,31 @@ Public Class RowGroupSet
 
             Next objCalcGroup
 
-            'Now, one more pass. Some calcgroups may rely on other calcgroups that arent in the
-            'final list, meaning we need to remove them
-            For Each objCalcGroup In objNewCalcGroups
-                Dim objCalcGroupParser As New CalcGroupParser(objNewGroupSet)
-                Dim blnInFilter As Boolean = False
-                Dim objUsedGroups = objCalcGroupParser(objCalcGroup.Calculation)
+            'Now, more passes. Some calcgroups may rely on other calcgroups that arent in the
+            'final list, meaning we need to remove them, until a pass removes none
+            Do
+                objFinalCalcGroups = New List(Of CalcGroup)
+                For Each objCalcGroup In objNewCalcGroups
+                    Dim objCalcGroupParser As New CalcGroupParser(objNewGroupSet)
+                    Dim blnInFilter As Boolean = False
+                    Dim objUsedGroups = objCalcGroupParser(objCalcGroup.Calculation)
 
-                For Each objGroup In objUsedGroups
-                    If TypeOf objGroup Is CalcGroup Then
-                        Dim objCG As CalcGroup = objGroup
-                        If objNewCalcGroups.IndexOf(objCG) < 0 Then
-                            blnInFilter = True
-                            Exit For
+                    For Each objGroup In objUsedGroups
+                        If TypeOf objGroup Is CalcGroup Then
+                            Dim objCG As CalcGroup = objGroup
+                            If objNewCalcGroups.IndexOf(objCG) < 0 Then
+                                blnInFilter = True
+                                Exit For
+                            End If
                         End If
-                    End If
-                Next objGroup
+                    Next objGroup
 
-                If blnInFilter = False Then objFinalCalcGroups.Add(objCalcGroup)
+                    If blnInFilter = False Then objFinalCalcGroups.Add(objCalcGroup)
 
-            Next objCalcGroup
+                Next objCalcGroup
+                If objFinalCalcGroups.Count = objNewCalcGroups.Count Then Exit Do
+                objNewCalcGroups = objFinalCalcGroups
+            Loop
 
 
             Return objFinalCalcGroups.ToArray
@@ -420,6 +425,8 @@ Public Class RowGroupSet
         Next objGroup
 
         If objDG Is Nothing Then Throw New Exception("Data group to delete not found")
+        ' As for calc groups, a group that a calculation uses stays.
+        If Me.IsGroupUsedInAnyCalc(objDG) Then Throw New Exception("Can't remove this group as it is used in a calculation")
 
         mlstDataGroups.Remove(objDG)
 
