@@ -104,13 +104,14 @@ Public Class Variable
 
         calcNoWhere = calcText
 
-        ' Only calcNoWhere is tokenized. The WHERE split, the function detection and the
-        ' argument parsing below all read calcText, so quoted text is still visible to them.
+        ' The WHERE split, the function detection and the argument parsing below read the
+        ' tokenized text, so a WHERE, AND or comma inside quotes is taken as text. The formula
+        ' and the arguments get the quoted text back at the end.
         calcTokens = New StringTokenizer(calcNoWhere, "'", "''")
 
         calcNoWhere = calcTokens.ExpressionTokenized
 
-        varCalcOriginalCaseParts = Split(calcText, "WHERE", , CompareMethod.Text)
+        varCalcOriginalCaseParts = Split(calcNoWhere, "WHERE", , CompareMethod.Text)
 
         calcFirstPart = LTrim(varCalcOriginalCaseParts(0))
         ' wherePart is filled only when the text splits into exactly two parts around WHERE.
@@ -168,7 +169,7 @@ Public Class Variable
 
         calcFirstPart = Replace(calcFirstPart, calcVerysFirstPart & "(", "", , , CompareMethod.Text)
         ' Every closing bracket is removed, not only the last one, so arguments cannot carry
-        ' brackets of their own.
+        ' brackets of their own outside quotes.
         calcFirstPart = Replace(calcFirstPart, ")", "", , , CompareMethod.Text)
         strFunctionArgs = calcFirstPart
 
@@ -219,8 +220,8 @@ Public Class Variable
 
                         rhscondvalue = Trim(rhscondvalue)
                         ' Drops the first "(" and the last character. For example ('A','B')
-                        ' becomes 'A','B', and then the values 'A' and 'B', so listed values
-                        ' cannot contain commas.
+                        ' becomes 'A','B', and then the values 'A' and 'B'. Quoted values are
+                        ' tokens here, so a comma inside quotes stays in its value.
                         rhscondvalue = Replace(rhscondvalue, "(", "", , 1, CompareMethod.Text)
                         rhscondvalue = Mid(rhscondvalue, 1, rhscondvalue.Length - 1)
                         inValues = Split(rhscondvalue, ",", , CompareMethod.Binary)
@@ -304,12 +305,12 @@ Public Class Variable
             Dim monthCalc As String
             Dim dayCalc As String
 
-            ' Worked example: March plus 10 months gives MONTH+n = 13, so the year is YEAR - 1
-            ' + CEILING(13/12, 1) = YEAR + 1, and the month is MOD(13,12) = 1, January. March
-            ' minus 3 gives 0, so the year is YEAR - 1 + 0 and the month is 0 + 12, December
-            ' of the year before. Negative totals use a negative significance, so CEILING
-            ' rounds away from zero.
-            yearCalc = "YEAR({0}) + IF(SIGN(MONTH({0})+{1})>=0,-1,0) + CEILING(((MONTH({0})+{1})/12), SIGN(MONTH({0})+{1})*1)"
+            ' Worked example: March plus 10 months gives MONTH+n = 13, so the year is YEAR +
+            ' INT(12/12) = YEAR + 1, and the month is MOD(13,12) = 1, January. March minus 3
+            ' gives 0, so the year is YEAR + INT(-1/12) = YEAR - 1 and the month is 0 + 12,
+            ' December of the year before. INT rounds down, so March minus 15 gives -12 and
+            ' YEAR + INT(-13/12) = YEAR - 2.
+            yearCalc = "YEAR({0}) + INT((MONTH({0})+{1}-1)/12)"
 
             monthCalc = "MOD(MONTH({0})+{1}, 12) + IF(MOD(MONTH({0})+{1}, 12)=0,12,0)"
             ' Gives the last day of the target month, so a MONTHADD formula always lands on a
@@ -428,8 +429,8 @@ Public Class Variable
 
         ' Arguments handed to callers lose every single quote, because Evaluate uses them as
         ' range addresses, variable names and month counts.
-        mstrFuncArg1 = Replace(mstrFuncArg1, "'", "", , , CompareMethod.Binary)
-        mstrFuncArg2 = Replace(mstrFuncArg2, "'", "", , , CompareMethod.Binary)
+        mstrFuncArg1 = Replace(calcTokens.GetUntokenizedExpressionFromExpressionUsingCurrentTokens(mstrFuncArg1), "'", "", , , CompareMethod.Binary)
+        mstrFuncArg2 = Replace(calcTokens.GetUntokenizedExpressionFromExpressionUsingCurrentTokens(If(mstrFuncArg2, "")), "'", "", , , CompareMethod.Binary)
 
         Return calcNoWhere
     End Function
@@ -615,9 +616,10 @@ Public Class VariableEvaluator
         'progressively replace calc within that calc as we move up to the variable that we want
         variableList.Reverse()
         For Each inner In variableList
+            inner.FinalCalc = inner.CalcAsExcelFormula
             For Each outer In variableList
                 If outer.Name <> inner.Name Then
-                    inner.FinalCalc = Replace(inner.CalcAsExcelFormula, outer.Name, outer.CalcAsExcelFormula)
+                    inner.FinalCalc = Replace(inner.FinalCalc, outer.Name, outer.CalcAsExcelFormula)
                 End If
             Next
         Next

@@ -134,6 +134,10 @@ Public Class EngineWorkbookTests
         Assert.Equal({"Quarterly", "Yearly"}, reopened.GetReportNameList())
         Assert.True(IO.File.Exists(IO.Path.Combine(folder, "Book_xxxreport_Yearly.xml")))
         Assert.True(New StyleInfoDetail(reopened.GetExistingReport("Yearly").ReportHeadingStyle).BackColor.IsEmpty)
+        ' The same file placed again is imported again, over the earlier renamed one.
+        fromFile.SaveToFile(IO.Path.Combine(folder, "Book_report_Yearly.xml"))
+        Assert.Equal({"Quarterly", "Yearly"}, New ReportManager(book).GetReportNameList())
+        Assert.Equal({IO.Path.Combine(folder, "Book_xxxreport_Yearly.xml")}, IO.Directory.GetFiles(folder, "*.xml"))
     End Sub
 
     <Fact>
@@ -197,6 +201,13 @@ Public Class EngineWorkbookTests
         Assert.Equal("North, South, East", VariableEvaluator.Evaluate(book, "Data", vars(1), vars))
         ' A placeholder is replaced in whatever case it is written.
         Assert.Equal("Sales report", StringTemplateEvaluator.EvaluateStringTemplate(book, "Data", "{@@const_Title} report", vars))
+        ' A formula over a variable that uses two others gets both, and MONTHADD back to a December lands in the year before.
+        vars = New List(Of ReportVariable) From {
+            Variable("@@START", "FIRSTVALUEOF($$SOURCE.Period)"), Variable("@@EARLIER", "MONTHADD(@@START, -13)"), Variable("@@PRIOR", "(@@EARLIER)"),
+            Variable("@@HALF", "(@@BOTH/5)"), Variable("@@BOTH", "(@@NORTH+@@SOUTH)"),
+            Variable("@@NORTH", "SUM($$SOURCE.Amount) WHERE $$SOURCE.Region='North'"), Variable("@@SOUTH", "SUM($$SOURCE.Amount) WHERE $$SOURCE.Region='South'")}
+        Assert.Equal("35", VariableEvaluator.Evaluate(book, "Data", vars(3), vars))
+        Assert.Equal(CStr(#12/31/2008#.ToOADate()), VariableEvaluator.Evaluate(book, "Data", vars(2), vars))
     End Sub
 
     <Fact>
