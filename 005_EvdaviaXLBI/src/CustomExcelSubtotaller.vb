@@ -77,9 +77,8 @@ Public Class CustomExcelSubtotaller
         'redefine groupByCols to TmpCoords
         TmpCoords = groupByCols
 
-        ' This is one past the used column count, so it lies beyond the data only when the
-        ' used range starts in column A.
-        ScratchCol = workSheet.UsedRange.Columns.Count + 1
+        ' One past the last used column, so it lies beyond the data.
+        ScratchCol = workSheet.UsedRange.Column + workSheet.UsedRange.Columns.Count
 
 
         'Create basic table structure
@@ -209,8 +208,13 @@ Public Class CustomExcelSubtotaller
                 End With
             Next
 
-            'Get Coords for next coord (if any)
-            table = GetCoords(workSheet, ColumnNr, overall_starting_row, overall_ending_row)
+            'Get Coords for next coord (if any), each within a block of this one so that no block
+            'spans a change of an outer grouping column
+            Dim blocks As New List(Of Coord)
+            For j = LBound(table) To UBound(table)
+                blocks.AddRange(GetCoords(workSheet, ColumnNr, table(j).StartRow, table(j).EndRow))
+            Next
+            table = blocks.ToArray()
 
             'Set bottom index of sort table so far
             RootBottomIndex = SortedItemsCount - 1

@@ -190,40 +190,53 @@ Public Class ReportSheetTests
         Assert.ThrowsAny(Of Exception)(Function() New ReportSheetInfo(sheet.Parent.Worksheets("Data")))
     End Sub
 
-    ''' <summary>Subtotals rows 10-13 (ID, region in C, product in D, amount in F) grouped by C, or C and D.</summary>
-    Private Shared Function Subtotalled(position As CustomExcelSubtotaller.SubtotalPosition, ParamArray groupBy As Long()) As String()
+    ''' <summary>
+    ''' Subtotals rows 10 on (ID in idColumn; region, product, account, amount in C-F), by default
+    ''' N A 10, N A 20, N B 5, S A 7, grouped by groupBy.
+    ''' </summary>
+    Private Shared Function Subtotalled(position As CustomExcelSubtotaller.SubtotalPosition, groupBy As Long(),
+                                        Optional rows As Object()() = Nothing, Optional idColumn As Integer = 1) As String()
+        rows = If(rows, {New Object() {"N", "A", Nothing, 10}, New Object() {"N", "A", Nothing, 20}, New Object() {"N", "B", Nothing, 5}, New Object() {"S", "A", Nothing, 7}})
         Dim xl As New XLWorkbook()
         Dim ws = xl.Worksheets.Add("Sheet1")
-        For Each row In {(1, "N", "A", 10), (2, "N", "A", 20), (3, "N", "B", 5), (4, "S", "A", 7)}
-            ws.Cell(9 + row.Item1, 1).Value = row.Item1
-            ws.Cell(9 + row.Item1, 3).Value = row.Item2
-            ws.Cell(9 + row.Item1, 4).Value = row.Item3
-            ws.Cell(9 + row.Item1, 6).Value = row.Item4
+        For r = 1 To rows.Length
+            ws.Cell(9 + r, idColumn).Value = r
+            For c = 3 To 6
+                ws.Cell(9 + r, c).Value = XLCellValue.FromObject(rows(r - 1)(c - 3))
+            Next
         Next
         Dim sheet = Open(xl).Worksheets(1)
-        Call New CustomExcelSubtotaller().Subtotal(sheet, 10, 13, groupBy, position, {6L})
+        Call New CustomExcelSubtotaller().Subtotal(sheet, 10, 9 + rows.Length, groupBy, position, {6L})
         Dim last As Integer = sheet.UsedRange.Rows(sheet.UsedRange.Rows.Count).Row
-        Assert.Equal(6, sheet.UsedRange.Columns.Count)
-        Return Enumerable.Range(10, last - 9).Select(Function(r) String.Join(" ", sheet.Rows(r).OutlineLevel, sheet.Cells(r, 1).Value,
+        Assert.Equal(6, sheet.UsedRange.Column + sheet.UsedRange.Columns.Count - 1)
+        Return Enumerable.Range(10, last - 9).Select(Function(r) String.Join(" ", sheet.Rows(r).OutlineLevel, sheet.Cells(r, idColumn).Value,
             sheet.Cells(r, 3).Value, sheet.Cells(r, 4).Value, sheet.Cells(r, 6).Formula, sheet.Cells(r, 6).Value)).ToArray()
     End Function
 
     <Fact>
     Public Sub SubtotalPutsHeaderRowsAboveTheirGroups()
-        Assert.Equal({"1  N  =SUBTOTAL(9,F11:F13) 35", "2 1 N A 10 10", "2 2 N A 20 20", "2 3 N B 5 5", "1  S  =SUBTOTAL(9,F15:F15) 7", "2 4 S A 7 7"},
-                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, 3))
+        Dim byRegion = {"1  N  =SUBTOTAL(9,F11:F13) 35", "2 1 N A 10 10", "2 2 N A 20 20", "2 3 N B 5 5", "1  S  =SUBTOTAL(9,F15:F15) 7", "2 4 S A 7 7"}
+        Assert.Equal(byRegion, Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, {3}))
+        ' The same when the used range starts right of column A.
+        Assert.Equal(byRegion, Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, {3}, idColumn:=2))
         Assert.Equal({"1  N  =SUBTOTAL(9,F11:F15) 35", "2   A =SUBTOTAL(9,F12:F13) 30", "3 1 N A 10 10", "3 2 N A 20 20", "2   B =SUBTOTAL(9,F15:F15) 5",
                       "3 3 N B 5 5", "1  S  =SUBTOTAL(9,F17:F18) 7", "2   A =SUBTOTAL(9,F18:F18) 7", "3 4 S A 7 7"},
-                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, 3, 4))
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, {3, 4}))
+        ' A third-level group ends where an outer group ends, though its product and account go on.
+        Assert.Equal({"1  N  =SUBTOTAL(9,F11:F16) 30", "2   A =SUBTOTAL(9,F12:F13) 10", "3    =SUBTOTAL(9,F13:F13) 10", "4 1 N A 10 10",
+                      "2   B =SUBTOTAL(9,F15:F16) 20", "3    =SUBTOTAL(9,F16:F16) 20", "4 2 N B 20 20", "1  S  =SUBTOTAL(9,F18:F22) 12",
+                      "2   B =SUBTOTAL(9,F19:F22) 12", "3    =SUBTOTAL(9,F20:F20) 5", "4 3 S B 5 5", "3    =SUBTOTAL(9,F22:F22) 7", "4 4 S B 7 7"},
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Top, {3, 4, 5},
+                                 {New Object() {"N", "A", "Sales", 10}, New Object() {"N", "B", "Sales", 20}, New Object() {"S", "B", "Sales", 5}, New Object() {"S", "B", "Costs", 7}}))
     End Sub
 
     <Fact>
     Public Sub SubtotalPutsBottomSubtotalsOnTheirOwnRows()
         Assert.Equal({"2 1 N A 10 10", "2 2 N A 20 20", "2 3 N B 5 5", "1  N  =SUBTOTAL(9,F10:F12) 35", "2 4 S A 7 7", "1  S  =SUBTOTAL(9,F14:F14) 7"},
-                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Bottom, 3))
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Bottom, {3}))
         Assert.Equal({"3 1 N A 10 10", "3 2 N A 20 20", "2   A =SUBTOTAL(9,F10:F11) 30", "3 3 N B 5 5", "2   B =SUBTOTAL(9,F13:F13) 5",
                       "1  N  =SUBTOTAL(9,F10:F14) 35", "3 4 S A 7 7", "2   A =SUBTOTAL(9,F16:F16) 7", "1  S  =SUBTOTAL(9,F16:F17) 7"},
-                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Bottom, 3, 4))
+                     Subtotalled(CustomExcelSubtotaller.SubtotalPosition.Bottom, {3, 4}))
     End Sub
 
     <Fact>
