@@ -305,7 +305,7 @@ Module modRender
                         finalDelimitedText = " "
                     End If
 
-                    workbook.Names(globalName).RefersToR1C1 = "=""" & finalDelimitedText & """"
+                    workbook.Names(globalName).RefersToR1C1 = "=""" & Replace(finalDelimitedText, """", """""") & """"
 
                 End If
             End If

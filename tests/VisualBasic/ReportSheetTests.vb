@@ -286,13 +286,13 @@ Public Class ReportSheetTests
 
     <Fact>
     Public Sub RefreshDataListsTheSourcesDistinctValuesInTheGlobalNames()
-        Dim book = Open(WithReport(DataBook(Source), "Report", 1, "1", "2", "3", "4", "5"))
+        Dim book = Open(WithReport(DataBook(Plus(New Object() {"6", "Sea ""Coast""", "A", "Sales", "six", 1})), "Report", 1, "1", "2", "3", "4", "5"))
         Dim columnSet As New ColumnSet(book, "Data")
         columnSet.GlobalReportVariables = {New ReportVariable With {.Name = "@@GLOBAL_REGIONS", .Calculation = "DISTINCTLIST($$SOURCE.Region, ', ')"}}
         columnSet.Save()
         Call New RefreshDataHandler(book.Worksheets("Report")).RefreshData()
 
-        Assert.Equal("=""North, South""", book.Names("XLGENIE_GLOBAL_REGIONS").Value)
+        Assert.Equal("=""North, South, Sea """"Coast""""""", book.Names("XLGENIE_GLOBAL_REGIONS").Value)
     End Sub
 
     <Fact>
