@@ -244,7 +244,7 @@ Public Class CustomExcelSubtotaller
         With workSheet.Sort
             .SetRange(workSheet.Range("A" & overall_starting_row & ":" _
             & GetXLCol(ScratchCol) & modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(workSheet)))
-            .Header = 0
+            .Header = 2 ' xlNo
             .MatchCase = False
             .Orientation = 1
             .SortMethod = 1

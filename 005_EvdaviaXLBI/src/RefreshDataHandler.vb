@@ -238,7 +238,7 @@ Public Class RefreshDataHandler
         mobjRepSheet.Sort.SortFields.Add(Key:=rngSort, SortOn:=0, Order:=1, DataOption:=0)
         With mobjRepSheet.Sort
             .SetRange(mobjRepSheet.Range(endRow & ":" & extendRowsRefTo))
-            .Header = 0 ' xlGuess
+            .Header = 2 ' xlNo
             .MatchCase = False
             .Orientation = 1 ' xlSortColumns
             .SortMethod = 1 ' xlPinYin
@@ -580,9 +580,8 @@ Public Class RefreshDataHandler
         mlngFirstVisibleCol = mobjRepSheet.Names("XLGENIE_FIRST_VISIBLE_COL").RefersToRange.Column
         mlngFirstMeasureCol = mobjRepSheet.Names("XLGENIE_FIRST_MEASURE_COL").RefersToRange.Column
 
-        ' This is a column count, so it equals the last column index only when the used range
-        ' starts in column A.
-        mlngLastCol = mobjRepSheet.UsedRange.Columns.Count
+        ' The last used column, wherever the used range starts.
+        mlngLastCol = mobjRepSheet.UsedRange.Column + mobjRepSheet.UsedRange.Columns.Count - 1
 
 
         mobjRepDataCoords = New RowGroupCoordinates(mobjRepSheet, mlngReportDataStartRow, False, marrGroupByCols.Length)

@@ -83,7 +83,7 @@ Public Class WhatIFAnalyzer
         objFirstMeasureCol = mobjRepSheet.Range("XLGENIE_FIRST_MEASURE_COL")
         objColumnHeadingsRow = mobjRepSheet.Range("XLGENIE_COLUMNHEADINGS_ROW")
         '*** loop through all columns from the first measure column on
-        For objEnumerator = objFirstMeasureCol.Column To mobjRepSheet.UsedRange.Columns.Count
+        For objEnumerator = objFirstMeasureCol.Column To mobjRepSheet.UsedRange.Column + mobjRepSheet.UsedRange.Columns.Count - 1
             objControlCell = objWhatIfColumns.Cells(1, objEnumerator)
             ' The control value is a one-based position in the factor list and must convert to
             ' a whole number.
@@ -139,7 +139,7 @@ Public Class WhatIFAnalyzer
                 objCurrentGrouping.DataEndRow = objEnumerator
             End If
         Next
-        If objCurrentGrouping IsNot Nothing Then mlstGroupings.Add(objCurrentGrouping)
+        If (objCurrentGrouping IsNot Nothing) AndAlso (objCurrentGrouping.DataEndRow >= objCurrentGrouping.DataStartRow) Then mlstGroupings.Add(objCurrentGrouping)
     End Sub
 
 #End Region
