@@ -1,5 +1,5 @@
 // Lists the report folders and reports of a metadata database (a SQLite file made from
-// 003_EvdaviaNETMetadata/src/metadata_schema.sql) and prints each report's SQL.
+// src/Evdavia.NET.Metadata/metadata_schema.sql) and prints each report's SQL.
 // Run: mono ListReports.exe metadata.db
 using System;
 using Evdavia.NET.Metadata;
