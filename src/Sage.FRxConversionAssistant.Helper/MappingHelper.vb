@@ -40,15 +40,15 @@ Public Class MappingHelper
             size = size + 1
             If (size = 255) Then
                 size = 0
-                Dim name(254) As Char
-                categoryItemString.CopyTo(i - 255 + 1, name, 0, 255)
+                Dim piece(254) As Char
+                categoryItemString.CopyTo(i - 255 + 1, piece, 0, 255)
 
-                accountCategories.Add(New String(name))
+                accountCategories.Add(New String(piece))
                 If (i + 255 >= categoryItemString.Length) Then
                     size = categoryItemString.Length - i - 1
-                    Dim nameTale(size - 1) As Char
-                    categoryItemString.CopyTo(i + 1, nameTale, 0, size)
-                    accountCategories.Add(New String(nameTale))
+                    Dim tail(size - 1) As Char
+                    categoryItemString.CopyTo(i + 1, tail, 0, size)
+                    accountCategories.Add(New String(tail))
                     Exit For
                 End If
 
@@ -92,23 +92,23 @@ Public Class MappingHelper
                   Value:=MapToColumnName)
         Dim CustomDocPropItemIndex As Long = 1
         For Each Mapping As KeyValuePair(Of String, String) In CategoryItemMappingByGuid
-            Dim categoryItem As String = Mapping.Key
-            Dim itemGuid As String = Mapping.Value
+            Dim itemGuid As String = Mapping.Key
+            Dim categoryItem As String = Mapping.Value
 
             ' Numbered from 1. The value is "guid<|>category item".
             TheBook.CustomDocumentProperties.Add(Name:="EvdaviaMapper_CategoryItem" & CustomDocPropItemIndex, _
             LinkToContent:=False, _
             Type:=4, _
-            Value:=categoryItem & "<|>" & itemGuid)
+            Value:=itemGuid & "<|>" & categoryItem)
             CustomDocPropItemIndex += 1
         Next
         Dim customDocPropIndex As Long = 0
-        For Each Account As String In accountCategories
+        For Each piece As String In accountCategories
             ' Numbered from 0 in piece order.
             TheBook.CustomDocumentProperties.Add(Name:="ExcelGenieAccountCategories" & customDocPropIndex, _
             LinkToContent:=False, _
             Type:=4, _
-            Value:=Account)
+            Value:=piece)
 
             customDocPropIndex += 1
         Next
@@ -124,10 +124,10 @@ Public Class MappingHelper
     ''' Returns the row number of the used range's last row, or 0 when it has no rows.
     ''' </summary>
     Private Function GetUsedRowsIncludingUnusedFirstRows(ByVal worksheet As Object) As Object
-        Dim FirstRowOfData As Object = 0
+        Dim lastRow As Object = 0
         If worksheet.UsedRange.Rows.Count > 0 Then
-            FirstRowOfData = worksheet.UsedRange.Rows(worksheet.UsedRange.Rows.Count).Row
+            lastRow = worksheet.UsedRange.Rows(worksheet.UsedRange.Rows.Count).Row
         End If
-        Return FirstRowOfData
+        Return lastRow
     End Function
 End Class
