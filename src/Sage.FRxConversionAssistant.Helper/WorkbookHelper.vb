@@ -1,7 +1,6 @@
 Public Class WorkbookHelper
     Public Function GetReportingTreesPath(ByVal genieWorkbook As Object) As String
-        Dim path As String = GetMetaDataPath(genieWorkbook) + "ReportTrees\"
-        Return path
+        Return GetMetaDataPath(genieWorkbook) + "ReportTrees\"
     End Function
     Public Function GetMetaDataPath(ByVal genieWorkbook As Object) As String
         Dim path As String
