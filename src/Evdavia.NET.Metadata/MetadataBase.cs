@@ -165,7 +165,7 @@ namespace Evdavia.NET.Metadata
             bool updated = false;
             string WHEREField = "";
             string WHEREValue = "";
-            bool firstRun = false;
+            bool afterFirst = false;
 
             PropertyInfo[] props = this.GetType().GetProperties();
             MetaDataFieldAttribute mda;
@@ -188,7 +188,7 @@ namespace Evdavia.NET.Metadata
 
                         if (mda.Updateable)
                         {
-                            if (firstRun)
+                            if (afterFirst)
                             {
                                 updateSQL = updateSQL + ", ";
                             }
@@ -211,7 +211,7 @@ namespace Evdavia.NET.Metadata
                             }
 
                             updated = true;
-                            firstRun = true;
+                            afterFirst = true;
                         }
                     }
                 }
