@@ -94,16 +94,16 @@ namespace Evdavia.NET.Metadata
                 "  where report_id = " + report.ID + " and report_entity_type_id = 1";
 
 
-                DataTable ConnectionReader = _GData.GetDataTable(strSQL);
+                DataTable baseContainer = _GData.GetDataTable(strSQL);
 
                 strFROMClause = "FROM ";
-                if (ConnectionReader.Rows[0]["is_join"].ToString() == "3")
+                if (baseContainer.Rows[0]["is_join"].ToString() == "3")
                 {
-                    strFROMClause += GetGraphicalJoinSQL(ConnectionReader.Rows[0]["source"].ToString());
+                    strFROMClause += GetGraphicalJoinSQL(baseContainer.Rows[0]["source"].ToString());
                 }
                 else
                 {
-                    strFROMClause += ConnectionReader.Rows[0]["source"].ToString();
+                    strFROMClause += baseContainer.Rows[0]["source"].ToString();
                 }
 
 
