@@ -405,7 +405,7 @@ namespace Evdavia.NET.Metadata
             return strSQL;
         }
 
-        #region Propertier
+        #region Properties
         public string SELECTClause { get; set; }
         public string FROMClause { get; set; }
         public string WHEREClause { get; set; }
