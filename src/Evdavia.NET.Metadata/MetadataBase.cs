@@ -221,7 +221,7 @@ namespace Evdavia.NET.Metadata
 
             updateSQL = updateSQL + " where [" + WHEREField + "] = " + WHEREValue;
 
-            object val = _GData.GetDataValue(updateSQL);
+            _GData.GetDataValue(updateSQL);
 
         }
         #endregion

@@ -29,7 +29,6 @@ namespace Evdavia.NET.Metadata
                 string strWHEREClause = "";
                 string strGROUPBYClause = "";
                 string strHAVINGClause = "";
-                string strFullSQL = "";
                 string strSQL = "";
 
 
@@ -295,9 +294,7 @@ namespace Evdavia.NET.Metadata
                 this.GROUPBYClause = strGROUPBYClause;
                 this.HAVINGClause = strHAVINGClause;
 
-                strFullSQL = strSELECTClause + "\r\n" + strFROMClause + strWHEREClause + strGROUPBYClause + strHAVINGClause;
-
-                this.FullStatement = strFullSQL;
+                this.FullStatement = strSELECTClause + "\r\n" + strFROMClause + strWHEREClause + strGROUPBYClause + strHAVINGClause;
             }
 
 
