@@ -134,10 +134,10 @@ namespace Evdavia.NET.Metadata
 
                     switch (rf.OperatorID)
                     {
-                        case 6: //'like X%
+                        case (int)SQLOperator.Operators.IsLike: //'like X%
                             strFilterValue += "%";
                             break;
-                        case 16: //'not like X%
+                        case (int)SQLOperator.Operators.IsNotLike: //'not like X%
                             strFilterValue += "%";
                             break;
                     }
@@ -190,10 +190,10 @@ namespace Evdavia.NET.Metadata
 
                     switch (rp.OperatorID)
                     {
-                        case 6: //'like X%
+                        case (int)SQLOperator.Operators.IsLike: //'like X%
                             strParamValue += "%";
                             break;
-                        case 16: //'not like X%
+                        case (int)SQLOperator.Operators.IsNotLike: //'not like X%
                             strParamValue += "%";
                             break;
                     }
@@ -248,10 +248,10 @@ namespace Evdavia.NET.Metadata
 
                     switch (raf.OperatorID)
                     {
-                        case 6: //'like X%
+                        case (int)SQLOperator.Operators.IsLike: //'like X%
                             strAggregateFilterValue += "%";
                             break;
-                        case 16: //'not like X%
+                        case (int)SQLOperator.Operators.IsNotLike: //'not like X%
                             strAggregateFilterValue += "%";
                             break;
                     }
@@ -306,27 +306,27 @@ namespace Evdavia.NET.Metadata
         {
             string s = val;
 
-            if (s.StartsWith("'") && (operatorID == 17 || operatorID == 18))
+            if (s.StartsWith("'") && (operatorID == (int)SQLOperator.Operators.In || operatorID == (int)SQLOperator.Operators.NotIn))
             {
                 s = s.Replace(",", "','");
             }
 
             switch (operatorID)
             {
-                case 17:
+                case (int)SQLOperator.Operators.In:
                     s = "(" + s + ")";
                     break;
-                case 19:
+                case (int)SQLOperator.Operators.InSubQuery:
                     s = "(" + s + ")";
                     break;
-                case 18:
+                case (int)SQLOperator.Operators.NotIn:
                     s = "(" + s + ")";
                     break;
-                case 20:
+                case (int)SQLOperator.Operators.NotInSubQuery:
                     s = "(" + s + ")";
                     break;
-                case 14:
-                case 15:
+                case (int)SQLOperator.Operators.IsNull:
+                case (int)SQLOperator.Operators.IsNotNull:
                     return op;
             }
 
