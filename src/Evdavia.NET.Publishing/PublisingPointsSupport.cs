@@ -202,9 +202,9 @@ namespace Evdavia.NET.Publishing
             get
             {
                 ArrayList a = new ArrayList();
-                foreach (WorksheetPublishingDirectiveLink licence in this._PublishingDirectiveLinks)
+                foreach (WorksheetPublishingDirectiveLink link in this._PublishingDirectiveLinks)
                 {
-                    a.Add(licence);
+                    a.Add(link);
                 }
                 return a.ToArray();
             }
