@@ -392,7 +392,7 @@ namespace Evdavia.NET.Publishing
         {
             PublishingDirective _instance=null;
             EmailMessage _om=null;
-            DirectoryFileSaveDirective _rB=null;
+            DirectoryFileSaveDirective _dir=null;
             FTPDirective _ftpD = null;
 
             ArrayList a = new ArrayList();
@@ -411,7 +411,7 @@ namespace Evdavia.NET.Publishing
                     }
                     if (iCount == 1)
                     {
-                        _rB = ((DirectoryFileSaveDirective)ObjectSerializer.Deserialize(strOutput, typeof(DirectoryFileSaveDirective)));
+                        _dir = ((DirectoryFileSaveDirective)ObjectSerializer.Deserialize(strOutput, typeof(DirectoryFileSaveDirective)));
                     }
                     if (iCount == 2)
                     {
@@ -435,11 +435,11 @@ namespace Evdavia.NET.Publishing
                 this.EmaileDirective.FileDetails = _om.FileDetails;
                 this.EmaileDirective.isEnabled = _om.isEnabled;
             }
-            if (_rB!=null)
+            if (_dir!=null)
             {
-                this.DirectoryDirective.Location = _rB.Location;
-                this.DirectoryDirective.FileDetails = _rB.FileDetails;
-                this.DirectoryDirective.isEnabled = _rB.isEnabled;
+                this.DirectoryDirective.Location = _dir.Location;
+                this.DirectoryDirective.FileDetails = _dir.FileDetails;
+                this.DirectoryDirective.isEnabled = _dir.isEnabled;
             }
             if (_ftpD!=null)
             {
