@@ -396,13 +396,13 @@ namespace Evdavia.NET.Publishing
             FTPDirective _ftpD = null;
 
             ArrayList a = new ArrayList();
-            string[] fileoutputs = XML.Split(new string[]{ObjectSerializer.ObjectFileDelimiter()}, StringSplitOptions.None);
+            string[] parts = XML.Split(new string[]{ObjectSerializer.ObjectFileDelimiter()}, StringSplitOptions.None);
             
             string strOutput="";
             int iCount = 0;
-            foreach (string strFileOutput in fileoutputs)
+            foreach (string strPart in parts)
             {
-                strOutput = strFileOutput.Trim();
+                strOutput = strPart.Trim();
                 if (strOutput.Length > 0)
                 {
                     if (iCount == 0)
