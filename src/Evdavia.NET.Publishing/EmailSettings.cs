@@ -34,8 +34,7 @@ namespace Evdavia.NET.Publishing
                 this.ConfigurationExists = true;
 
                 string ObjXML = System.IO.File.ReadAllText(_filePath);
-                Object obj = ObjectSerializer.Deserialize(ObjXML, typeof(EmailSettings));
-                EmailSettings cfg = (EmailSettings)obj;
+                EmailSettings cfg = (EmailSettings)ObjectSerializer.Deserialize(ObjXML, typeof(EmailSettings));
 
                 this.ConfigurationExists = true;
                 this.ExchangeServer = cfg.ExchangeServer;
@@ -172,8 +171,7 @@ namespace Evdavia.NET.Publishing
         {
             get
             {
-                string sRes = ObjectSerializer.Serialize(this, typeof(EmailSettings));
-                return sRes;
+                return ObjectSerializer.Serialize(this, typeof(EmailSettings));
             }
         }
 
@@ -215,8 +213,7 @@ namespace Evdavia.NET.Publishing
         {
             get
             {
-                string sRes = ObjectSerializer.Serialize(this, typeof(EmailMessage));
-                return sRes;
+                return ObjectSerializer.Serialize(this, typeof(EmailMessage));
             }
         }
 

@@ -31,15 +31,13 @@ namespace Evdavia.NET.Publishing
              System.Xml.Serialization.XmlSerializer objSerializer = new System.Xml.Serialization.XmlSerializer(objType);
              System.IO.StringWriter textWriter = new System.IO.StringWriter();
              objSerializer.Serialize(textWriter, objSave);
-             string returnValue = textWriter.ToString();
-             return returnValue;
+             return textWriter.ToString();
          }
 
          public static Object Deserialize(string XML, Type objType)
          {
              System.Xml.Serialization.XmlSerializer objSerializer = new System.Xml.Serialization.XmlSerializer(objType);
-             Object objObject = objSerializer.Deserialize(new System.IO.StringReader(XML));
-             return objObject;
+             return objSerializer.Deserialize(new System.IO.StringReader(XML));
          }
 
          /// <summary>
@@ -92,8 +90,7 @@ namespace Evdavia.NET.Publishing
         {
             get
             {
-                string sRes = ObjectSerializer.Serialize(this, typeof(FTPDirective));
-                return sRes;
+                return ObjectSerializer.Serialize(this, typeof(FTPDirective));
             }
         }
 
@@ -129,8 +126,7 @@ namespace Evdavia.NET.Publishing
         {
             get
             {
-                string sRes = ObjectSerializer.Serialize(this, typeof(DirectoryFileSaveDirective));
-                return sRes;
+                return ObjectSerializer.Serialize(this, typeof(DirectoryFileSaveDirective));
             }
         }
 
@@ -272,8 +268,7 @@ namespace Evdavia.NET.Publishing
 
         public List<Object> getAllOutLookObjects()
         {
-            List<Object> ocol = new List<object>();
-            return ocol;
+            return new List<object>();
         }
 
         /// <summary>
