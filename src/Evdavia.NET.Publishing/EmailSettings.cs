@@ -1,6 +1,5 @@
 using System;
 using System.Xml.Serialization;
-using System.Collections;
 using Microsoft.Win32;
 using System.IO;
 using System.Security.Cryptography;
@@ -387,12 +386,10 @@ namespace Evdavia.NET.Publishing
         /// </summary>
         private void Deserialize(string XML)
         {
-            PublishingDirective _instance=null;
             EmailMessage _om=null;
             DirectoryFileSaveDirective _dir=null;
             FTPDirective _ftpD = null;
 
-            ArrayList a = new ArrayList();
             string[] parts = XML.Split(new string[]{ObjectSerializer.ObjectFileDelimiter()}, StringSplitOptions.None);
             
             string strOutput="";
@@ -414,7 +411,6 @@ namespace Evdavia.NET.Publishing
                     {
                         _ftpD = ((FTPDirective)ObjectSerializer.Deserialize(strOutput, typeof(FTPDirective)));
                     }
-                    a.Add(_instance);
                 }
                 iCount++;
             }
