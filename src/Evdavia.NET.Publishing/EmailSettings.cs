@@ -27,7 +27,7 @@ namespace Evdavia.NET.Publishing
         /// </summary>
         public EmailSettings(string ConfigPath)
         {
-            _filePath = EmailSettings.GetFilePath(); ;
+            _filePath = EmailSettings.GetFilePath();
             if (System.IO.File.Exists(_filePath))
             {
                 this.ConfigurationExists = true;
@@ -73,7 +73,7 @@ namespace Evdavia.NET.Publishing
         /// </summary>
         public EmailSettings()
         {
-            _filePath = EmailSettings.GetFilePath(); ;
+            _filePath = EmailSettings.GetFilePath();
         }
 
         private string _filePath;
