@@ -29,7 +29,6 @@ namespace Evdavia.NET.Metadata
                 string strWHEREClause = "";
                 string strGROUPBYClause = "";
                 string strHAVINGClause = "";
-                string strFullSQL = "";
                 string strSQL = "";
 
 
@@ -94,16 +93,16 @@ namespace Evdavia.NET.Metadata
                 "  where report_id = " + report.ID + " and report_entity_type_id = 1";
 
 
-                DataTable ConnectionReader = _GData.GetDataTable(strSQL);
+                DataTable baseContainer = _GData.GetDataTable(strSQL);
 
                 strFROMClause = "FROM ";
-                if (ConnectionReader.Rows[0]["is_join"].ToString() == "3")
+                if (baseContainer.Rows[0]["is_join"].ToString() == "3")
                 {
-                    strFROMClause += GetGraphicalJoinSQL(ConnectionReader.Rows[0]["source"].ToString());
+                    strFROMClause += GetGraphicalJoinSQL(baseContainer.Rows[0]["source"].ToString());
                 }
                 else
                 {
-                    strFROMClause += ConnectionReader.Rows[0]["source"].ToString();
+                    strFROMClause += baseContainer.Rows[0]["source"].ToString();
                 }
 
 
@@ -135,10 +134,10 @@ namespace Evdavia.NET.Metadata
 
                     switch (rf.OperatorID)
                     {
-                        case 6: //'like X%
+                        case (int)SQLOperator.Operators.IsLike: //'like X%
                             strFilterValue += "%";
                             break;
-                        case 16: //'not like X%
+                        case (int)SQLOperator.Operators.IsNotLike: //'not like X%
                             strFilterValue += "%";
                             break;
                     }
@@ -191,10 +190,10 @@ namespace Evdavia.NET.Metadata
 
                     switch (rp.OperatorID)
                     {
-                        case 6: //'like X%
+                        case (int)SQLOperator.Operators.IsLike: //'like X%
                             strParamValue += "%";
                             break;
-                        case 16: //'not like X%
+                        case (int)SQLOperator.Operators.IsNotLike: //'not like X%
                             strParamValue += "%";
                             break;
                     }
@@ -249,10 +248,10 @@ namespace Evdavia.NET.Metadata
 
                     switch (raf.OperatorID)
                     {
-                        case 6: //'like X%
+                        case (int)SQLOperator.Operators.IsLike: //'like X%
                             strAggregateFilterValue += "%";
                             break;
-                        case 16: //'not like X%
+                        case (int)SQLOperator.Operators.IsNotLike: //'not like X%
                             strAggregateFilterValue += "%";
                             break;
                     }
@@ -295,9 +294,7 @@ namespace Evdavia.NET.Metadata
                 this.GROUPBYClause = strGROUPBYClause;
                 this.HAVINGClause = strHAVINGClause;
 
-                strFullSQL = strSELECTClause + "\r\n" + strFROMClause + strWHEREClause + strGROUPBYClause + strHAVINGClause;
-
-                this.FullStatement = strFullSQL;
+                this.FullStatement = strSELECTClause + "\r\n" + strFROMClause + strWHEREClause + strGROUPBYClause + strHAVINGClause;
             }
 
 
@@ -309,27 +306,27 @@ namespace Evdavia.NET.Metadata
         {
             string s = val;
 
-            if (s.StartsWith("'") && (operatorID == 17 || operatorID == 18))
+            if (s.StartsWith("'") && (operatorID == (int)SQLOperator.Operators.In || operatorID == (int)SQLOperator.Operators.NotIn))
             {
                 s = s.Replace(",", "','");
             }
 
             switch (operatorID)
             {
-                case 17:
+                case (int)SQLOperator.Operators.In:
                     s = "(" + s + ")";
                     break;
-                case 19:
+                case (int)SQLOperator.Operators.InSubQuery:
                     s = "(" + s + ")";
                     break;
-                case 18:
+                case (int)SQLOperator.Operators.NotIn:
                     s = "(" + s + ")";
                     break;
-                case 20:
+                case (int)SQLOperator.Operators.NotInSubQuery:
                     s = "(" + s + ")";
                     break;
-                case 14:
-                case 15:
+                case (int)SQLOperator.Operators.IsNull:
+                case (int)SQLOperator.Operators.IsNotNull:
                     return op;
             }
 
@@ -405,7 +402,7 @@ namespace Evdavia.NET.Metadata
             return strSQL;
         }
 
-        #region Propertier
+        #region Properties
         public string SELECTClause { get; set; }
         public string FROMClause { get; set; }
         public string WHEREClause { get; set; }

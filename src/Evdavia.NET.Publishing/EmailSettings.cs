@@ -1,6 +1,5 @@
 using System;
 using System.Xml.Serialization;
-using System.Collections;
 using Microsoft.Win32;
 using System.IO;
 using System.Security.Cryptography;
@@ -28,14 +27,13 @@ namespace Evdavia.NET.Publishing
         /// </summary>
         public EmailSettings(string ConfigPath)
         {
-            _filePath = EmailSettings.GetFilePath(); ;
+            _filePath = EmailSettings.GetFilePath();
             if (System.IO.File.Exists(_filePath))
             {
                 this.ConfigurationExists = true;
 
                 string ObjXML = System.IO.File.ReadAllText(_filePath);
-                Object obj = ObjectSerializer.Deserialize(ObjXML, typeof(EmailSettings));
-                EmailSettings cfg = (EmailSettings)obj;
+                EmailSettings cfg = (EmailSettings)ObjectSerializer.Deserialize(ObjXML, typeof(EmailSettings));
 
                 this.ConfigurationExists = true;
                 this.ExchangeServer = cfg.ExchangeServer;
@@ -75,7 +73,7 @@ namespace Evdavia.NET.Publishing
         /// </summary>
         public EmailSettings()
         {
-            _filePath = EmailSettings.GetFilePath(); ;
+            _filePath = EmailSettings.GetFilePath();
         }
 
         private string _filePath;
@@ -172,8 +170,7 @@ namespace Evdavia.NET.Publishing
         {
             get
             {
-                string sRes = ObjectSerializer.Serialize(this, typeof(EmailSettings));
-                return sRes;
+                return ObjectSerializer.Serialize(this, typeof(EmailSettings));
             }
         }
 
@@ -215,8 +212,7 @@ namespace Evdavia.NET.Publishing
         {
             get
             {
-                string sRes = ObjectSerializer.Serialize(this, typeof(EmailMessage));
-                return sRes;
+                return ObjectSerializer.Serialize(this, typeof(EmailMessage));
             }
         }
 
@@ -390,19 +386,17 @@ namespace Evdavia.NET.Publishing
         /// </summary>
         private void Deserialize(string XML)
         {
-            PublishingDirective _instance=null;
             EmailMessage _om=null;
-            DirectoryFileSaveDirective _rB=null;
+            DirectoryFileSaveDirective _dir=null;
             FTPDirective _ftpD = null;
 
-            ArrayList a = new ArrayList();
-            string[] fileoutputs = XML.Split(new string[]{ObjectSerializer.ObjectFileDelimiter()}, StringSplitOptions.None);
+            string[] parts = XML.Split(new string[]{ObjectSerializer.ObjectFileDelimiter()}, StringSplitOptions.None);
             
             string strOutput="";
             int iCount = 0;
-            foreach (string strFileOutput in fileoutputs)
+            foreach (string strPart in parts)
             {
-                strOutput = strFileOutput.Trim();
+                strOutput = strPart.Trim();
                 if (strOutput.Length > 0)
                 {
                     if (iCount == 0)
@@ -411,13 +405,12 @@ namespace Evdavia.NET.Publishing
                     }
                     if (iCount == 1)
                     {
-                        _rB = ((DirectoryFileSaveDirective)ObjectSerializer.Deserialize(strOutput, typeof(DirectoryFileSaveDirective)));
+                        _dir = ((DirectoryFileSaveDirective)ObjectSerializer.Deserialize(strOutput, typeof(DirectoryFileSaveDirective)));
                     }
                     if (iCount == 2)
                     {
                         _ftpD = ((FTPDirective)ObjectSerializer.Deserialize(strOutput, typeof(FTPDirective)));
                     }
-                    a.Add(_instance);
                 }
                 iCount++;
             }
@@ -435,11 +428,11 @@ namespace Evdavia.NET.Publishing
                 this.EmaileDirective.FileDetails = _om.FileDetails;
                 this.EmaileDirective.isEnabled = _om.isEnabled;
             }
-            if (_rB!=null)
+            if (_dir!=null)
             {
-                this.DirectoryDirective.Location = _rB.Location;
-                this.DirectoryDirective.FileDetails = _rB.FileDetails;
-                this.DirectoryDirective.isEnabled = _rB.isEnabled;
+                this.DirectoryDirective.Location = _dir.Location;
+                this.DirectoryDirective.FileDetails = _dir.FileDetails;
+                this.DirectoryDirective.isEnabled = _dir.isEnabled;
             }
             if (_ftpD!=null)
             {
