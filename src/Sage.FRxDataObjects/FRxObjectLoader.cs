@@ -461,7 +461,7 @@ namespace Sage.FRxDataObjects
             RaiseLoadProgress("Loaded catalog list", 1);
 
             int count = 0;
-            int totalfiles = catalogList.Rows.Count;
+            int totalcatalogs = catalogList.Rows.Count;
             int percentdone = 0;
 
             // Page headers must be loaded before the catalog loop, because LoadCatalog reads
@@ -475,7 +475,7 @@ namespace Sage.FRxDataObjects
 
                 // Counts this catalog as done. With 4 catalogs the values reported after each are
                 // 25, 50, 75 and 100.
-                percentdone = (int)(((double)(count + 1) / (double)totalfiles) * 100);
+                percentdone = (int)(((double)(count + 1) / (double)totalcatalogs) * 100);
                 if (percentdone > 100)
                 {
                     percentdone = 100;
