@@ -6,7 +6,7 @@ namespace Sage.FRxDataObjects
     public class RawAccountSetItem
     {
         /// <summary>
-        /// The file name says link detail, but the type is named RawAccountSetItem, and
+        /// The table it is read from says link detail, but the type is named RawAccountSetItem, and
         /// RawAccountSet.Links holds it. Its fields match the row format and tree link records, and
         /// all are kept as raw text.
         /// </summary>
