@@ -61,7 +61,7 @@ namespace Sage.ReportObjects
 
             bool isnegative = false;
             bool negativeSignFound = false;
-            bool firsttimearounnd = false;
+            bool wasnegative = false;
             for (int z = 0; z <= linkText.Length - 1; z++)
             {
                 if (!ReadingLinks && !IsIncompleteSET(Link.ToString()))
@@ -69,14 +69,14 @@ namespace Sage.ReportObjects
                     if (linkText[z] == Char.Parse("-"))
                     {
                         Continue = true;
-                        firsttimearounnd = isnegative;
+                        wasnegative = isnegative;
                         isnegative = true;
                         negativeSignFound = true;
                     }
                     else if (linkText[z] == Char.Parse("+"))
                     {
                         Continue = true;
-                        firsttimearounnd = isnegative;
+                        wasnegative = isnegative;
                         isnegative = false;
                         negativeSignFound = true;
                     }
@@ -85,7 +85,7 @@ namespace Sage.ReportObjects
                         // A comma ends the term like a sign does, but the next term keeps the
                         // current sign: a sign in front of a list of links applies to each of them.
                         Continue = true;
-                        firsttimearounnd = isnegative;
+                        wasnegative = isnegative;
                         negativeSignFound = true;
                     }
                 }
@@ -121,7 +121,7 @@ namespace Sage.ReportObjects
                                     tosplit = tosplit.Substring(0, tosplit.Length - 1); // remove last one.
                             }
                             
-                            Select.Add(new KeyValuePair<bool, string>(firsttimearounnd, tosplit));
+                            Select.Add(new KeyValuePair<bool, string>(wasnegative, tosplit));
                         }
                         Link.Length = 0;
                         Continue = false;
