@@ -60,7 +60,7 @@ namespace Sage.ReportObjects
             StringBuilder Links = new StringBuilder(200, 10000);
 
             bool isnegative = false;
-            bool negativeSignFound = false;
+            bool separatorFound = false;
             bool wasnegative = false;
             for (int z = 0; z <= linkText.Length - 1; z++)
             {
@@ -71,14 +71,14 @@ namespace Sage.ReportObjects
                         Continue = true;
                         wasnegative = isnegative;
                         isnegative = true;
-                        negativeSignFound = true;
+                        separatorFound = true;
                     }
                     else if (linkText[z] == Char.Parse("+"))
                     {
                         Continue = true;
                         wasnegative = isnegative;
                         isnegative = false;
-                        negativeSignFound = true;
+                        separatorFound = true;
                     }
                     else if (linkText[z] == Char.Parse(","))
                     {
@@ -86,14 +86,14 @@ namespace Sage.ReportObjects
                         // current sign: a sign in front of a list of links applies to each of them.
                         Continue = true;
                         wasnegative = isnegative;
-                        negativeSignFound = true;
+                        separatorFound = true;
                     }
                 }
                 
-                if (negativeSignFound)
+                if (separatorFound)
                 {
                     //do nothing
-                    negativeSignFound = false;
+                    separatorFound = false;
                 }
                 else
                 {
