@@ -168,10 +168,10 @@ namespace Sage.ReportObjects
                 bool negativesign = pair.Key;
                 string ToCheck = pair.Value;
 
-                string ToCheckSmallcaps = ToCheck.ToUpper();
+                string ToCheckUpper = ToCheck.ToUpper();
                 // The prefix is checked in upper case, so "set(" and "SET(" both count; the name
                 // is taken between the first "(" and the last ")" after "SET".
-                if (ToCheckSmallcaps.StartsWith("SET"))
+                if (ToCheckUpper.StartsWith("SET"))
                 {
                     string setname = "";
                     if (ToCheck.Length > 3)
@@ -194,9 +194,9 @@ namespace Sage.ReportObjects
                         
                     
                 }
-                else if (ToCheckSmallcaps.Contains(" TO "))
+                else if (ToCheckUpper.Contains(" TO "))
                 {
-                    string strippedbrackets = ToCheckSmallcaps.Replace("(", "");
+                    string strippedbrackets = ToCheckUpper.Replace("(", "");
                     strippedbrackets = strippedbrackets.Replace(")", "");
                     // Only " TO " with its spaces parts a range, so codes may hold the letters TO.
                     strippedbrackets = strippedbrackets.Replace(" TO ", ",").Replace(" ", "");
