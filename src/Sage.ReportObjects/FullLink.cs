@@ -9,11 +9,7 @@ namespace Sage.ReportObjects
 
         public override bool IsMatch(string text)
         {
-            bool Matches = false;
-
-            Matches = MatchFinder.StartsWithPatternCaseInsensitive(text, this.FullLinkText);
-
-            return Matches;
+            return MatchFinder.StartsWithPatternCaseInsensitive(text, this.FullLinkText);
         }
     }       // Class
 }           // Namespace

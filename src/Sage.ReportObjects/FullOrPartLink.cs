@@ -10,11 +10,7 @@ namespace Sage.ReportObjects
 
         public override bool IsMatch(string text)
         {
-            bool Matches = false;
-
-            Matches = MatchFinder.StartsWithPatternCaseInsensitive(text, this.PartOrFullLinkText);
-
-            return Matches;
+            return MatchFinder.StartsWithPatternCaseInsensitive(text, this.PartOrFullLinkText);
         }
     }       // Class
 }           // Namespace

@@ -283,19 +283,12 @@ namespace Sage.ReportObjects
 
         public bool IsEqualCaseSensitive(string tocheck, string pattern)
         {
-            bool Equal = false;
-
-            Equal = tocheck.Equals(pattern);
-
-            return Equal;
+            return tocheck.Equals(pattern);
         }
 
         public bool IsEqualCaseInSensitive(string tocheck, string pattern)
         {
-            bool IsMatch = false;
-
-            IsMatch = tocheck.Equals(pattern, StringComparison.OrdinalIgnoreCase);
-            return IsMatch;
+            return tocheck.Equals(pattern, StringComparison.OrdinalIgnoreCase);
         }
 
         public bool IsLikeCaseInsensitive(string tocheck, string pattern)

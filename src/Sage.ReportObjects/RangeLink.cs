@@ -10,11 +10,7 @@ namespace Sage.ReportObjects
 
         public override bool IsMatch(string text)
         {
-            bool Matches = false;
-
-            Matches = MatchFinder.StartsWithRangePatternCaseInsensitive(text, this.RangeFrom, this.RangeTo);
-
-            return Matches;
+            return MatchFinder.StartsWithRangePatternCaseInsensitive(text, this.RangeFrom, this.RangeTo);
         }
 
 
