@@ -194,9 +194,9 @@ namespace Sage.ReportObjects
             get
             {
                 bool isifthenelse = false;
-                foreach (string i in _parts)
+                foreach (string part in _parts)
                 {
-                    if (i == "IF" | i == "THEN" | i == "ELSE")
+                    if (part == "IF" | part == "THEN" | part == "ELSE")
                     {
                         isifthenelse = true;
                     }
