@@ -60,8 +60,8 @@ namespace Sage.ReportObjects
             StringBuilder Links = new StringBuilder(200, 10000);
 
             bool isnegative = false;
-            bool negativeSignFound = false;
-            bool firsttimearounnd = false;
+            bool separatorFound = false;
+            bool wasnegative = false;
             for (int z = 0; z <= linkText.Length - 1; z++)
             {
                 if (!ReadingLinks && !IsIncompleteSET(Link.ToString()))
@@ -69,31 +69,31 @@ namespace Sage.ReportObjects
                     if (linkText[z] == Char.Parse("-"))
                     {
                         Continue = true;
-                        firsttimearounnd = isnegative;
+                        wasnegative = isnegative;
                         isnegative = true;
-                        negativeSignFound = true;
+                        separatorFound = true;
                     }
                     else if (linkText[z] == Char.Parse("+"))
                     {
                         Continue = true;
-                        firsttimearounnd = isnegative;
+                        wasnegative = isnegative;
                         isnegative = false;
-                        negativeSignFound = true;
+                        separatorFound = true;
                     }
                     else if (linkText[z] == Char.Parse(","))
                     {
                         // A comma ends the term like a sign does, but the next term keeps the
                         // current sign: a sign in front of a list of links applies to each of them.
                         Continue = true;
-                        firsttimearounnd = isnegative;
-                        negativeSignFound = true;
+                        wasnegative = isnegative;
+                        separatorFound = true;
                     }
                 }
                 
-                if (negativeSignFound)
+                if (separatorFound)
                 {
                     //do nothing
-                    negativeSignFound = false;
+                    separatorFound = false;
                 }
                 else
                 {
@@ -121,7 +121,7 @@ namespace Sage.ReportObjects
                                     tosplit = tosplit.Substring(0, tosplit.Length - 1); // remove last one.
                             }
                             
-                            Select.Add(new KeyValuePair<bool, string>(firsttimearounnd, tosplit));
+                            Select.Add(new KeyValuePair<bool, string>(wasnegative, tosplit));
                         }
                         Link.Length = 0;
                         Continue = false;
@@ -168,10 +168,10 @@ namespace Sage.ReportObjects
                 bool negativesign = pair.Key;
                 string ToCheck = pair.Value;
 
-                string ToCheckSmallcaps = ToCheck.ToUpper();
+                string ToCheckUpper = ToCheck.ToUpper();
                 // The prefix is checked in upper case, so "set(" and "SET(" both count; the name
                 // is taken between the first "(" and the last ")" after "SET".
-                if (ToCheckSmallcaps.StartsWith("SET"))
+                if (ToCheckUpper.StartsWith("SET"))
                 {
                     string setname = "";
                     if (ToCheck.Length > 3)
@@ -194,9 +194,9 @@ namespace Sage.ReportObjects
                         
                     
                 }
-                else if (ToCheckSmallcaps.Contains(" TO "))
+                else if (ToCheckUpper.Contains(" TO "))
                 {
-                    string strippedbrackets = ToCheckSmallcaps.Replace("(", "");
+                    string strippedbrackets = ToCheckUpper.Replace("(", "");
                     strippedbrackets = strippedbrackets.Replace(")", "");
                     // Only " TO " with its spaces parts a range, so codes may hold the letters TO.
                     strippedbrackets = strippedbrackets.Replace(" TO ", ",").Replace(" ", "");
