@@ -1,6 +1,3 @@
-Imports Evdavia.FileFormats.Excel
-
-
 ''' <summary>
 ''' Keeps a workbook's column definitions as settings in the "columnset" section of Storage.
 ''' Column lists are rebuilt from storage on every read, so nothing is cached here.
