@@ -65,14 +65,14 @@ Public Class StringTokenizer
     ''' </summary>
     Public Function GetUntokenizedExpressionFromExpressionUsingCurrentTokens(ByVal expressionUsingCurrentTokens As String) As String
         ' changed this to do the replacements in reverse order.
-        Dim untokenizedExpution As String = expressionUsingCurrentTokens
+        Dim untokenizedExpression As String = expressionUsingCurrentTokens
         If mlstTokenValueMap.Count >= 1 Then
             For i As Long = Me.mlstTokenValueMap.Count - 1 To 0 Step -1
                 Dim tokVal As TokenActualValuePair = mlstTokenValueMap.Item(i)
-                untokenizedExpution = untokenizedExpution.Replace(tokVal.Token, tokVal.ActualValue)
+                untokenizedExpression = untokenizedExpression.Replace(tokVal.Token, tokVal.ActualValue)
             Next
         End If
-        Return untokenizedExpution
+        Return untokenizedExpression
     End Function
 
 

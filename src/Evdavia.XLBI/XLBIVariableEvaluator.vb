@@ -31,21 +31,21 @@ Public Class Variable
             ' Each getter re-parses Calc only to refresh the mstrFunc fields and discards the
             ' formula it returns. The fields are written only when a function is recognised,
             ' so a plain calc leaves them as they were.
-            GetVariableCalcAsExcelFomula(Me.Calc)
+            GetVariableCalcAsExcelFormula(Me.Calc)
             Return mstrFuncType
         End Get
     End Property
 
     Public ReadOnly Property FuncArg1() As String
         Get
-            GetVariableCalcAsExcelFomula(Me.Calc)
+            GetVariableCalcAsExcelFormula(Me.Calc)
             Return mstrFuncArg1
         End Get
     End Property
 
     Public ReadOnly Property FuncArg2() As String
         Get
-            GetVariableCalcAsExcelFomula(Me.Calc)
+            GetVariableCalcAsExcelFormula(Me.Calc)
             Return mstrFuncArg2
         End Get
     End Property
@@ -57,7 +57,7 @@ Public Class Variable
         End Get
         Set(ByVal value As String)
             mstrCalc = value
-            mstrCalcAsExcelFormula = Me.GetVariableCalcAsExcelFomula(mstrCalc)
+            mstrCalcAsExcelFormula = Me.GetVariableCalcAsExcelFormula(mstrCalc)
         End Set
     End Property
 
@@ -72,7 +72,7 @@ Public Class Variable
     'inside the function brackets, e.g. if calc is SUM(...) then the ... part is arg1
     'it also uses mstrFuncType, to store whether it is sum, valueof, etc
 
-    Private Function GetVariableCalcAsExcelFomula(ByVal calcText As String) As String
+    Private Function GetVariableCalcAsExcelFormula(ByVal calcText As String) As String
         Dim varParts() As String 'for variable calc that contains a WHERE clause, the LHS part will be in varParts(0) and WHERE conditions in varParts(1)
         Dim varCalcOriginalCaseParts() As String
         Dim arrConditions() As String 'parts of the where clause separated by AND

@@ -9,16 +9,16 @@ Public Module modXLBI
     Public Function GetCustomXMLPartForSerialisedXLBIObject(ByVal workbook As Object, ByVal id As String) As Object
         Dim found As Boolean = False
         Dim retobj As Object
-        Dim metodata As Object = Nothing
+        Dim xmlPart As Object = Nothing
         retobj = Nothing
         For i = 1 To workbook.CustomXMLParts.Count
-            metodata = workbook.CustomXMLParts(i)
-            If metodata.DocumentElement.Attributes.Count > 0 Then
-                For j = 1 To metodata.DocumentElement.Attributes.Count
-                    If metodata.DocumentElement.Attributes(j).BaseName.ToString.ToUpper = "ID" Then
-                        If metodata.DocumentElement.Attributes(j).Text.ToString.ToUpper = id.ToUpper Then
+            xmlPart = workbook.CustomXMLParts(i)
+            If xmlPart.DocumentElement.Attributes.Count > 0 Then
+                For j = 1 To xmlPart.DocumentElement.Attributes.Count
+                    If xmlPart.DocumentElement.Attributes(j).BaseName.ToString.ToUpper = "ID" Then
+                        If xmlPart.DocumentElement.Attributes(j).Text.ToString.ToUpper = id.ToUpper Then
                             found = True
-                            retobj = metodata
+                            retobj = xmlPart
                             ' This only leaves the attribute loop, so scanning continues and
                             ' the last matching part wins.
                             Exit For
