@@ -445,7 +445,7 @@ End Class
 'class that that responsible for evaluating a variable to its final excel formula
 Public Class VariableEvaluator
     Private Const EVALUATOR_SHEET_NAME As String = "ALXLBIEVALUATION"
-    Private Shared mlngTotalMillisecondsSpentEvaulating As Int64
+    Private Shared mlngTotalTicksSpentEvaluating As Int64
     Private Shared Sub CreateEvaluationSheetIfNotExist(ByVal workbook As Object)
         ' The sheet is created once per workbook and reused by every later evaluation.
         If Not modExcelUtilities.DoesSheetExist(workbook, EVALUATOR_SHEET_NAME, False) Then
@@ -593,13 +593,13 @@ Public Class VariableEvaluator
             Dim ticksFinish As Long = Now.Ticks  'Time in ticks Int64
             ' The total is in ticks of 100 nanoseconds, is Shared across all calls, and
             ' nothing in this class resets it.
-            mlngTotalMillisecondsSpentEvaulating = mlngTotalMillisecondsSpentEvaulating + (ticksFinish - starttimeTicks)
+            mlngTotalTicksSpentEvaluating = mlngTotalTicksSpentEvaluating + (ticksFinish - starttimeTicks)
         End If
 
         Dim tsTotalMS As TimeSpan 'time span
 
         ' TimeSpan(Int64) takes ticks, which matches the unit stored above.
-        tsTotalMS = New TimeSpan(mlngTotalMillisecondsSpentEvaulating)
+        tsTotalMS = New TimeSpan(mlngTotalTicksSpentEvaluating)
         finalvalue = c.Name & vbTab & tsTotalMS.TotalSeconds & "." & tsTotalMS.TotalMilliseconds & vbNewLine
 
         Return valuestr
