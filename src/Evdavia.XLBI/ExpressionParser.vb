@@ -239,37 +239,37 @@ Public Class ExpressionParser
         ' Runs only when every earlier check passed, so the bracket totals are balanced here.
         If parseResult.Success Then
             Dim validOperand As String = ""
-            Dim bIdentifiedMissingOpenBracket = False
             Dim bIdentifiedInvalidExpr = False
+            Dim bNoGroupLeft = False
             Dim bIdentifiedMissingOperand = False
 
             ' Wrapping the whole expression in brackets makes the top level the last group
             ' checked.
             strCheckFormula = "(" & expression & ")"                 'Secondly, enclose the whole formula in brackets.
-            While Not bIdentifiedInvalidExpr
+            While Not bNoGroupLeft
                 Dim arrOpenBracketPos = GetCharPositions(strCheckFormula, CType("(", Char))
                 Dim arrCloseBracketPos = GetCharPositions(strCheckFormula, CType(")", Char))
 
                 If arrOpenBracketPos.Length > 0 Then
                     ' The last '(' and the first ')' after it enclose an innermost group. In
                     ' "(a+(b*c))" the group "b*c" is checked first.
-                    Dim firstOpenBracketPos As Integer = arrOpenBracketPos(arrOpenBracketPos.Length - 1)
+                    Dim lastOpenBracketPos As Integer = arrOpenBracketPos(arrOpenBracketPos.Length - 1)
                     Dim firstCloseBracketPos As Integer = arrCloseBracketPos.Where(Function(xpos) _
-                                                                                        xpos > firstOpenBracketPos).DefaultIfEmpty(-1).Min(Function(xpos) _
+                                                                                        xpos > lastOpenBracketPos).DefaultIfEmpty(-1).Min(Function(xpos) _
                                                                                                         xpos)
                     ' A '(' with no ')' after it follows a ')' that came before its '('.
                     If firstCloseBracketPos < 0 Then Exit While
 
-                    validOperand = strCheckFormula.Substring(firstOpenBracketPos + 1, firstCloseBracketPos - firstOpenBracketPos - 1)
+                    validOperand = strCheckFormula.Substring(lastOpenBracketPos + 1, firstCloseBracketPos - lastOpenBracketPos - 1)
                     validOperand = validOperand.Replace(" ", "")
 
                     ' An empty group such as "()" is reported as InvalidExpression, at most
                     ' once per parse.
                     If String.IsNullOrEmpty(validOperand) Then
-                        If Not bIdentifiedMissingOpenBracket Then
+                        If Not bIdentifiedInvalidExpr Then
                             parseResult.Errors.Add(New ParseError() With {.Type = ParseError.ErrorType.InvalidExpression, .ErrorData = ""})
                             parseResult.Success = False
-                            bIdentifiedMissingOpenBracket = True
+                            bIdentifiedInvalidExpr = True
                         End If
 
                     Else
@@ -280,10 +280,10 @@ Public Class ExpressionParser
                                 validOperand = validOperand.Substring(1)
                             Else
                                 validOperand = ""
-                                If Not bIdentifiedMissingOpenBracket Then
+                                If Not bIdentifiedInvalidExpr Then
                                     parseResult.Errors.Add(New ParseError() With {.Type = ParseError.ErrorType.InvalidExpression, .ErrorData = ""})
                                     parseResult.Success = False
-                                    bIdentifiedMissingOpenBracket = True
+                                    bIdentifiedInvalidExpr = True
                                 End If
                             End If
                         End If
@@ -301,10 +301,10 @@ Public Class ExpressionParser
                         ' An empty piece means an operator lacks an operand, e.g. "a+" splits
                         ' to {"a", ""}. This is reported once per parse.
                         Dim validOperands As String() = Split(validOperand, "|")
-                        Dim numOperands = (From strOperand In validOperands
+                        Dim numMissingOperands = (From strOperand In validOperands
                                           Where strOperand = "").Select(Function(strOperand) strOperand).Count()
 
-                        If (numOperands > 0) AndAlso (bIdentifiedMissingOperand = False) Then
+                        If (numMissingOperands > 0) AndAlso (bIdentifiedMissingOperand = False) Then
                             parseResult.Errors.Add(New ParseError() With {.Type = ParseError.ErrorType.MissingOperand, .ErrorData = ""})
                             parseResult.Success = False
                             bIdentifiedMissingOperand = True
@@ -313,15 +313,15 @@ Public Class ExpressionParser
 
                     ' The group is replaced by the placeholder "expr" so its enclosing group
                     ' sees an operand. The loop ends once no '(' remains.
-                    strCheckFormula = strCheckFormula.Substring(0, firstOpenBracketPos) & "expr" & strCheckFormula.Substring(firstCloseBracketPos + 1)
+                    strCheckFormula = strCheckFormula.Substring(0, lastOpenBracketPos) & "expr" & strCheckFormula.Substring(firstCloseBracketPos + 1)
                 Else
-                    bIdentifiedInvalidExpr = True
+                    bNoGroupLeft = True
                 End If
             End While
 
             ' Brackets in order collapse the whole expression into one group. A ')' before its
             ' '(' leaves text outside it, as in "a)+(b", which becomes "expr+expr".
-            If strCheckFormula <> "expr" AndAlso Not bIdentifiedMissingOpenBracket Then
+            If strCheckFormula <> "expr" AndAlso Not bIdentifiedInvalidExpr Then
                 parseResult.Errors.Add(New ParseError() With {.Type = ParseError.ErrorType.InvalidExpression, .ErrorData = ""})
                 parseResult.Success = False
             End If
