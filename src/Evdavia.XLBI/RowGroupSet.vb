@@ -290,12 +290,12 @@ Public Class RowGroupSet
             Next objGroup
 
             ' In the first pass, a calc group is dropped when any data group it uses is outside
-            ' the report's data groups. blnInFilter set to True means the group is excluded.
+            ' the report's data groups. blnUsesExcludedGroup set to True means the group is excluded.
             For Each objCalcGroup In CalcGroups
                 ' The parser gets every group, so references to excluded groups still resolve and
                 ' can be detected.
                 Dim objCalcGroupParser As New CalcGroupParser(objNewGroupSet)
-                Dim blnInFilter As Boolean = False
+                Dim blnUsesExcludedGroup As Boolean = False
                 Dim objUsedGroups = objCalcGroupParser(objCalcGroup.Calculation)
 
                 For Each objGroup In objUsedGroups
@@ -303,14 +303,14 @@ Public Class RowGroupSet
                         Dim objDataGroup As DataGroup = objGroup
 
                         If Array.IndexOf(objReportDataGroups, objDataGroup) < 0 Then
-                            blnInFilter = True
+                            blnUsesExcludedGroup = True
                             Exit For
                         End If
 
                     End If
                 Next objGroup
 
-                If blnInFilter = False Then objNewCalcGroups.Add(objCalcGroup)
+                If blnUsesExcludedGroup = False Then objNewCalcGroups.Add(objCalcGroup)
 
             Next objCalcGroup
 
@@ -320,20 +320,20 @@ Public Class RowGroupSet
                 objFinalCalcGroups = New List(Of CalcGroup)
                 For Each objCalcGroup In objNewCalcGroups
                     Dim objCalcGroupParser As New CalcGroupParser(objNewGroupSet)
-                    Dim blnInFilter As Boolean = False
+                    Dim blnUsesExcludedGroup As Boolean = False
                     Dim objUsedGroups = objCalcGroupParser(objCalcGroup.Calculation)
 
                     For Each objGroup In objUsedGroups
                         If TypeOf objGroup Is CalcGroup Then
                             Dim objCG As CalcGroup = objGroup
                             If objNewCalcGroups.IndexOf(objCG) < 0 Then
-                                blnInFilter = True
+                                blnUsesExcludedGroup = True
                                 Exit For
                             End If
                         End If
                     Next objGroup
 
-                    If blnInFilter = False Then objFinalCalcGroups.Add(objCalcGroup)
+                    If blnUsesExcludedGroup = False Then objFinalCalcGroups.Add(objCalcGroup)
 
                 Next objCalcGroup
                 If objFinalCalcGroups.Count = objNewCalcGroups.Count Then Exit Do
