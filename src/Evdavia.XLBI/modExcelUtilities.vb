@@ -94,15 +94,15 @@ Public Module modExcelUtilities
         ' -4161 is xlToRight, so LastCol stops at the first blank cell to the right of the used
         ' range's top-left cell.
         Dim EndCol As Long = -4161
-        Dim NewSheet As Object
+        Dim TheSheet As Object
         Dim Result As String
 
-        NewSheet = TheBook.Worksheets(Sheet)
+        TheSheet = TheBook.Worksheets(Sheet)
         ' Result is a string, so a match comes back as text such as "3" and no match comes back as
         ' "-1".
         Result = -1
 
-        With NewSheet
+        With TheSheet
             FirstCol = .UsedRange.Column
             LastCol = .UsedRange.End(EndCol).Column
             For Col = FirstCol To LastCol
@@ -113,7 +113,7 @@ Public Module modExcelUtilities
             Next
         End With
 
-        NewSheet = Nothing
+        TheSheet = Nothing
         Return Result
 
     End Function
@@ -159,7 +159,7 @@ Public Module modExcelUtilities
         Dim TopLastOn As Long = -4162
 
         Dim RestoreSheet As Object
-        Dim rng As Object, rngLast As Object, rngLastTest As Object
+        Dim TheSheet As Object, rngLast As Object, rngLastTest As Object
 
         RestoreSheet = TheBook.ActiveSheet
 
@@ -170,19 +170,19 @@ Public Module modExcelUtilities
         '    last row is 15, and column 3's last row is 220, we need to check every row between
         '    the max last row of 100 and 220.
 
-        rng = BindExistingSheet(TheBook, SheetName)
+        TheSheet = BindExistingSheet(TheBook, SheetName)
         'parse check column
         If IsNumeric(CheckCol) Then
             ' CheckCol may be a number, a column letter when ColMayBeAlphas is set (for example
             ' "C" gives 3), or otherwise a header title found in row 1.
             CheckCol = CLng(CheckCol)
         ElseIf ColMayBeAlphas Then
-            CheckCol = rng.Columns(CheckCol & ":" & CheckCol).Column
+            CheckCol = TheSheet.Columns(CheckCol & ":" & CheckCol).Column
         Else
             CheckCol = LocateCol(TheBook, SheetName, CheckCol)
         End If
 
-        rngLast = rng.Range(rng.Cells(1, CheckCol), rng.Cells(1, CheckCol))
+        rngLast = TheSheet.Range(TheSheet.Cells(1, CheckCol), TheSheet.Cells(1, CheckCol))
 
         'find the next row in a safer way.
         rngLastTest = rngLast.Rows.End(TopLastOff)
@@ -196,7 +196,7 @@ Public Module modExcelUtilities
         rngLastTest = rngLast.Rows.End(TopLastOn)
         RowLast = rngLastTest.Row
 
-        rng = Nothing
+        TheSheet = Nothing
 
         'since there was excel activate commands used above the function,
         'reselect the origin sheet to make the application behave as if unchanged.
@@ -218,12 +218,12 @@ Public Module modExcelUtilities
 
         Dim lastDataRow As Long
 
-        Dim lb As List(Of String)
+        Dim lstValues As List(Of String)
 
         Dim i As Long
         Dim objRange As Object
 
-        lb = New List(Of String)
+        lstValues = New List(Of String)
 
         ' Row i counts from the range's first row, while lastDataRow is a sheet row taken from
         ' column A, so the two line up when the range starts at A1.
@@ -232,10 +232,10 @@ Public Module modExcelUtilities
 
         For i = startingRowsToIgnore + 1 To lastDataRow
             ' Empty cells add Nothing, which Distinct keeps as a single entry.
-            lb.Add(objRange.Cells(i, 1).Value)
+            lstValues.Add(objRange.Cells(i, 1).Value)
         Next
 
-        Return lb.Distinct().ToList()
+        Return lstValues.Distinct().ToList()
 
     End Function
 
