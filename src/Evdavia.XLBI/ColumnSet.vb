@@ -542,7 +542,7 @@ Imports System.Xml.Linq
     Public Sub Save()
 
         Dim theSerializer As XmlSerializer
-        Dim theStringBuilder As New StringWriter
+        Dim theStringWriter As New StringWriter
         Dim theCustomPart As Object
 
         theSerializer = New XmlSerializer(GetType(ColumnSet))
@@ -550,13 +550,13 @@ Imports System.Xml.Linq
         theCustomPart = GetCustomXMLPartForSerialisedXLBIObject(mobjWB, Me.ID)
         ' Serialized before the old part is deleted, so a serialization failure leaves the stored
         ' part in place.
-        theSerializer.Serialize(theStringBuilder, Me)
+        theSerializer.Serialize(theStringWriter, Me)
 
         ' Deleting first keeps a single part with this ID in the workbook.
         If Not theCustomPart Is Nothing Then theCustomPart.Delete()
 
-        mobjWB.CustomXMLParts.Add(theStringBuilder.ToString())
-        theStringBuilder.Close()
+        mobjWB.CustomXMLParts.Add(theStringWriter.ToString())
+        theStringWriter.Close()
 
     End Sub
 

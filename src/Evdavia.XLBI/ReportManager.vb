@@ -61,7 +61,7 @@ Public Class ReportManager
 
     Public Sub ImportFileDefinitionsIntoWorkbook()
 
-        Dim bla() As String
+        Dim arrReportFiles() As String
         Dim objReportDefinition As ReportDefinition
         Dim prefix As String
         Dim strPath As String
@@ -82,9 +82,9 @@ Public Class ReportManager
         prefix = prefix & "_report_"
         ' Only the text before the first dot of the workbook name is kept, so "Sales.xlsm"
         ' searches for "Sales_report_*.xml".
-        bla = System.IO.Directory.GetFiles(strPath, prefix & "*.xml")
+        arrReportFiles = System.IO.Directory.GetFiles(strPath, prefix & "*.xml")
 
-        For Each s As String In bla
+        For Each s As String In arrReportFiles
 
             objReportDefinition = New ReportDefinition
             objReportDefinition.LoadFromFile(s)
@@ -241,8 +241,8 @@ Public Class ReportManager
     Public Function GetReportNameList() As System.Collections.Generic.List(Of String)
         Dim oXMLDoc As Object
         Dim i As Object
-        Dim lngNumNodes As Object
-        Dim lngNumAttributes As Object
+        Dim lngNameAttrIndex As Object
+        Dim lngAttrIndex As Object
 
         oXMLDoc = Nothing
 
@@ -257,21 +257,21 @@ Public Class ReportManager
             ' skipped.
             If oXMLDoc.DocumentElement.Attributes.Count > 0 Then
 
-                For lngNumAttributes = 1 To oXMLDoc.DocumentElement.Attributes.Count
+                For lngAttrIndex = 1 To oXMLDoc.DocumentElement.Attributes.Count
 
-                    If oXMLDoc.DocumentElement.Attributes(lngNumAttributes).BaseName.ToString.ToUpper = "ID" Then
+                    If oXMLDoc.DocumentElement.Attributes(lngAttrIndex).BaseName.ToString.ToUpper = "ID" Then
 
                         ' A part counts as a report when its root ID attribute starts with the
                         ' report prefix, compared without regard to case. Other parts, such as the
                         ' tree-info part, are ignored.
-                        If oXMLDoc.DocumentElement.Attributes(lngNumAttributes).Text.ToString.ToUpper Like "b1bebbbb-a07c-4791-a7eb-1df0307fd73c".ToUpper & "*" Then
+                        If oXMLDoc.DocumentElement.Attributes(lngAttrIndex).Text.ToString.ToUpper Like "b1bebbbb-a07c-4791-a7eb-1df0307fd73c".ToUpper & "*" Then
 
                             ' The same attributes are scanned again, this time for NAME, and the
                             ' part's report name is taken from it.
-                            For lngNumNodes = 1 To oXMLDoc.DocumentElement.Attributes.Count
+                            For lngNameAttrIndex = 1 To oXMLDoc.DocumentElement.Attributes.Count
 
-                                If oXMLDoc.DocumentElement.Attributes(lngNumNodes).BaseName.ToString.ToUpper = "NAME" Then
-                                    GetReportNameList.Add(oXMLDoc.DocumentElement.Attributes(lngNumNodes).Text)
+                                If oXMLDoc.DocumentElement.Attributes(lngNameAttrIndex).BaseName.ToString.ToUpper = "NAME" Then
+                                    GetReportNameList.Add(oXMLDoc.DocumentElement.Attributes(lngNameAttrIndex).Text)
                                 End If
 
                             Next

@@ -214,12 +214,12 @@ Class Storage
 	''' Returns an empty StorageRec, with every field Nothing, when no row matches.
 	''' </summary>
 	Public Shared Function GetSettingByID(section As String, ID As String) As StorageRec
-		Dim TM As List(Of StorageRec)
+		Dim lstRecs As List(Of StorageRec)
 		Dim SR As New StorageRec
 
-		TM = GetSectionSettings(section, IGNORE_KEY_FILTER, ID)
-		If TM.Count > 0 Then
-			SR = TM(0)
+		lstRecs = GetSectionSettings(section, IGNORE_KEY_FILTER, ID)
+		If lstRecs.Count > 0 Then
+			SR = lstRecs(0)
 		End If
 
 		Return SR
@@ -227,12 +227,12 @@ Class Storage
 	End Function
 
 	Public Shared Function GetSettingByKey(section As String, key As String) As StorageRec
-		Dim TM As List(Of StorageRec)
+		Dim lstRecs As List(Of StorageRec)
 		Dim SR As New StorageRec
 
-		TM = GetSectionSettings(section, key, IGNORE_ID_FILTER)
-		If TM.Count > 0 Then
-			SR = TM(0)
+		lstRecs = GetSectionSettings(section, key, IGNORE_ID_FILTER)
+		If lstRecs.Count > 0 Then
+			SR = lstRecs(0)
 		End If
 
 		Return SR
@@ -244,13 +244,13 @@ Class Storage
 	''' </summary>
 	Public Shared Function GetSectionSettings(ByVal section As String, Optional keyFilter As String = IGNORE_KEY_FILTER, Optional idFilter As String = IGNORE_ID_FILTER) As List(Of StorageRec)
 
-		Dim TM As List(Of StorageRec)
+		Dim lstRecs As List(Of StorageRec)
 		Dim SR As StorageRec
 		Dim row As Integer = 1
 		Dim RowRng As Object
 		Dim Passed As Boolean = False
 
-		TM = New List(Of StorageRec)
+		lstRecs = New List(Of StorageRec)
 
 		Do While row <= MAX_ROWS
 			RowRng = gStorageSheet.Cells(row, COL_SECTION)
@@ -297,7 +297,7 @@ Class Storage
 						SR.Value9 = gStorageSheet.Cells(row, COL_V9).Value
 						SR.Value10 = gStorageSheet.Cells(row, COL_V10).Value
 
-						TM.Add(SR)
+						lstRecs.Add(SR)
 
 						If keyFilter <> IGNORE_KEY_FILTER Or idFilter <> IGNORE_ID_FILTER Then 'Looking for one
 							Exit Do
@@ -309,7 +309,7 @@ Class Storage
 			row += 1
 		Loop
 
-		Return TM
+		Return lstRecs
 	End Function
 
 End Class

@@ -101,7 +101,7 @@ Public Class StringTokenizer
 
         Dim strTmpExpression As String = mstrExpression
         Dim blnFinishedTokenizing As Boolean = False
-        Dim nodMatchCounter As Integer = 1
+        Dim intTokenCounter As Integer = 1
         Dim blnInValueDelimitedString As Boolean = False
         Dim strCurrentToken As String = ""
         Dim strCurrentValue As String = ""
@@ -136,13 +136,13 @@ Public Class StringTokenizer
                             ' Token n holds n+5 Ø marks, e.g. the first is «ØØØØØØ» and the
                             ' second «ØØØØØØØ». The closing » keeps a shorter token from
                             ' matching inside a longer one.
-                            For j As Integer = 1 To nodMatchCounter + 5
+                            For j As Integer = 1 To intTokenCounter + 5
                                 strCurrentToken &= "Ø"
                             Next
                             strCurrentToken = "«" & strCurrentToken & "»"
                             ' The counter is not reset between passes, so tokens stay unique
                             ' across them.
-                            nodMatchCounter += 1
+                            intTokenCounter += 1
 
                             blnFinishedTokenizing = False
 
