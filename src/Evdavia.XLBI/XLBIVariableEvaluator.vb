@@ -77,7 +77,7 @@ Public Class Variable
         Dim varCalcOriginalCaseParts() As String
         Dim arrConditions() As String 'parts of the where clause separated by AND
         Dim wherePart As String
-        Dim calcNoWhere As String, calcFirstPart As String, calcAsExcelFormulae As String, calcVerysFirstPart As String, thisCondition As String
+        Dim calcNoWhere As String, calcFirstPart As String, calcAsExcelFormulae As String, thisCondition As String
         Dim strFunction As String
         Dim intParen As Int32
         Dim strFunctionArgs As String
@@ -85,7 +85,7 @@ Public Class Variable
         Dim arrWhereConditions As List(Of WhereCondition)
         Dim calcTokens As StringTokenizer
 
-        calcVerysFirstPart = ""
+        strFunction = ""
         calcFirstPart = ""
 
         strFunctionArgs = ""
@@ -121,53 +121,53 @@ Public Class Variable
 
         'determine which function is used here
         If calcFirstPart.ToUpper Like "SUM(*" Then
-            calcVerysFirstPart = "SUM"
+            strFunction = "SUM"
         End If
         If calcFirstPart.ToUpper Like "VALUEOF(*" Then
-            calcVerysFirstPart = "VALUEOF"
+            strFunction = "VALUEOF"
         End If
         If calcFirstPart.ToUpper Like "FIRSTVALUEOF(*" Then
-            calcVerysFirstPart = "FIRSTVALUEOF"
+            strFunction = "FIRSTVALUEOF"
         End If
         If calcFirstPart.ToUpper Like "MAX(*" Then
-            calcVerysFirstPart = "MAX"
+            strFunction = "MAX"
         End If
         If calcFirstPart.ToUpper Like "MIN(*" Then
-            calcVerysFirstPart = "MIN"
+            strFunction = "MIN"
         End If
         If calcFirstPart.ToUpper Like "MONTHADD(*" Then
-            calcVerysFirstPart = "MONTHADD"
+            strFunction = "MONTHADD"
         End If
         If calcFirstPart.ToUpper Like "FORMATDATE(*" Then
-            calcVerysFirstPart = "FORMATDATE"
+            strFunction = "FORMATDATE"
         End If
         If calcFirstPart.ToUpper Like "FORMATYMDPERIOD(*" Then
-            calcVerysFirstPart = "FORMATYMDPERIOD"
+            strFunction = "FORMATYMDPERIOD"
         End If
         If calcFirstPart.ToUpper Like "FORMATDMYPERIOD(*" Then
-            calcVerysFirstPart = "FORMATDMYPERIOD"
+            strFunction = "FORMATDMYPERIOD"
         End If
         If calcFirstPart.ToUpper Like "CONVERT_INTYMDDATE_TODATE(*" Then
-            calcVerysFirstPart = "CONVERT_INTYMDDATE_TODATE"
+            strFunction = "CONVERT_INTYMDDATE_TODATE"
         End If
         If calcFirstPart.ToUpper Like "CONCAT(*" Then
-            calcVerysFirstPart = "CONCAT"
+            strFunction = "CONCAT"
         End If
         ' Unlike the other patterns, DISTINCTLIST needs a comma and must end exactly at ")",
         ' with no trailing spaces before a WHERE.
         If calcFirstPart.ToUpper Like "DISTINCTLIST(*,*)" Then
-            calcVerysFirstPart = "DISTINCTLIST"
+            strFunction = "DISTINCTLIST"
         End If
 
-        If calcVerysFirstPart = "" Then
+        If strFunction = "" Then
             ' Text that is not a recognised function comes back unchanged, with no quote
             ' conversion and no $$SOURCE handling here.
             Return calcText
         End If
 
-        mstrFuncType = calcVerysFirstPart   'sum, valueof or firstvalueof
+        mstrFuncType = strFunction   'sum, valueof or firstvalueof
 
-        calcFirstPart = Replace(calcFirstPart, calcVerysFirstPart & "(", "", , , CompareMethod.Text)
+        calcFirstPart = Replace(calcFirstPart, strFunction & "(", "", , , CompareMethod.Text)
         ' Every closing bracket is removed, not only the last one, so arguments cannot carry
         ' brackets of their own outside quotes.
         calcFirstPart = Replace(calcFirstPart, ")", "", , , CompareMethod.Text)
@@ -244,7 +244,7 @@ Public Class Variable
         'NEW - support for multiple where conditions with IN using SUMIFS
         'need to move this outside of where part if because for some cases (sum),
         'there may not be a where condition but still able to create sumifs
-        If calcVerysFirstPart = "SUM" Then
+        If strFunction = "SUM" Then
             ' SUM without a WHERE clause keeps calcNoWhere as the tokenized full text, which
             ' is already an Excel SUM(...).
             If blnHasWhere Then
@@ -272,29 +272,29 @@ Public Class Variable
             End If
         End If
 
-        If calcVerysFirstPart = "VALUEOF" Then
+        If strFunction = "VALUEOF" Then
             ' VALUEOF needs a WHERE clause; with none, arrWhereConditions(0) throws. MATCH
             ' type 0 is an exact match, so the first matching row wins.
             wherePart = arrWhereConditions(0).RHSEqOrInValues(0)
             calcNoWhere = "INDEX(" & strFunctionArgs & ", MATCH(" & wherePart & "," & arrWhereConditions(0).LHSWhereCondColumn & ",0))"
         End If
 
-        If calcVerysFirstPart = "FIRSTVALUEOF" Then
+        If strFunction = "FIRSTVALUEOF" Then
             ' Row 2, column 1 is the first cell under the header. Evaluate reads the same cell
             ' directly, so keep the two in step.
             calcNoWhere = String.Format("INDEX({0}, 2, 1)", strFunctionArgs)
         End If
 
-        If calcVerysFirstPart = "MAX" Then
+        If strFunction = "MAX" Then
             calcNoWhere = String.Format("MAX({0})", strFunctionArgs)
         End If
 
-        If calcVerysFirstPart = "MIN" Then
+        If strFunction = "MIN" Then
             calcNoWhere = String.Format("MIN({0})", strFunctionArgs)
         End If
 
 
-        If calcVerysFirstPart = "MONTHADD" Then
+        If strFunction = "MONTHADD" Then
             'this is going to be difficult to do in inline excel formula without a userdefined VBA function
             'because none of the MID, YEAR, MONTH and DATE functions will accept a calc value as argument
             'so we have to do our own algorthim
@@ -338,7 +338,7 @@ Public Class Variable
             calcNoWhere = toReturn
         End If
 
-        If calcVerysFirstPart = "FORMATDATE" Then
+        If strFunction = "FORMATDATE" Then
             Dim toReturn As String, intDateCommaPosn As Int32, dateCalc As String, dateFormatCalc As String
 
             intDateCommaPosn = InStr(strFunctionArgs, ",")
@@ -355,7 +355,7 @@ Public Class Variable
             calcNoWhere = "TEXT(" & dateCalc & ", " & dateFormatCalc & ")"
         End If
 
-        If calcVerysFirstPart = "FORMATYMDPERIOD" Then
+        If strFunction = "FORMATYMDPERIOD" Then
             Dim toReturn As String, intDateCommaPosn As Int32, dateCalc As String, dateFormatCalc As String
 
             intDateCommaPosn = InStr(strFunctionArgs, ",")
@@ -375,37 +375,37 @@ Public Class Variable
             calcNoWhere = "TEXT(" & dateCalc & ", " & dateFormatCalc & ")"
         End If
 
-        If calcVerysFirstPart = "CONVERT_INTYMDDATE_TODATE" Then
+        If strFunction = "CONVERT_INTYMDDATE_TODATE" Then
             Dim toReturn As String, intDateCommaPosn As Int32, dateCalc As String, dateFormatCalc As String
 
             calcNoWhere = "DATE(MID(" & strFunctionArgs & ", 1, 4), MID(" & strFunctionArgs & ", 5, 2), MID(" & strFunctionArgs & ", 7, 2))"
         End If
 
 
-        If calcVerysFirstPart = "CONCAT" Then
-            Dim toReturn As String, intDateCommaPosn As Int32, dateCalc As String, nMonthsCalc As String
+        If strFunction = "CONCAT" Then
+            Dim toReturn As String, intCommaPosn As Int32, firstArgCalc As String, secondArgCalc As String
 
-            intDateCommaPosn = InStr(strFunctionArgs, ",")
-            dateCalc = Left(strFunctionArgs, intDateCommaPosn - 1)
-            nMonthsCalc = Mid(strFunctionArgs, intDateCommaPosn + 1)
-            mstrFuncArg1 = dateCalc
-            mstrFuncArg2 = nMonthsCalc
+            intCommaPosn = InStr(strFunctionArgs, ",")
+            firstArgCalc = Left(strFunctionArgs, intCommaPosn - 1)
+            secondArgCalc = Mid(strFunctionArgs, intCommaPosn + 1)
+            mstrFuncArg1 = firstArgCalc
+            mstrFuncArg2 = secondArgCalc
 
             ' Only the first comma splits, so any further arguments stay inside the second
             ' part.
-            toReturn = "CONCATENATE(" & dateCalc & ", " & nMonthsCalc & ")"
+            toReturn = "CONCATENATE(" & firstArgCalc & ", " & secondArgCalc & ")"
 
             calcNoWhere = toReturn
         End If
 
-        If calcVerysFirstPart = "DISTINCTLIST" Then
+        If strFunction = "DISTINCTLIST" Then
             'value here is the name of the list that will serve as the global list of unique values
 
-            Dim toReturn As String, intDateCommaPosn As Int32, rangeCalc As String, columnCalc As String
+            Dim toReturn As String, intCommaPosn As Int32, rangeCalc As String, columnCalc As String
 
-            intDateCommaPosn = InStr(strFunctionArgs, ",")
-            rangeCalc = Left(strFunctionArgs, intDateCommaPosn - 1)
-            columnCalc = Mid(strFunctionArgs, intDateCommaPosn + 1)
+            intCommaPosn = InStr(strFunctionArgs, ",")
+            rangeCalc = Left(strFunctionArgs, intCommaPosn - 1)
+            columnCalc = Mid(strFunctionArgs, intCommaPosn + 1)
             mstrFuncArg1 = rangeCalc
             mstrFuncArg2 = columnCalc
 
