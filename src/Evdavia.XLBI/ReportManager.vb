@@ -189,7 +189,7 @@ Public Class ReportManager
         End If
         ' The part is keyed by the fixed report prefix, a "|" separator and the report name.
         ' GetReportNameList matches on the same prefix.
-        xmlPart = GetCustomXMLPartForSerialisedXLBIObject(mobjWB, "b1bebbbb-a07c-4791-a7eb-1df0307fd73c|" & reportName)
+        xmlPart = GetCustomXMLPartForSerialisedXLBIObject(mobjWB, ReportDefinition.BASE_ID & "|" & reportName)
         xmlPart.Delete()
 
     End Sub
@@ -264,7 +264,7 @@ Public Class ReportManager
                         ' A part counts as a report when its root ID attribute starts with the
                         ' report prefix, compared without regard to case. Other parts, such as the
                         ' tree-info part, are ignored.
-                        If oXMLDoc.DocumentElement.Attributes(lngAttrIndex).Text.ToString.ToUpper Like "b1bebbbb-a07c-4791-a7eb-1df0307fd73c".ToUpper & "*" Then
+                        If oXMLDoc.DocumentElement.Attributes(lngAttrIndex).Text.ToString.ToUpper Like ReportDefinition.BASE_ID.ToUpper & "*" Then
 
                             ' The same attributes are scanned again, this time for NAME, and the
                             ' part's report name is taken from it.

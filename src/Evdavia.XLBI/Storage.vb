@@ -136,12 +136,12 @@ Class Storage
 		Dim rngRow As Object
 		Dim keyRow As Object
 
-		Do While lRow <= 65000
-			rngRow = gStorageSheet.Cells(lRow, 1)
+		Do While lRow <= MAX_ROWS
+			rngRow = gStorageSheet.Cells(lRow, COL_SECTION)
 			If rngRow.Value = "" Then
 				Exit Do
 			Else
-				rngRow = gStorageSheet.Cells(lRow, 1)
+				rngRow = gStorageSheet.Cells(lRow, COL_SECTION)
 				If rngRow.Value = section Then
 					keyRow = gStorageSheet.Cells(lRow, COL_KEY)
 					If keyRow.Value = key Then
@@ -168,11 +168,11 @@ Class Storage
 		If bFound = False Then
 			' When nothing matched, lRow is the first empty row, so the new record extends the
 			' contiguous block.
-			rngRow = gStorageSheet.Cells(lRow, 1)
+			rngRow = gStorageSheet.Cells(lRow, COL_SECTION)
 			rngRow.Value = section
 
 
-			keyRow = gStorageSheet.Cells(lRow, 2)
+			keyRow = gStorageSheet.Cells(lRow, COL_ID)
 			keyRow.Value = Guid.NewGuid.ToString()
 
 			keyRow = gStorageSheet.Cells(lRow, COL_KEY)

@@ -93,7 +93,7 @@ Public Module modExcelUtilities
         Dim FirstCol As Long, LastCol As Long
         ' -4161 is xlToRight, so LastCol stops at the first blank cell to the right of the used
         ' range's top-left cell.
-        Dim EndCol As Long = -4161
+        Dim EndCol As Long = xlToRight
         Dim TheSheet As Object
         Dim Result As String
 
@@ -155,8 +155,8 @@ Public Module modExcelUtilities
 
         Dim RowLast As Long
         ' -4121 is xlDown and -4162 is xlUp.
-        Dim TopLastOff As Long = -4121
-        Dim TopLastOn As Long = -4162
+        Dim TopLastOff As Long = xlDown
+        Dim TopLastOn As Long = xlUp
 
         Dim RestoreSheet As Object
         Dim TheSheet As Object, rngLast As Object, rngLastTest As Object
