@@ -24,8 +24,7 @@ Public Class ExcelBI
     ''' </summary>
     Public ReadOnly Property GetColumnSetManager As ColumnSetManager_OLD
         Get
-            Dim columnSetMngr As New ColumnSetManager_OLD(mobjWB, mstrDataSheetName)
-            Return columnSetMngr
+            Return New ColumnSetManager_OLD(mobjWB, mstrDataSheetName)
         End Get
     End Property
 

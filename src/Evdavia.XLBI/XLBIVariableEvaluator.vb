@@ -300,7 +300,7 @@ Public Class Variable
             'so we have to do our own algorthim
             'for simplicity sakes, I am going to return the fnction as
             'DATE(YEAR(DATE) + 0 , MONTH(DATE) + 1 , DATE(YEAR(DATE) , MONTH(DATE) + 1,1) DAY)
-            Dim toReturn As String, intDateCommaPosn As Int32, dateCalc As String, nMonthsCalc As String
+            Dim intDateCommaPosn As Int32, dateCalc As String, nMonthsCalc As String
             Dim yearCalc As String
             Dim monthCalc As String
             Dim dayCalc As String
@@ -333,9 +333,7 @@ Public Class Variable
             ' embeds both of them.
             dayCalc = String.Format(dayCalc, "{31,28,31,30,31,30,31,31,30,31,30,31}", monthCalc, yearCalc)
 
-            toReturn = String.Format("DATE({0},{1},{2})", yearCalc, monthCalc, dayCalc)
-
-            calcNoWhere = toReturn
+            calcNoWhere = String.Format("DATE({0},{1},{2})", yearCalc, monthCalc, dayCalc)
         End If
 
         If strFunction = "FORMATDATE" Then
@@ -383,7 +381,7 @@ Public Class Variable
 
 
         If strFunction = "CONCAT" Then
-            Dim toReturn As String, intCommaPosn As Int32, firstArgCalc As String, secondArgCalc As String
+            Dim intCommaPosn As Int32, firstArgCalc As String, secondArgCalc As String
 
             intCommaPosn = InStr(strFunctionArgs, ",")
             firstArgCalc = Left(strFunctionArgs, intCommaPosn - 1)
@@ -393,15 +391,13 @@ Public Class Variable
 
             ' Only the first comma splits, so any further arguments stay inside the second
             ' part.
-            toReturn = "CONCATENATE(" & firstArgCalc & ", " & secondArgCalc & ")"
-
-            calcNoWhere = toReturn
+            calcNoWhere = "CONCATENATE(" & firstArgCalc & ", " & secondArgCalc & ")"
         End If
 
         If strFunction = "DISTINCTLIST" Then
             'value here is the name of the list that will serve as the global list of unique values
 
-            Dim toReturn As String, intCommaPosn As Int32, rangeCalc As String, columnCalc As String
+            Dim intCommaPosn As Int32, rangeCalc As String, columnCalc As String
 
             intCommaPosn = InStr(strFunctionArgs, ",")
             rangeCalc = Left(strFunctionArgs, intCommaPosn - 1)
@@ -412,8 +408,7 @@ Public Class Variable
             ' The formula is only a name built from the variable name as the renderer builds it,
             ' so @@GLOBAL_MY X gives XLGENIE_GLOBAL_MY_X. The range and column are kept in
             ' FuncArg1 and FuncArg2 for callers.
-            toReturn = SafeIDMaker.GetSafeID("XLGENIE_GLOBAL_" & Replace(Me.Name, "@@GLOBAL_", "", , , CompareMethod.Binary))
-            calcNoWhere = toReturn
+            calcNoWhere = SafeIDMaker.GetSafeID("XLGENIE_GLOBAL_" & Replace(Me.Name, "@@GLOBAL_", "", , , CompareMethod.Binary))
         End If
 
 
