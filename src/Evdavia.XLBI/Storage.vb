@@ -136,12 +136,12 @@ Class Storage
 		Dim rngRow As Object
 		Dim keyRow As Object
 
-		Do While lRow <= 65000
-			rngRow = gStorageSheet.Cells(lRow, 1)
+		Do While lRow <= MAX_ROWS
+			rngRow = gStorageSheet.Cells(lRow, COL_SECTION)
 			If rngRow.Value = "" Then
 				Exit Do
 			Else
-				rngRow = gStorageSheet.Cells(lRow, 1)
+				rngRow = gStorageSheet.Cells(lRow, COL_SECTION)
 				If rngRow.Value = section Then
 					keyRow = gStorageSheet.Cells(lRow, COL_KEY)
 					If keyRow.Value = key Then
@@ -168,11 +168,11 @@ Class Storage
 		If bFound = False Then
 			' When nothing matched, lRow is the first empty row, so the new record extends the
 			' contiguous block.
-			rngRow = gStorageSheet.Cells(lRow, 1)
+			rngRow = gStorageSheet.Cells(lRow, COL_SECTION)
 			rngRow.Value = section
 
 
-			keyRow = gStorageSheet.Cells(lRow, 2)
+			keyRow = gStorageSheet.Cells(lRow, COL_ID)
 			keyRow.Value = Guid.NewGuid.ToString()
 
 			keyRow = gStorageSheet.Cells(lRow, COL_KEY)
@@ -214,12 +214,12 @@ Class Storage
 	''' Returns an empty StorageRec, with every field Nothing, when no row matches.
 	''' </summary>
 	Public Shared Function GetSettingByID(section As String, ID As String) As StorageRec
-		Dim TM As List(Of StorageRec)
+		Dim lstRecs As List(Of StorageRec)
 		Dim SR As New StorageRec
 
-		TM = GetSectionSettings(section, IGNORE_KEY_FILTER, ID)
-		If TM.Count > 0 Then
-			SR = TM(0)
+		lstRecs = GetSectionSettings(section, IGNORE_KEY_FILTER, ID)
+		If lstRecs.Count > 0 Then
+			SR = lstRecs(0)
 		End If
 
 		Return SR
@@ -227,12 +227,12 @@ Class Storage
 	End Function
 
 	Public Shared Function GetSettingByKey(section As String, key As String) As StorageRec
-		Dim TM As List(Of StorageRec)
+		Dim lstRecs As List(Of StorageRec)
 		Dim SR As New StorageRec
 
-		TM = GetSectionSettings(section, key, IGNORE_ID_FILTER)
-		If TM.Count > 0 Then
-			SR = TM(0)
+		lstRecs = GetSectionSettings(section, key, IGNORE_ID_FILTER)
+		If lstRecs.Count > 0 Then
+			SR = lstRecs(0)
 		End If
 
 		Return SR
@@ -244,13 +244,13 @@ Class Storage
 	''' </summary>
 	Public Shared Function GetSectionSettings(ByVal section As String, Optional keyFilter As String = IGNORE_KEY_FILTER, Optional idFilter As String = IGNORE_ID_FILTER) As List(Of StorageRec)
 
-		Dim TM As List(Of StorageRec)
+		Dim lstRecs As List(Of StorageRec)
 		Dim SR As StorageRec
 		Dim row As Integer = 1
 		Dim RowRng As Object
 		Dim Passed As Boolean = False
 
-		TM = New List(Of StorageRec)
+		lstRecs = New List(Of StorageRec)
 
 		Do While row <= MAX_ROWS
 			RowRng = gStorageSheet.Cells(row, COL_SECTION)
@@ -297,7 +297,7 @@ Class Storage
 						SR.Value9 = gStorageSheet.Cells(row, COL_V9).Value
 						SR.Value10 = gStorageSheet.Cells(row, COL_V10).Value
 
-						TM.Add(SR)
+						lstRecs.Add(SR)
 
 						If keyFilter <> IGNORE_KEY_FILTER Or idFilter <> IGNORE_ID_FILTER Then 'Looking for one
 							Exit Do
@@ -309,7 +309,7 @@ Class Storage
 			row += 1
 		Loop
 
-		Return TM
+		Return lstRecs
 	End Function
 
 End Class

@@ -65,14 +65,14 @@ Public Class StringTokenizer
     ''' </summary>
     Public Function GetUntokenizedExpressionFromExpressionUsingCurrentTokens(ByVal expressionUsingCurrentTokens As String) As String
         ' changed this to do the replacements in reverse order.
-        Dim untokenizedExpution As String = expressionUsingCurrentTokens
+        Dim untokenizedExpression As String = expressionUsingCurrentTokens
         If mlstTokenValueMap.Count >= 1 Then
             For i As Long = Me.mlstTokenValueMap.Count - 1 To 0 Step -1
                 Dim tokVal As TokenActualValuePair = mlstTokenValueMap.Item(i)
-                untokenizedExpution = untokenizedExpution.Replace(tokVal.Token, tokVal.ActualValue)
+                untokenizedExpression = untokenizedExpression.Replace(tokVal.Token, tokVal.ActualValue)
             Next
         End If
-        Return untokenizedExpution
+        Return untokenizedExpression
     End Function
 
 
@@ -101,7 +101,7 @@ Public Class StringTokenizer
 
         Dim strTmpExpression As String = mstrExpression
         Dim blnFinishedTokenizing As Boolean = False
-        Dim nodMatchCounter As Integer = 1
+        Dim intTokenCounter As Integer = 1
         Dim blnInValueDelimitedString As Boolean = False
         Dim strCurrentToken As String = ""
         Dim strCurrentValue As String = ""
@@ -136,13 +136,13 @@ Public Class StringTokenizer
                             ' Token n holds n+5 Ø marks, e.g. the first is «ØØØØØØ» and the
                             ' second «ØØØØØØØ». The closing » keeps a shorter token from
                             ' matching inside a longer one.
-                            For j As Integer = 1 To nodMatchCounter + 5
+                            For j As Integer = 1 To intTokenCounter + 5
                                 strCurrentToken &= "Ø"
                             Next
                             strCurrentToken = "«" & strCurrentToken & "»"
                             ' The counter is not reset between passes, so tokens stay unique
                             ' across them.
-                            nodMatchCounter += 1
+                            intTokenCounter += 1
 
                             blnFinishedTokenizing = False
 
