@@ -1136,11 +1136,11 @@ namespace FRxConversionAssistant
         {
             // The rebuild clears the grid cells and the mapping fields on each RawColumnDetail.
             ReloadColumnLayout();
-            foreach (DataGridViewColumn thisform in dgvwColumnLayout.Columns)
+            foreach (DataGridViewColumn thiscol in dgvwColumnLayout.Columns)
             {
-                if (thisform.Tag is RawColumnDetail)
+                if (thiscol.Tag is RawColumnDetail)
                 {
-                    RawColumnDetail rcd = thisform.Tag as RawColumnDetail;
+                    RawColumnDetail rcd = thiscol.Tag as RawColumnDetail;
                     foreach (ProcessedColumnLayoutItem pcli in pcl.ProcessedColumns)
                     {
                         if (rcd.Column_Number == pcli.ColumnNumber)
@@ -1151,14 +1151,14 @@ namespace FRxConversionAssistant
                                 {
                                     if (convcolumn.GenieColumnID == pcli.GenieColumnName)
                                     {
-                                        SetGenieColumn(thisform, convcolumn);
+                                        SetGenieColumn(thiscol, convcolumn);
                                         break;
                                     }
                                 }
                             }
                             else if (!string.IsNullOrEmpty(pcli.GenieCalculation))
                             {
-                                SetGenieCalculation(thisform, pcli.GUICalculation, pcli.GenieCalculation);
+                                SetGenieCalculation(thiscol, pcli.GUICalculation, pcli.GenieCalculation);
                             }
                         }
                     }
