@@ -998,18 +998,18 @@ namespace FRxConversionAssistant
                                         }
                                     }
 
-                                    CalcGroup dg = new CalcGroup();
-                                    dg.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
-                                    dg.Name = rowdetail.Description + modifier;
-                                    dg.Name = FixDescriptionForGenieUISpacerBug(dg.Name);
-                                    dg.SwitchSign = false;
-                                    dg.Calculation = "0";
-                                    dg.HandleDivByZero = true;
+                                    CalcGroup grp = new CalcGroup();
+                                    grp.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
+                                    grp.Name = rowdetail.Description + modifier;
+                                    grp.Name = FixDescriptionForGenieUISpacerBug(grp.Name);
+                                    grp.SwitchSign = false;
+                                    grp.Calculation = "0";
+                                    grp.HandleDivByZero = true;
                                     if (rowdetail.Related_Rows.Contains("%"))
                                     {
-                                        dg.CustomDefaultNumberFormat = "0.00%;[Red](0.00%)";
+                                        grp.CustomDefaultNumberFormat = "0.00%;[Red](0.00%)";
                                     }
-                                    rowFormatSet.AddCalculatedGroup(dg);
+                                    rowFormatSet.AddCalculatedGroup(grp);
                                 }
                             }
                             else
