@@ -1528,7 +1528,7 @@ namespace FRxConversionAssistant
 
             frmProgress frm = new frmProgress();
 
-            int countrowsdone = dgvwRowFormat.Rows.Count;
+            int rowcount = dgvwRowFormat.Rows.Count;
             int rowsiterated = 0;
             frm.Text = "Autolinking accounts...";
             frm.SetProgress(0, "");
@@ -1542,7 +1542,7 @@ namespace FRxConversionAssistant
                     if (row.Cells[_designeraccountlinkcolindex] is DataGridViewImageCell) //skip rows that we know aren't linkable
                     {
                         rowsiterated++;
-                        frm.SetProgress((int)(((double)rowsiterated / (double)countrowsdone) * 100), "");
+                        frm.SetProgress((int)(((double)rowsiterated / (double)rowcount) * 100), "");
                         continue;
                     }
                     RawRowFormatDetail rowdetail = row.Tag as RawRowFormatDetail;
@@ -1554,7 +1554,7 @@ namespace FRxConversionAssistant
                             subtractionemulationlist.Add(rowdetail);
                     }
                     rowsiterated++;
-                    frm.SetProgress((int)(((double)rowsiterated / (double)countrowsdone) * 100), "");
+                    frm.SetProgress((int)(((double)rowsiterated / (double)rowcount) * 100), "");
 
                 }
             }
