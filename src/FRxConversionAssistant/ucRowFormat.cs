@@ -1611,8 +1611,8 @@ namespace FRxConversionAssistant
                                 if (found)
                                 {
                                     RawRowFormatDetail duplicaterowdetail = (RawRowFormatDetail)incheck.Tag;
-                                    string description = duplicaterowdetail.Row_Label;
-                                    AddWarning(thisrow, "Duplicate account links not supported, only first appearance of account within this row format has been linked. Account(s) within this row’s Link to GL rule also appear with the following rows: " + description);
+                                    string rowlabel = duplicaterowdetail.Row_Label;
+                                    AddWarning(thisrow, "Duplicate account links not supported, only first appearance of account within this row format has been linked. Account(s) within this row’s Link to GL rule also appear with the following rows: " + rowlabel);
                                 }
                             }
                         }
