@@ -104,8 +104,7 @@ namespace FRxConversionAssistant
             dgvwReportingTree.MultiSelect = false;
             // Rules are always read through this index, so it must be set after
             // InitializeComponent has added the five grid columns. With that layout it resolves to
-            // 4, the "Designer Tree Account Filter" column that PreviewData also reads directly as
-            // Cells[4].
+            // 4, the "Designer Tree Account Filter" column.
             _genierulecolindex = dgvwReportingTree.Columns.Count - 1;
         }
 
@@ -286,7 +285,7 @@ namespace FRxConversionAssistant
             // A row's Tag is its TreeNode, and that node's Tag is the RawTreeDetail it was created
             // from.
             Sage.FRxDataObjects.RawTreeDetail aetreenodetag = (Sage.FRxDataObjects.RawTreeDetail)(row.Tag as TreeNode).Tag;
-            executeableFilter.BusinessRule = (string)row.Cells[4].Value;
+            executeableFilter.BusinessRule = (string)row.Cells[this._genierulecolindex].Value;
             executeableFilter.CompanyCode = (string)row.Cells[0].Value;
             executeableFilter.SimpleFilterValue = executeableFilter.CompanyCode;
             ReportTreeEntity startingFrom = this.GetGenieTreeRoot();
