@@ -953,8 +953,7 @@ namespace FRxConversionAssistant
                         }
                         DataGroup dg = new DataGroup();
                         // IDs are Row_Number spelled out digit by digit, for example 12 becomes
-                        // "TWELVE"? No: it becomes "ONETWO". A Row_Number that is not numeric
-                        // throws here.
+                        // "ONETWO". A Row_Number that is not numeric throws here.
                         dg.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
                         dg.Name = rowdetail.Description + modifier;
                         dg.Name = FixDescriptionForGenieUISpacerBug(dg.Name);
