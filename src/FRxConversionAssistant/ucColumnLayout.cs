@@ -291,9 +291,7 @@ namespace FRxConversionAssistant
 
                     if (dgvwColumnLayout.SelectedCells.Count > 0 && dgvwColumnLayout.SelectedCells[0] is DataGridViewButtonCell)
                     {
-                        int selectedindex = dgvwColumnLayout.SelectedCells[0].ColumnIndex;
                         DataGridViewButtonCell cell = dgvwColumnLayout.SelectedCells[0] as DataGridViewButtonCell;
-                        object cellTag = cell.OwningColumn.Tag;
                         // The menu is only offered on the two mapping rows; other button cells are
                         // ignored.
                         if ((cell.OwningRow == _designercolumnrow) || (cell.OwningRow == _designercalculationrow))
@@ -341,7 +339,6 @@ namespace FRxConversionAssistant
         {
             if (dgvwColumnLayout.SelectedCells.Count > 0 && dgvwColumnLayout.SelectedCells[0] is DataGridViewButtonCell)
             {
-                int selectedindex = dgvwColumnLayout.SelectedCells[0].ColumnIndex;
                 DataGridViewButtonCell cell = dgvwColumnLayout.SelectedCells[0] as DataGridViewButtonCell;
                 RawColumnDetail rcd = cell.OwningColumn.Tag as RawColumnDetail;
                 if (cell.OwningRow == _designercolumnrow)
