@@ -539,7 +539,7 @@ namespace FRxConversionAssistant
                 // becomes the quotient of the higher letters.
                 dividerememainder = rem % 26;
                 long rem2 = 0;
-                rem = (int)Math.DivRem((long)rem, 26, out rem2);
+                rem = (int)Math.DivRem(rem, 26, out rem2);
                 if (rem > 0)
                 {
                     // Quotients above 26 need more than one leading letter, so they are converted
