@@ -441,18 +441,18 @@ namespace FRxConversionAssistant
         }
 
         /// <summary>
-        /// Maps a detail column to a formula. guiculation is the text shown and edited in the
+        /// Maps a detail column to a formula. guicalculation is the text shown and edited in the
         /// calculator, and geniecalculation is what gets exported. GenieColumn becomes the
         /// spreadsheet-style title of the old column number, for example 28 gives "AB". The ID is
         /// built from the detail's position plus 1000, so the first detail gives "ONEZEROZEROZERO".
         /// Column_Number must parse as an integer, or this throws.
         /// </summary>
-        private void SetGenieCalculation(DataGridViewColumn gridcolumn, string guiculation, string geniecalculation)
+        private void SetGenieCalculation(DataGridViewColumn gridcolumn, string guicalculation, string geniecalculation)
         {
             RawColumnDetail rcd = gridcolumn.Tag as RawColumnDetail;
             DataGridViewButtonCell cell = _designercalculationrow.Cells[gridcolumn.Index] as DataGridViewButtonCell;
-            cell.Value = guiculation;
-            cell.Tag = guiculation;
+            cell.Value = guicalculation;
+            cell.Tag = guicalculation;
             rcd.GenieColumn = GetColumnTitleFromColumnNumber(int.Parse(rcd.Column_Number));
             rcd.GenieCalculation = geniecalculation;
             // IndexOf compares by reference here, so rcd must be an element of
