@@ -531,7 +531,7 @@ namespace FRxConversionAssistant
         /// </summary>
         private List<KeyValuePair<int, ReportTreeEntity>> GetGenieTreeNodesAsList(int level, ReportTreeEntity startNode)
         {
-            List<KeyValuePair<int, ReportTreeEntity>> taskNodes = new List<KeyValuePair<int, ReportTreeEntity>>();
+            List<KeyValuePair<int, ReportTreeEntity>> nodelist = new List<KeyValuePair<int, ReportTreeEntity>>();
             
             // If Index Position At 0, Give Them The GENIE TreeEntityCollection
             TreeEntityCollection nodes = startNode.Children;
@@ -539,11 +539,11 @@ namespace FRxConversionAssistant
             // Load The TreeEntities And Draw The Nodes
             foreach (ReportTreeEntity child in nodes)
             {
-                taskNodes.Add(new KeyValuePair<int, ReportTreeEntity>(level, child));
-                taskNodes.AddRange(this.GetGenieTreeNodesAsList(level + 1, child));
+                nodelist.Add(new KeyValuePair<int, ReportTreeEntity>(level, child));
+                nodelist.AddRange(this.GetGenieTreeNodesAsList(level + 1, child));
             }
 
-            return taskNodes;
+            return nodelist;
         }
 
         /// <summary>
@@ -551,7 +551,7 @@ namespace FRxConversionAssistant
         /// </summary>
         private List<KeyValuePair<int, TreeNode>> GetTreeNodesAsList(int level, TreeNode startNode)
         {
-            List<KeyValuePair<int, TreeNode>> taskNodes = new List<KeyValuePair<int, TreeNode>>();
+            List<KeyValuePair<int, TreeNode>> nodelist = new List<KeyValuePair<int, TreeNode>>();
 
             // If Index Position At 0, Give Them The GUI TreeEntityCollection
             TreeNodeCollection nodes = null;
@@ -566,11 +566,11 @@ namespace FRxConversionAssistant
 
             foreach (TreeNode child in nodes)
             {
-                taskNodes.Add(new KeyValuePair<int, TreeNode>(level, child));
-                taskNodes.AddRange(this.GetTreeNodesAsList(level + 1, child));
+                nodelist.Add(new KeyValuePair<int, TreeNode>(level, child));
+                nodelist.AddRange(this.GetTreeNodesAsList(level + 1, child));
             }
 
-            return taskNodes;
+            return nodelist;
         }
 
         /// <summary>
