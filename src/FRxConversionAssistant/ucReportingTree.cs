@@ -771,10 +771,10 @@ namespace FRxConversionAssistant
             Sage.FRxDataObjects.RawTreeDetail frxtreenode = node.Tag as Sage.FRxDataObjects.RawTreeDetail;
            
             ReportTreeEntity newParent = new ReportTreeEntity();
-            DataGridViewRow gliaerow = this.GetRowForTreeNode(node);
+            DataGridViewRow noderow = this.GetRowForTreeNode(node);
             // The business rule comes from the grid row, not the RawTree detail, so the filter
             // shown in the grid is what takes part in matching.
-            newParent.BusinessRule = (string)gliaerow.Cells[this._genierulecolindex].Value;
+            newParent.BusinessRule = (string)noderow.Cells[this._genierulecolindex].Value;
             newParent.CompanyCode = frxtreenode.Company_Code;
             newParent.SimpleFilterValue = newParent.CompanyCode;
             newParent.Name = frxtreenode.Unit_Code;
@@ -800,11 +800,11 @@ namespace FRxConversionAssistant
             {
                 // Every tree node needs a grid row tagged with it, or reading the rule fails.
                 // LoadTree ensures this by adding a row for each node.
-                DataGridViewRow gliaerow = this.GetRowForTreeNode(node);
+                DataGridViewRow noderow = this.GetRowForTreeNode(node);
                 Sage.FRxDataObjects.RawTreeDetail frxtreenode = node.Tag as Sage.FRxDataObjects.RawTreeDetail;
 
                 ReportTreeEntity newParent = new ReportTreeEntity();
-                newParent.BusinessRule = (string)gliaerow.Cells[this._genierulecolindex].Value;
+                newParent.BusinessRule = (string)noderow.Cells[this._genierulecolindex].Value;
                 newParent.CompanyCode = frxtreenode.Company_Code;
                 newParent.SimpleFilterValue = newParent.CompanyCode;
                 newParent.Name = frxtreenode.Unit_Code;
