@@ -291,9 +291,7 @@ namespace FRxConversionAssistant
 
                     if (dgvwColumnLayout.SelectedCells.Count > 0 && dgvwColumnLayout.SelectedCells[0] is DataGridViewButtonCell)
                     {
-                        int selectedindex = dgvwColumnLayout.SelectedCells[0].ColumnIndex;
                         DataGridViewButtonCell cell = dgvwColumnLayout.SelectedCells[0] as DataGridViewButtonCell;
-                        object cellTag = cell.OwningColumn.Tag;
                         // The menu is only offered on the two mapping rows; other button cells are
                         // ignored.
                         if ((cell.OwningRow == _designercolumnrow) || (cell.OwningRow == _designercalculationrow))
@@ -341,7 +339,6 @@ namespace FRxConversionAssistant
         {
             if (dgvwColumnLayout.SelectedCells.Count > 0 && dgvwColumnLayout.SelectedCells[0] is DataGridViewButtonCell)
             {
-                int selectedindex = dgvwColumnLayout.SelectedCells[0].ColumnIndex;
                 DataGridViewButtonCell cell = dgvwColumnLayout.SelectedCells[0] as DataGridViewButtonCell;
                 RawColumnDetail rcd = cell.OwningColumn.Tag as RawColumnDetail;
                 if (cell.OwningRow == _designercolumnrow)
@@ -444,18 +441,18 @@ namespace FRxConversionAssistant
         }
 
         /// <summary>
-        /// Maps a detail column to a formula. guiculation is the text shown and edited in the
+        /// Maps a detail column to a formula. guicalculation is the text shown and edited in the
         /// calculator, and geniecalculation is what gets exported. GenieColumn becomes the
         /// spreadsheet-style title of the old column number, for example 28 gives "AB". The ID is
         /// built from the detail's position plus 1000, so the first detail gives "ONEZEROZEROZERO".
         /// Column_Number must parse as an integer, or this throws.
         /// </summary>
-        private void SetGenieCalculation(DataGridViewColumn gridcolumn, string guiculation, string geniecalculation)
+        private void SetGenieCalculation(DataGridViewColumn gridcolumn, string guicalculation, string geniecalculation)
         {
             RawColumnDetail rcd = gridcolumn.Tag as RawColumnDetail;
             DataGridViewButtonCell cell = _designercalculationrow.Cells[gridcolumn.Index] as DataGridViewButtonCell;
-            cell.Value = guiculation;
-            cell.Tag = guiculation;
+            cell.Value = guicalculation;
+            cell.Tag = guicalculation;
             rcd.GenieColumn = GetColumnTitleFromColumnNumber(int.Parse(rcd.Column_Number));
             rcd.GenieCalculation = geniecalculation;
             // IndexOf compares by reference here, so rcd must be an element of
@@ -542,7 +539,7 @@ namespace FRxConversionAssistant
                 // becomes the quotient of the higher letters.
                 dividerememainder = rem % 26;
                 long rem2 = 0;
-                rem = (int)Math.DivRem((long)rem, 26, out rem2);
+                rem = (int)Math.DivRem(rem, 26, out rem2);
                 if (rem > 0)
                 {
                     // Quotients above 26 need more than one leading letter, so they are converted
@@ -1136,11 +1133,11 @@ namespace FRxConversionAssistant
         {
             // The rebuild clears the grid cells and the mapping fields on each RawColumnDetail.
             ReloadColumnLayout();
-            foreach (DataGridViewColumn thisform in dgvwColumnLayout.Columns)
+            foreach (DataGridViewColumn thiscol in dgvwColumnLayout.Columns)
             {
-                if (thisform.Tag is RawColumnDetail)
+                if (thiscol.Tag is RawColumnDetail)
                 {
-                    RawColumnDetail rcd = thisform.Tag as RawColumnDetail;
+                    RawColumnDetail rcd = thiscol.Tag as RawColumnDetail;
                     foreach (ProcessedColumnLayoutItem pcli in pcl.ProcessedColumns)
                     {
                         if (rcd.Column_Number == pcli.ColumnNumber)
@@ -1151,14 +1148,14 @@ namespace FRxConversionAssistant
                                 {
                                     if (convcolumn.GenieColumnID == pcli.GenieColumnName)
                                     {
-                                        SetGenieColumn(thisform, convcolumn);
+                                        SetGenieColumn(thiscol, convcolumn);
                                         break;
                                     }
                                 }
                             }
                             else if (!string.IsNullOrEmpty(pcli.GenieCalculation))
                             {
-                                SetGenieCalculation(thisform, pcli.GUICalculation, pcli.GenieCalculation);
+                                SetGenieCalculation(thiscol, pcli.GUICalculation, pcli.GenieCalculation);
                             }
                         }
                     }

@@ -104,8 +104,7 @@ namespace FRxConversionAssistant
             dgvwReportingTree.MultiSelect = false;
             // Rules are always read through this index, so it must be set after
             // InitializeComponent has added the five grid columns. With that layout it resolves to
-            // 4, the "Designer Tree Account Filter" column that PreviewData also reads directly as
-            // Cells[4].
+            // 4, the "Designer Tree Account Filter" column.
             _genierulecolindex = dgvwReportingTree.Columns.Count - 1;
         }
 
@@ -286,7 +285,7 @@ namespace FRxConversionAssistant
             // A row's Tag is its TreeNode, and that node's Tag is the RawTreeDetail it was created
             // from.
             Sage.FRxDataObjects.RawTreeDetail aetreenodetag = (Sage.FRxDataObjects.RawTreeDetail)(row.Tag as TreeNode).Tag;
-            executeableFilter.BusinessRule = (string)row.Cells[4].Value;
+            executeableFilter.BusinessRule = (string)row.Cells[this._genierulecolindex].Value;
             executeableFilter.CompanyCode = (string)row.Cells[0].Value;
             executeableFilter.SimpleFilterValue = executeableFilter.CompanyCode;
             ReportTreeEntity startingFrom = this.GetGenieTreeRoot();
@@ -532,7 +531,7 @@ namespace FRxConversionAssistant
         /// </summary>
         private List<KeyValuePair<int, ReportTreeEntity>> GetGenieTreeNodesAsList(int level, ReportTreeEntity startNode)
         {
-            List<KeyValuePair<int, ReportTreeEntity>> taskNodes = new List<KeyValuePair<int, ReportTreeEntity>>();
+            List<KeyValuePair<int, ReportTreeEntity>> nodelist = new List<KeyValuePair<int, ReportTreeEntity>>();
             
             // If Index Position At 0, Give Them The GENIE TreeEntityCollection
             TreeEntityCollection nodes = startNode.Children;
@@ -540,11 +539,11 @@ namespace FRxConversionAssistant
             // Load The TreeEntities And Draw The Nodes
             foreach (ReportTreeEntity child in nodes)
             {
-                taskNodes.Add(new KeyValuePair<int, ReportTreeEntity>(level, child));
-                taskNodes.AddRange(this.GetGenieTreeNodesAsList(level + 1, child));
+                nodelist.Add(new KeyValuePair<int, ReportTreeEntity>(level, child));
+                nodelist.AddRange(this.GetGenieTreeNodesAsList(level + 1, child));
             }
 
-            return taskNodes;
+            return nodelist;
         }
 
         /// <summary>
@@ -552,7 +551,7 @@ namespace FRxConversionAssistant
         /// </summary>
         private List<KeyValuePair<int, TreeNode>> GetTreeNodesAsList(int level, TreeNode startNode)
         {
-            List<KeyValuePair<int, TreeNode>> taskNodes = new List<KeyValuePair<int, TreeNode>>();
+            List<KeyValuePair<int, TreeNode>> nodelist = new List<KeyValuePair<int, TreeNode>>();
 
             // If Index Position At 0, Give Them The GUI TreeEntityCollection
             TreeNodeCollection nodes = null;
@@ -567,11 +566,11 @@ namespace FRxConversionAssistant
 
             foreach (TreeNode child in nodes)
             {
-                taskNodes.Add(new KeyValuePair<int, TreeNode>(level, child));
-                taskNodes.AddRange(this.GetTreeNodesAsList(level + 1, child));
+                nodelist.Add(new KeyValuePair<int, TreeNode>(level, child));
+                nodelist.AddRange(this.GetTreeNodesAsList(level + 1, child));
             }
 
-            return taskNodes;
+            return nodelist;
         }
 
         /// <summary>
@@ -772,10 +771,10 @@ namespace FRxConversionAssistant
             Sage.FRxDataObjects.RawTreeDetail frxtreenode = node.Tag as Sage.FRxDataObjects.RawTreeDetail;
            
             ReportTreeEntity newParent = new ReportTreeEntity();
-            DataGridViewRow gliaerow = this.GetRowForTreeNode(node);
+            DataGridViewRow noderow = this.GetRowForTreeNode(node);
             // The business rule comes from the grid row, not the RawTree detail, so the filter
             // shown in the grid is what takes part in matching.
-            newParent.BusinessRule = (string)gliaerow.Cells[this._genierulecolindex].Value;
+            newParent.BusinessRule = (string)noderow.Cells[this._genierulecolindex].Value;
             newParent.CompanyCode = frxtreenode.Company_Code;
             newParent.SimpleFilterValue = newParent.CompanyCode;
             newParent.Name = frxtreenode.Unit_Code;
@@ -801,11 +800,11 @@ namespace FRxConversionAssistant
             {
                 // Every tree node needs a grid row tagged with it, or reading the rule fails.
                 // LoadTree ensures this by adding a row for each node.
-                DataGridViewRow gliaerow = this.GetRowForTreeNode(node);
+                DataGridViewRow noderow = this.GetRowForTreeNode(node);
                 Sage.FRxDataObjects.RawTreeDetail frxtreenode = node.Tag as Sage.FRxDataObjects.RawTreeDetail;
 
                 ReportTreeEntity newParent = new ReportTreeEntity();
-                newParent.BusinessRule = (string)gliaerow.Cells[this._genierulecolindex].Value;
+                newParent.BusinessRule = (string)noderow.Cells[this._genierulecolindex].Value;
                 newParent.CompanyCode = frxtreenode.Company_Code;
                 newParent.SimpleFilterValue = newParent.CompanyCode;
                 newParent.Name = frxtreenode.Unit_Code;

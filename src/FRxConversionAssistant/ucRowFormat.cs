@@ -953,8 +953,7 @@ namespace FRxConversionAssistant
                         }
                         DataGroup dg = new DataGroup();
                         // IDs are Row_Number spelled out digit by digit, for example 12 becomes
-                        // "TWELVE"? No: it becomes "ONETWO". A Row_Number that is not numeric
-                        // throws here.
+                        // "ONETWO". A Row_Number that is not numeric throws here.
                         dg.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
                         dg.Name = rowdetail.Description + modifier;
                         dg.Name = FixDescriptionForGenieUISpacerBug(dg.Name);
@@ -998,18 +997,18 @@ namespace FRxConversionAssistant
                                         }
                                     }
 
-                                    CalcGroup dg = new CalcGroup();
-                                    dg.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
-                                    dg.Name = rowdetail.Description + modifier;
-                                    dg.Name = FixDescriptionForGenieUISpacerBug(dg.Name);
-                                    dg.SwitchSign = false;
-                                    dg.Calculation = "0";
-                                    dg.HandleDivByZero = true;
+                                    CalcGroup grp = new CalcGroup();
+                                    grp.ID = GetNumberAsString(int.Parse(rowdetail.Row_Number));
+                                    grp.Name = rowdetail.Description + modifier;
+                                    grp.Name = FixDescriptionForGenieUISpacerBug(grp.Name);
+                                    grp.SwitchSign = false;
+                                    grp.Calculation = "0";
+                                    grp.HandleDivByZero = true;
                                     if (rowdetail.Related_Rows.Contains("%"))
                                     {
-                                        dg.CustomDefaultNumberFormat = "0.00%;[Red](0.00%)";
+                                        grp.CustomDefaultNumberFormat = "0.00%;[Red](0.00%)";
                                     }
-                                    rowFormatSet.AddCalculatedGroup(dg);
+                                    rowFormatSet.AddCalculatedGroup(grp);
                                 }
                             }
                             else
@@ -1528,7 +1527,7 @@ namespace FRxConversionAssistant
 
             frmProgress frm = new frmProgress();
 
-            int countrowsdone = dgvwRowFormat.Rows.Count;
+            int rowcount = dgvwRowFormat.Rows.Count;
             int rowsiterated = 0;
             frm.Text = "Autolinking accounts...";
             frm.SetProgress(0, "");
@@ -1542,7 +1541,7 @@ namespace FRxConversionAssistant
                     if (row.Cells[_designeraccountlinkcolindex] is DataGridViewImageCell) //skip rows that we know aren't linkable
                     {
                         rowsiterated++;
-                        frm.SetProgress((int)(((double)rowsiterated / (double)countrowsdone) * 100), "");
+                        frm.SetProgress((int)(((double)rowsiterated / (double)rowcount) * 100), "");
                         continue;
                     }
                     RawRowFormatDetail rowdetail = row.Tag as RawRowFormatDetail;
@@ -1554,7 +1553,7 @@ namespace FRxConversionAssistant
                             subtractionemulationlist.Add(rowdetail);
                     }
                     rowsiterated++;
-                    frm.SetProgress((int)(((double)rowsiterated / (double)countrowsdone) * 100), "");
+                    frm.SetProgress((int)(((double)rowsiterated / (double)rowcount) * 100), "");
 
                 }
             }
@@ -1611,8 +1610,8 @@ namespace FRxConversionAssistant
                                 if (found)
                                 {
                                     RawRowFormatDetail duplicaterowdetail = (RawRowFormatDetail)incheck.Tag;
-                                    string description = duplicaterowdetail.Row_Label;
-                                    AddWarning(thisrow, "Duplicate account links not supported, only first appearance of account within this row format has been linked. Account(s) within this row’s Link to GL rule also appear with the following rows: " + description);
+                                    string rowlabel = duplicaterowdetail.Row_Label;
+                                    AddWarning(thisrow, "Duplicate account links not supported, only first appearance of account within this row format has been linked. Account(s) within this row’s Link to GL rule also appear with the following rows: " + rowlabel);
                                 }
                             }
                         }
