@@ -28,8 +28,8 @@ namespace Sage.ReportObjects
             // commas inside it are not treated as separators.
             if (check.StartsWith("(SET") || check.StartsWith("SET"))
             {
-                var openpara = check.Count(x => x == Char.Parse("("));
-                var closedpara = check.Count(x => x == Char.Parse(")"));
+                var openpara = check.Count(x => x == '(');
+                var closedpara = check.Count(x => x == ')');
                 if (openpara != closedpara)
                 {
                     FoundInCompleteSET = true;
@@ -66,21 +66,21 @@ namespace Sage.ReportObjects
             {
                 if (!ReadingLinks && !IsIncompleteSET(Link.ToString()))
                 {
-                    if (linkText[z] == Char.Parse("-"))
+                    if (linkText[z] == '-')
                     {
                         Continue = true;
                         wasnegative = isnegative;
                         isnegative = true;
                         separatorFound = true;
                     }
-                    else if (linkText[z] == Char.Parse("+"))
+                    else if (linkText[z] == '+')
                     {
                         Continue = true;
                         wasnegative = isnegative;
                         isnegative = false;
                         separatorFound = true;
                     }
-                    else if (linkText[z] == Char.Parse(","))
+                    else if (linkText[z] == ',')
                     {
                         // A comma ends the term like a sign does, but the next term keeps the
                         // current sign: a sign in front of a list of links applies to each of them.

@@ -43,198 +43,198 @@ namespace Sage.ReportObjects
         private void LoadHashes()
         {
             // Character code tables; the rank tables set the order used to compare letters.
-            this._numericcharshash.Add(Char.Parse("0"), 48);
-            this._numericcharshash.Add(Char.Parse("1"), 49);
-            this._numericcharshash.Add(Char.Parse("2"), 50);
-            this._numericcharshash.Add(Char.Parse("3"), 51);
-            this._numericcharshash.Add(Char.Parse("4"), 52);
-            this._numericcharshash.Add(Char.Parse("5"), 53);
-            this._numericcharshash.Add(Char.Parse("6"), 54);
-            this._numericcharshash.Add(Char.Parse("7"), 55);
-            this._numericcharshash.Add(Char.Parse("8"), 56);
-            this._numericcharshash.Add(Char.Parse("9"), 57);
+            this._numericcharshash.Add('0', 48);
+            this._numericcharshash.Add('1', 49);
+            this._numericcharshash.Add('2', 50);
+            this._numericcharshash.Add('3', 51);
+            this._numericcharshash.Add('4', 52);
+            this._numericcharshash.Add('5', 53);
+            this._numericcharshash.Add('6', 54);
+            this._numericcharshash.Add('7', 55);
+            this._numericcharshash.Add('8', 56);
+            this._numericcharshash.Add('9', 57);
 
 
 
-            this._numericcharsrankhash.Add(Char.Parse("0"), 0);
-            this._numericcharsrankhash.Add(Char.Parse("1"), 1);
-            this._numericcharsrankhash.Add(Char.Parse("2"), 2);
-            this._numericcharsrankhash.Add(Char.Parse("3"), 3);
-            this._numericcharsrankhash.Add(Char.Parse("4"), 4);
-            this._numericcharsrankhash.Add(Char.Parse("5"), 5);
-            this._numericcharsrankhash.Add(Char.Parse("6"), 6);
-            this._numericcharsrankhash.Add(Char.Parse("7"), 7);
-            this._numericcharsrankhash.Add(Char.Parse("8"), 8);
-            this._numericcharsrankhash.Add(Char.Parse("9"), 9);
+            this._numericcharsrankhash.Add('0', 0);
+            this._numericcharsrankhash.Add('1', 1);
+            this._numericcharsrankhash.Add('2', 2);
+            this._numericcharsrankhash.Add('3', 3);
+            this._numericcharsrankhash.Add('4', 4);
+            this._numericcharsrankhash.Add('5', 5);
+            this._numericcharsrankhash.Add('6', 6);
+            this._numericcharsrankhash.Add('7', 7);
+            this._numericcharsrankhash.Add('8', 8);
+            this._numericcharsrankhash.Add('9', 9);
 
 
-            this._bigalphabethash.Add(Char.Parse("A"), 65);
-            this._bigalphabethash.Add(Char.Parse("B"), 66);
-            this._bigalphabethash.Add(Char.Parse("C"), 67);
-            this._bigalphabethash.Add(Char.Parse("D"), 68);
-            this._bigalphabethash.Add(Char.Parse("E"), 69);
-            this._bigalphabethash.Add(Char.Parse("F"), 70);
-            this._bigalphabethash.Add(Char.Parse("G"), 71);
-            this._bigalphabethash.Add(Char.Parse("H"), 72);
-            this._bigalphabethash.Add(Char.Parse("I"), 73);
-            this._bigalphabethash.Add(Char.Parse("J"), 74);
-            this._bigalphabethash.Add(Char.Parse("K"), 75);
-            this._bigalphabethash.Add(Char.Parse("L"), 76);
-            this._bigalphabethash.Add(Char.Parse("M"), 77);
-            this._bigalphabethash.Add(Char.Parse("N"), 78);
-            this._bigalphabethash.Add(Char.Parse("O"), 79);
-            this._bigalphabethash.Add(Char.Parse("P"), 80);
-            this._bigalphabethash.Add(Char.Parse("Q"), 81);
-            this._bigalphabethash.Add(Char.Parse("R"), 82);
-            this._bigalphabethash.Add(Char.Parse("S"), 83);
-            this._bigalphabethash.Add(Char.Parse("T"), 84);
-            this._bigalphabethash.Add(Char.Parse("U"), 85);
-            this._bigalphabethash.Add(Char.Parse("V"), 86);
-            this._bigalphabethash.Add(Char.Parse("W"), 87);
-            this._bigalphabethash.Add(Char.Parse("X"), 88);
-            this._bigalphabethash.Add(Char.Parse("Y"), 89);
-            this._bigalphabethash.Add(Char.Parse("Z"), 90);
+            this._bigalphabethash.Add('A', 65);
+            this._bigalphabethash.Add('B', 66);
+            this._bigalphabethash.Add('C', 67);
+            this._bigalphabethash.Add('D', 68);
+            this._bigalphabethash.Add('E', 69);
+            this._bigalphabethash.Add('F', 70);
+            this._bigalphabethash.Add('G', 71);
+            this._bigalphabethash.Add('H', 72);
+            this._bigalphabethash.Add('I', 73);
+            this._bigalphabethash.Add('J', 74);
+            this._bigalphabethash.Add('K', 75);
+            this._bigalphabethash.Add('L', 76);
+            this._bigalphabethash.Add('M', 77);
+            this._bigalphabethash.Add('N', 78);
+            this._bigalphabethash.Add('O', 79);
+            this._bigalphabethash.Add('P', 80);
+            this._bigalphabethash.Add('Q', 81);
+            this._bigalphabethash.Add('R', 82);
+            this._bigalphabethash.Add('S', 83);
+            this._bigalphabethash.Add('T', 84);
+            this._bigalphabethash.Add('U', 85);
+            this._bigalphabethash.Add('V', 86);
+            this._bigalphabethash.Add('W', 87);
+            this._bigalphabethash.Add('X', 88);
+            this._bigalphabethash.Add('Y', 89);
+            this._bigalphabethash.Add('Z', 90);
 
 
-            this._bigalphabetrankhash.Add(Char.Parse("A"), 36);
-            this._bigalphabetrankhash.Add(Char.Parse("B"), 37);
-            this._bigalphabetrankhash.Add(Char.Parse("C"), 38);
-            this._bigalphabetrankhash.Add(Char.Parse("D"), 39);
-            this._bigalphabetrankhash.Add(Char.Parse("E"), 40);
-            this._bigalphabetrankhash.Add(Char.Parse("F"), 41);
-            this._bigalphabetrankhash.Add(Char.Parse("G"), 42);
-            this._bigalphabetrankhash.Add(Char.Parse("H"), 43);
-            this._bigalphabetrankhash.Add(Char.Parse("I"), 44);
-            this._bigalphabetrankhash.Add(Char.Parse("J"), 45);
-            this._bigalphabetrankhash.Add(Char.Parse("K"), 46);
-            this._bigalphabetrankhash.Add(Char.Parse("L"), 47);
-            this._bigalphabetrankhash.Add(Char.Parse("M"), 48);
-            this._bigalphabetrankhash.Add(Char.Parse("N"), 50);
-            this._bigalphabetrankhash.Add(Char.Parse("O"), 51);
-            this._bigalphabetrankhash.Add(Char.Parse("P"), 52);
-            this._bigalphabetrankhash.Add(Char.Parse("Q"), 53);
-            this._bigalphabetrankhash.Add(Char.Parse("R"), 54);
-            this._bigalphabetrankhash.Add(Char.Parse("S"), 55);
-            this._bigalphabetrankhash.Add(Char.Parse("T"), 56);
-            this._bigalphabetrankhash.Add(Char.Parse("U"), 57);
-            this._bigalphabetrankhash.Add(Char.Parse("V"), 58);
-            this._bigalphabetrankhash.Add(Char.Parse("W"), 59);
-            this._bigalphabetrankhash.Add(Char.Parse("X"), 60);
-            this._bigalphabetrankhash.Add(Char.Parse("Y"), 61);
-            this._bigalphabetrankhash.Add(Char.Parse("Z"), 62);
+            this._bigalphabetrankhash.Add('A', 36);
+            this._bigalphabetrankhash.Add('B', 37);
+            this._bigalphabetrankhash.Add('C', 38);
+            this._bigalphabetrankhash.Add('D', 39);
+            this._bigalphabetrankhash.Add('E', 40);
+            this._bigalphabetrankhash.Add('F', 41);
+            this._bigalphabetrankhash.Add('G', 42);
+            this._bigalphabetrankhash.Add('H', 43);
+            this._bigalphabetrankhash.Add('I', 44);
+            this._bigalphabetrankhash.Add('J', 45);
+            this._bigalphabetrankhash.Add('K', 46);
+            this._bigalphabetrankhash.Add('L', 47);
+            this._bigalphabetrankhash.Add('M', 48);
+            this._bigalphabetrankhash.Add('N', 50);
+            this._bigalphabetrankhash.Add('O', 51);
+            this._bigalphabetrankhash.Add('P', 52);
+            this._bigalphabetrankhash.Add('Q', 53);
+            this._bigalphabetrankhash.Add('R', 54);
+            this._bigalphabetrankhash.Add('S', 55);
+            this._bigalphabetrankhash.Add('T', 56);
+            this._bigalphabetrankhash.Add('U', 57);
+            this._bigalphabetrankhash.Add('V', 58);
+            this._bigalphabetrankhash.Add('W', 59);
+            this._bigalphabetrankhash.Add('X', 60);
+            this._bigalphabetrankhash.Add('Y', 61);
+            this._bigalphabetrankhash.Add('Z', 62);
 
-            this._smallalphabethash.Add(Char.Parse("a"), 97);
-            this._smallalphabethash.Add(Char.Parse("b"), 98);
-            this._smallalphabethash.Add(Char.Parse("c"), 99);
-            this._smallalphabethash.Add(Char.Parse("d"), 100);
-            this._smallalphabethash.Add(Char.Parse("e"), 101);
-            this._smallalphabethash.Add(Char.Parse("f"), 102);
-            this._smallalphabethash.Add(Char.Parse("g"), 103);
-            this._smallalphabethash.Add(Char.Parse("h"), 104);
-            this._smallalphabethash.Add(Char.Parse("i"), 105);
-            this._smallalphabethash.Add(Char.Parse("j"), 106);
-            this._smallalphabethash.Add(Char.Parse("k"), 107);
-            this._smallalphabethash.Add(Char.Parse("l"), 108);
-            this._smallalphabethash.Add(Char.Parse("m"), 109);
-            this._smallalphabethash.Add(Char.Parse("n"), 110);
-            this._smallalphabethash.Add(Char.Parse("o"), 111);
-            this._smallalphabethash.Add(Char.Parse("p"), 112);
-            this._smallalphabethash.Add(Char.Parse("q"), 113);
-            this._smallalphabethash.Add(Char.Parse("r"), 114);
-            this._smallalphabethash.Add(Char.Parse("s"), 115);
-            this._smallalphabethash.Add(Char.Parse("t"), 116);
-            this._smallalphabethash.Add(Char.Parse("u"), 117);
-            this._smallalphabethash.Add(Char.Parse("v"), 118);
-            this._smallalphabethash.Add(Char.Parse("w"), 119);
-            this._smallalphabethash.Add(Char.Parse("x"), 120);
-            this._smallalphabethash.Add(Char.Parse("y"), 121);
-            this._smallalphabethash.Add(Char.Parse("z"), 122);
+            this._smallalphabethash.Add('a', 97);
+            this._smallalphabethash.Add('b', 98);
+            this._smallalphabethash.Add('c', 99);
+            this._smallalphabethash.Add('d', 100);
+            this._smallalphabethash.Add('e', 101);
+            this._smallalphabethash.Add('f', 102);
+            this._smallalphabethash.Add('g', 103);
+            this._smallalphabethash.Add('h', 104);
+            this._smallalphabethash.Add('i', 105);
+            this._smallalphabethash.Add('j', 106);
+            this._smallalphabethash.Add('k', 107);
+            this._smallalphabethash.Add('l', 108);
+            this._smallalphabethash.Add('m', 109);
+            this._smallalphabethash.Add('n', 110);
+            this._smallalphabethash.Add('o', 111);
+            this._smallalphabethash.Add('p', 112);
+            this._smallalphabethash.Add('q', 113);
+            this._smallalphabethash.Add('r', 114);
+            this._smallalphabethash.Add('s', 115);
+            this._smallalphabethash.Add('t', 116);
+            this._smallalphabethash.Add('u', 117);
+            this._smallalphabethash.Add('v', 118);
+            this._smallalphabethash.Add('w', 119);
+            this._smallalphabethash.Add('x', 120);
+            this._smallalphabethash.Add('y', 121);
+            this._smallalphabethash.Add('z', 122);
 
 
-            this._smallalphabetrankhash.Add(Char.Parse("a"), 10);
-            this._smallalphabetrankhash.Add(Char.Parse("b"), 11);
-            this._smallalphabetrankhash.Add(Char.Parse("c"), 12);
-            this._smallalphabetrankhash.Add(Char.Parse("d"), 13);
-            this._smallalphabetrankhash.Add(Char.Parse("e"), 14);
-            this._smallalphabetrankhash.Add(Char.Parse("f"), 15);
-            this._smallalphabetrankhash.Add(Char.Parse("g"), 16);
-            this._smallalphabetrankhash.Add(Char.Parse("h"), 17);
-            this._smallalphabetrankhash.Add(Char.Parse("i"), 18);
-            this._smallalphabetrankhash.Add(Char.Parse("j"), 19);
-            this._smallalphabetrankhash.Add(Char.Parse("k"), 20);
-            this._smallalphabetrankhash.Add(Char.Parse("l"), 21);
-            this._smallalphabetrankhash.Add(Char.Parse("m"), 22);
-            this._smallalphabetrankhash.Add(Char.Parse("n"), 23);
-            this._smallalphabetrankhash.Add(Char.Parse("o"), 24);
-            this._smallalphabetrankhash.Add(Char.Parse("p"), 25);
-            this._smallalphabetrankhash.Add(Char.Parse("q"), 26);
-            this._smallalphabetrankhash.Add(Char.Parse("r"), 27);
-            this._smallalphabetrankhash.Add(Char.Parse("s"), 28);
-            this._smallalphabetrankhash.Add(Char.Parse("t"), 29);
-            this._smallalphabetrankhash.Add(Char.Parse("u"), 30);
-            this._smallalphabetrankhash.Add(Char.Parse("v"), 31);
-            this._smallalphabetrankhash.Add(Char.Parse("w"), 32);
-            this._smallalphabetrankhash.Add(Char.Parse("x"), 33);
-            this._smallalphabetrankhash.Add(Char.Parse("y"), 34);
-            this._smallalphabetrankhash.Add(Char.Parse("z"), 35);
+            this._smallalphabetrankhash.Add('a', 10);
+            this._smallalphabetrankhash.Add('b', 11);
+            this._smallalphabetrankhash.Add('c', 12);
+            this._smallalphabetrankhash.Add('d', 13);
+            this._smallalphabetrankhash.Add('e', 14);
+            this._smallalphabetrankhash.Add('f', 15);
+            this._smallalphabetrankhash.Add('g', 16);
+            this._smallalphabetrankhash.Add('h', 17);
+            this._smallalphabetrankhash.Add('i', 18);
+            this._smallalphabetrankhash.Add('j', 19);
+            this._smallalphabetrankhash.Add('k', 20);
+            this._smallalphabetrankhash.Add('l', 21);
+            this._smallalphabetrankhash.Add('m', 22);
+            this._smallalphabetrankhash.Add('n', 23);
+            this._smallalphabetrankhash.Add('o', 24);
+            this._smallalphabetrankhash.Add('p', 25);
+            this._smallalphabetrankhash.Add('q', 26);
+            this._smallalphabetrankhash.Add('r', 27);
+            this._smallalphabetrankhash.Add('s', 28);
+            this._smallalphabetrankhash.Add('t', 29);
+            this._smallalphabetrankhash.Add('u', 30);
+            this._smallalphabetrankhash.Add('v', 31);
+            this._smallalphabetrankhash.Add('w', 32);
+            this._smallalphabetrankhash.Add('x', 33);
+            this._smallalphabetrankhash.Add('y', 34);
+            this._smallalphabetrankhash.Add('z', 35);
 
 
             #region _caseinsensitivealphabetrankhash
             // Upper and lower case letters share ranks 0 to 25, and this sharing is what makes
             // comparisons case-insensitive.
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("A"), 0);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("B"), 1);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("C"), 2);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("D"), 3);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("E"), 4);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("F"), 5);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("G"), 6);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("H"), 7);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("I"), 8);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("J"), 9);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("K"), 10);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("L"), 11);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("M"), 12);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("N"), 13);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("O"), 14);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("P"), 15);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("Q"), 16);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("R"), 17);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("S"), 18);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("T"), 19);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("U"), 20);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("V"), 21);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("W"), 22);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("X"), 23);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("Y"), 24);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("Z"), 25);
+            this._caseinsensitivealphabetrankhash.Add('A', 0);
+            this._caseinsensitivealphabetrankhash.Add('B', 1);
+            this._caseinsensitivealphabetrankhash.Add('C', 2);
+            this._caseinsensitivealphabetrankhash.Add('D', 3);
+            this._caseinsensitivealphabetrankhash.Add('E', 4);
+            this._caseinsensitivealphabetrankhash.Add('F', 5);
+            this._caseinsensitivealphabetrankhash.Add('G', 6);
+            this._caseinsensitivealphabetrankhash.Add('H', 7);
+            this._caseinsensitivealphabetrankhash.Add('I', 8);
+            this._caseinsensitivealphabetrankhash.Add('J', 9);
+            this._caseinsensitivealphabetrankhash.Add('K', 10);
+            this._caseinsensitivealphabetrankhash.Add('L', 11);
+            this._caseinsensitivealphabetrankhash.Add('M', 12);
+            this._caseinsensitivealphabetrankhash.Add('N', 13);
+            this._caseinsensitivealphabetrankhash.Add('O', 14);
+            this._caseinsensitivealphabetrankhash.Add('P', 15);
+            this._caseinsensitivealphabetrankhash.Add('Q', 16);
+            this._caseinsensitivealphabetrankhash.Add('R', 17);
+            this._caseinsensitivealphabetrankhash.Add('S', 18);
+            this._caseinsensitivealphabetrankhash.Add('T', 19);
+            this._caseinsensitivealphabetrankhash.Add('U', 20);
+            this._caseinsensitivealphabetrankhash.Add('V', 21);
+            this._caseinsensitivealphabetrankhash.Add('W', 22);
+            this._caseinsensitivealphabetrankhash.Add('X', 23);
+            this._caseinsensitivealphabetrankhash.Add('Y', 24);
+            this._caseinsensitivealphabetrankhash.Add('Z', 25);
 
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("a"), 0);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("b"), 1);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("c"), 2);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("d"), 3);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("e"), 4);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("f"), 5);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("g"), 6);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("h"), 7);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("i"), 8);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("j"), 9);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("k"), 10);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("l"), 11);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("m"), 12);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("n"), 13);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("o"), 14);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("p"), 15);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("q"), 16);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("r"), 17);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("s"), 18);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("t"), 19);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("u"), 20);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("v"), 21);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("w"), 22);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("x"), 23);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("y"), 24);
-            this._caseinsensitivealphabetrankhash.Add(Char.Parse("z"), 25);
+            this._caseinsensitivealphabetrankhash.Add('a', 0);
+            this._caseinsensitivealphabetrankhash.Add('b', 1);
+            this._caseinsensitivealphabetrankhash.Add('c', 2);
+            this._caseinsensitivealphabetrankhash.Add('d', 3);
+            this._caseinsensitivealphabetrankhash.Add('e', 4);
+            this._caseinsensitivealphabetrankhash.Add('f', 5);
+            this._caseinsensitivealphabetrankhash.Add('g', 6);
+            this._caseinsensitivealphabetrankhash.Add('h', 7);
+            this._caseinsensitivealphabetrankhash.Add('i', 8);
+            this._caseinsensitivealphabetrankhash.Add('j', 9);
+            this._caseinsensitivealphabetrankhash.Add('k', 10);
+            this._caseinsensitivealphabetrankhash.Add('l', 11);
+            this._caseinsensitivealphabetrankhash.Add('m', 12);
+            this._caseinsensitivealphabetrankhash.Add('n', 13);
+            this._caseinsensitivealphabetrankhash.Add('o', 14);
+            this._caseinsensitivealphabetrankhash.Add('p', 15);
+            this._caseinsensitivealphabetrankhash.Add('q', 16);
+            this._caseinsensitivealphabetrankhash.Add('r', 17);
+            this._caseinsensitivealphabetrankhash.Add('s', 18);
+            this._caseinsensitivealphabetrankhash.Add('t', 19);
+            this._caseinsensitivealphabetrankhash.Add('u', 20);
+            this._caseinsensitivealphabetrankhash.Add('v', 21);
+            this._caseinsensitivealphabetrankhash.Add('w', 22);
+            this._caseinsensitivealphabetrankhash.Add('x', 23);
+            this._caseinsensitivealphabetrankhash.Add('y', 24);
+            this._caseinsensitivealphabetrankhash.Add('z', 25);
 
 
 
@@ -346,7 +346,7 @@ namespace Sage.ReportObjects
 
                 for (int i = 0; i <= lenPattern - 1; i++)
                 {
-                    if (pattern[i] != Char.Parse("?"))
+                    if (pattern[i] != '?')
                     {
 
 
@@ -392,7 +392,7 @@ namespace Sage.ReportObjects
 
                 for (int i = 0; i <= lenPattern - 1; i++)
                 {
-                    if (pattern[i] != Char.Parse("?"))
+                    if (pattern[i] != '?')
                     {
                         if (pattern[i] != tocheck[i])
                         {
@@ -409,7 +409,7 @@ namespace Sage.ReportObjects
 
         private bool IsWildCard(char check)
         {
-            return check == Char.Parse("?");
+            return check == '?';
         }
 
         private bool IsAlpha(char check)
@@ -429,12 +429,12 @@ namespace Sage.ReportObjects
 
         private bool IsNonAlphaNumericAndNotWildCard(char check)
         {
-            return !this._alphanumericcharscaseinsensitiverankhash.ContainsKey(check) && check != Char.Parse("?");
+            return !this._alphanumericcharscaseinsensitiverankhash.ContainsKey(check) && check != '?';
         }
 
         private bool IsAlphaNumericOrWildCard(char check)
         {
-            return this._alphanumericcharscaseinsensitiverankhash.ContainsKey(check) && check == Char.Parse("?");
+            return this._alphanumericcharscaseinsensitiverankhash.ContainsKey(check) && check == '?';
 
         }
 

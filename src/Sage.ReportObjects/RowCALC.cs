@@ -35,21 +35,21 @@ namespace Sage.ReportObjects
 
         private void SetUpRowCodeStopBufferingChars()
         {
-            _rowcodestopbufferingchars.Add(Char.Parse("("));
-            _rowcodestopbufferingchars.Add(Char.Parse(")"));
-            _rowcodestopbufferingchars.Add(Char.Parse("="));
-            _rowcodestopbufferingchars.Add(Char.Parse("\""));
-            _rowcodestopbufferingchars.Add(Char.Parse("/"));
-            _rowcodestopbufferingchars.Add(Char.Parse("*"));
-            _rowcodestopbufferingchars.Add(Char.Parse("-"));
-            _rowcodestopbufferingchars.Add(Char.Parse("+"));
-            _rowcodestopbufferingchars.Add(Char.Parse(" "));
-            _rowcodestopbufferingchars.Add(Char.Parse("<"));
-            _rowcodestopbufferingchars.Add(Char.Parse(">"));
+            _rowcodestopbufferingchars.Add('(');
+            _rowcodestopbufferingchars.Add(')');
+            _rowcodestopbufferingchars.Add('=');
+            _rowcodestopbufferingchars.Add('"');
+            _rowcodestopbufferingchars.Add('/');
+            _rowcodestopbufferingchars.Add('*');
+            _rowcodestopbufferingchars.Add('-');
+            _rowcodestopbufferingchars.Add('+');
+            _rowcodestopbufferingchars.Add(' ');
+            _rowcodestopbufferingchars.Add('<');
+            _rowcodestopbufferingchars.Add('>');
         }
         private void GetCalcParts()
         {
-            char previouschar = Char.Parse("\0");
+            char previouschar = '\0';
             string temp = "";
             for (int i = 0; i <= _FrxCALC.Length - 1; i++)
             {
@@ -93,7 +93,7 @@ namespace Sage.ReportObjects
                         // part.
                         i = ii;
                         temp = temp + _FrxCALC[ii];
-                        if (this._FrxCALC[ii] == Char.Parse("\""))
+                        if (this._FrxCALC[ii] == '"')
                         {
                             _parts.Add(temp);
                             temp = "";
@@ -133,11 +133,11 @@ namespace Sage.ReportObjects
                     {
                         // At most one decimal point is kept, so "1.5" becomes one token while a
                         // second point ends the number.
-                        if (Convert.ToInt16( _FrxCALC[ii]) >= 48 & Convert.ToInt16( _FrxCALC[ii]) <= 57 || !dotaddedalready & _FrxCALC[ii] == Char.Parse("."))
+                        if (Convert.ToInt16( _FrxCALC[ii]) >= 48 & Convert.ToInt16( _FrxCALC[ii]) <= 57 || !dotaddedalready & _FrxCALC[ii] == '.')
                         {
                             temp = temp + _FrxCALC[ii];
                             i = ii;
-                            if (_FrxCALC[ii] == Char.Parse("."))
+                            if (_FrxCALC[ii] == '.')
                             {
                                 dotaddedalready = true;
                             }
@@ -149,7 +149,7 @@ namespace Sage.ReportObjects
                                 break; 
                             }
                         }
-                        else if (_rowcodestopbufferingchars.Contains(this._FrxCALC[ii]) || (dotaddedalready && this._FrxCALC[ii] == Char.Parse(".")))
+                        else if (_rowcodestopbufferingchars.Contains(this._FrxCALC[ii]) || (dotaddedalready && this._FrxCALC[ii] == '.'))
                         {
                             _parts.Add(temp);
                             temp = "";
@@ -163,7 +163,7 @@ namespace Sage.ReportObjects
                 {
                     // A unary plus is dropped after a keyword ending in N, F or E, at the start,
                     // after a space or after a bracket, so "+5" yields only "5".
-                    if (_FrxCALC[i] == Char.Parse("+") && (previouschar == Char.Parse("N") | previouschar == Char.Parse("F") | previouschar == Char.Parse("E") | previouschar == Char.Parse("\0") | previouschar == Char.Parse(" ") | previouschar == Char.Parse(")") | previouschar == Char.Parse("(")))
+                    if (_FrxCALC[i] == '+' && (previouschar == 'N' | previouschar == 'F' | previouschar == 'E' | previouschar == '\0' | previouschar == ' ' | previouschar == ')' | previouschar == '('))
                     {
                         //Remove the + since we're going straight into the value
                         temp = "";

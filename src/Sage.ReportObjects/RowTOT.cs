@@ -41,7 +41,7 @@ namespace Sage.ReportObjects
                 temp = temp + _FrxTOT[i];
                 // A plus at the very start is dropped, so "+10" gives only "10", while a later
                 // plus is kept as its own part.
-                if (_FrxTOT[i] == Char.Parse("+"))
+                if (_FrxTOT[i] == '+')
                 {
                     //Remove initial + if no other commands proceed it.
                     if (i > 0)
@@ -50,12 +50,12 @@ namespace Sage.ReportObjects
                     }
                     temp = "";
                 }
-                else if (_FrxTOT[i] == Char.Parse("-"))
+                else if (_FrxTOT[i] == '-')
                 {
                     this._parts.Add("-");
                     temp = "";
                 }
-                else if (_FrxTOT[i] == Char.Parse(" "))
+                else if (_FrxTOT[i] == ' ')
                 {
                     this._parts.Add(" ");
                     temp = "";
@@ -72,7 +72,7 @@ namespace Sage.ReportObjects
                         // i follows ii so the outer loop resumes after the closing quote.
                         i = ii;
                         temp = temp + _FrxTOT[ii];
-                        if (this._FrxTOT[ii] == Char.Parse("\""))
+                        if (this._FrxTOT[ii] == '"')
                         {
                             _parts.Add(temp);
                             temp = "";
