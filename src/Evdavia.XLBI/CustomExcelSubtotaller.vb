@@ -1,5 +1,4 @@
 Option Explicit On
-Imports Evdavia.Shared
 ''' <summary>
 ''' Groups and subtotals sheet rows without Excel's own subtotal command. Subtotal rows are
 ''' first written below the data, then moved into place by sorting on a scratch column.

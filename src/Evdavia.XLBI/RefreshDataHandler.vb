@@ -1,6 +1,4 @@
-Imports Evdavia.NET.Publishing
 Imports Evdavia.NET.ReportTreeInterfaces
-Imports DALBENO
 Imports Evdavia.NET.ReportingTrees
 
 ''' <summary>

@@ -1,7 +1,6 @@
 Imports System.Text.RegularExpressions
 
 Imports Evdavia.NET.ReportingTrees
-Imports NetExcel
 
 Public Class RenderColumns
 

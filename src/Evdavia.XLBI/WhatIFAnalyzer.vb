@@ -1,8 +1,4 @@
 Imports System.Security.Cryptography
-Imports Evdavia.NET.Common
-Imports Evdavia.NET.Core
-Imports Evdavia.NET.Reporting.Trees
-Imports Evdavia.NET.Common.Global
 
 ''' <summary>
 ''' Scans a generated report sheet for adjustable measure columns and grouped row blocks, then

@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports Evdavia.ReportingTree
 
 Module modRender
 
