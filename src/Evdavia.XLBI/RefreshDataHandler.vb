@@ -729,7 +729,7 @@ Public Class RefreshDataHandler
                 mobjNewDataCoords.RefreshCoordinates()
                 ' GetNewData switches to automatic calculation, so manual mode is set only after
                 ' it. Finally calculates once and restores the saved mode.
-                mobjRepSheet.Application.Calculation = -4135 ' xlCalculationManual
+                mobjRepSheet.Application.Calculation = xlCalculationManual
 
                 InsertDataRowsForExisting1stLevelGroups()
             End If
@@ -828,7 +828,7 @@ Public Class RefreshDataHandler
 
 
         ' the new source rows are read with automatic calculation
-        mobjRepSheet.Application.Calculation = -4105 ' xlCalculationAutomatic
+        mobjRepSheet.Application.Calculation = xlCalculationAutomatic
 
         lngTemplateRow = mobjRepSheet.Names("XLGENIE_DATAROW_TEMPLATE_ROW").RefersToRange.Row
 

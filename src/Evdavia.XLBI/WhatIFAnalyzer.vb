@@ -149,7 +149,7 @@ Public Class WhatIFAnalyzer
         Dim strTmp As String
         Dim strArray() As String
         '*** xlCalculationManual
-        mobjRepSheet.Application.Calculation = -4135
+        mobjRepSheet.Application.Calculation = xlCalculationManual
         objAllControls = mobjRepSheet.Range("XLG_WIF_PRM")
         For lngRow = group.DataStartRow To group.DataEndRow
             ' Cells is relative to XLG_WIF_PRM, so this row matches sheet row lngRow only when
@@ -171,7 +171,7 @@ Public Class WhatIFAnalyzer
                 End If
             End If
         Next
-        mobjRepSheet.Application.Calculation = modExcel.xlAutomatic
+        mobjRepSheet.Application.Calculation = xlCalculationAutomatic
         ' Always returns True.
         Return True
     End Function
@@ -185,7 +185,7 @@ Public Class WhatIFAnalyzer
         Dim intIndex As Integer
         objAllControls = mobjRepSheet.Range("XLG_WIF_PRM")
         '*** xlCalculationManual
-        mobjRepSheet.Application.Calculation = -4135
+        mobjRepSheet.Application.Calculation = xlCalculationManual
         '*** loop through all data rows in group = r1c1+1 until next row that has outline level = 1
         For lngRow = group.DataStartRow To group.DataEndRow
             strTmp = objAllControls.Cells(lngRow, 1).Value
@@ -208,7 +208,7 @@ Public Class WhatIFAnalyzer
                 End If
             End If
         Next
-        mobjRepSheet.Application.Calculation = modExcel.xlAutomatic
+        mobjRepSheet.Application.Calculation = xlCalculationAutomatic
         Return True
     End Function
 
