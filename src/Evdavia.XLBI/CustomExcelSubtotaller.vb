@@ -239,14 +239,14 @@ Public Class CustomExcelSubtotaller
         ' the bottom, because Excel sorts blanks last.
         workSheet.Sort.SortFields.Add(Key:=workSheet.Range(GetXLCol(ScratchCol) & overall_starting_row & ":" & _
             GetXLCol(ScratchCol) & modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(workSheet)), _
-            SortOn:=0, Order:=1, DataOption:=0)
+            SortOn:=xlSortOnValues, Order:=xlAscending, DataOption:=xlSortNormal)
         With workSheet.Sort
             .SetRange(workSheet.Range("A" & overall_starting_row & ":" _
             & GetXLCol(ScratchCol) & modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(workSheet)))
             .Header = 2 ' xlNo
             .MatchCase = False
-            .Orientation = 1
-            .SortMethod = 1
+            .Orientation = xlTopToBottom
+            .SortMethod = xlPinYin
             .Apply()
         End With
 

@@ -233,13 +233,13 @@ Public Class RefreshDataHandler
         ' resort data
         mobjRepSheet.Sort.SortFields.Clear()
         ' SortOn values, ascending, normal data option
-        mobjRepSheet.Sort.SortFields.Add(Key:=rngSort, SortOn:=0, Order:=1, DataOption:=0)
+        mobjRepSheet.Sort.SortFields.Add(Key:=rngSort, SortOn:=xlSortOnValues, Order:=xlAscending, DataOption:=xlSortNormal)
         With mobjRepSheet.Sort
             .SetRange(mobjRepSheet.Range(endRow & ":" & extendRowsRefTo))
             .Header = 2 ' xlNo
             .MatchCase = False
-            .Orientation = 1 ' xlSortColumns
-            .SortMethod = 1 ' xlPinYin
+            .Orientation = xlTopToBottom
+            .SortMethod = xlPinYin
             .Apply()
         End With
     End Sub
@@ -288,7 +288,7 @@ Public Class RefreshDataHandler
         ' Example: the report group's last inner coordinate ends at row 20 and new rows 50 to 53
         ' are copied (4 rows). 20 + 3 + 1 = 24, so the inserted rows fill 21 to 24.
         lngLastRepRowToStoreNewData = repLastDataCoord.EndRow + (insertGrpNewDataCoordLast.EndRow - insertGrpNewDataCoord0.StartRow) + 1
-        mobjRepSheet.Application.Selection.Insert(Shift:=-4162)
+        mobjRepSheet.Application.Selection.Insert(Shift:=xlUp)
 
         ' shift all report data coords below down
         mobjNewDataCoords.ShiftCoords(insertGrpNewDataCoordLast.EndRow - insertGrpNewDataCoord0.StartRow + 1)
@@ -996,7 +996,7 @@ Public Class RefreshDataHandler
         ' sort the new rows by each group by column, innermost first, so that the stable sorts
         ' leave the outermost column as the main key
         For Each lngGrpByCol As Long In Enumerable.Reverse(mlstGroupByCols)
-            mobjRepSheet.Range(mobjRepSheet.Cells(lngLastNewDataRow, 1), mobjRepSheet.Cells(lngLastHeaderRow - 1, mobjRepSheet.UsedRange.Columns.Count)).Sort(Key1:=mobjRepSheet.Range(GetXLCol(lngGrpByCol) & lngLastNewDataRow), Order1:=1)
+            mobjRepSheet.Range(mobjRepSheet.Cells(lngLastNewDataRow, 1), mobjRepSheet.Cells(lngLastHeaderRow - 1, mobjRepSheet.UsedRange.Columns.Count)).Sort(Key1:=mobjRepSheet.Range(GetXLCol(lngGrpByCol) & lngLastNewDataRow), Order1:=xlAscending)
         Next
 
         ' first sub total is main group, second is inner group - if it exists

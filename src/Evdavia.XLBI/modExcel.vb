@@ -257,7 +257,7 @@ Module modExcel
         For i = 1 To RowCount
             ' Each call shifts cells down by the height of InsertAtRng: a 2-row range with
             ' RowCount 3 moves them down 6 rows.
-            InsertAtRng.Insert(Shift:=xlDown, CopyOrigin:=1)
+            InsertAtRng.Insert(Shift:=xlDown, CopyOrigin:=xlFormatFromRightOrBelow)
         Next i
 
     End Sub
