@@ -159,7 +159,6 @@ Public Class RefreshDataHandler
     End Sub
     Private Sub FixBordersAndResortData(coord As RowGroupCoordinate, extendRowsRefTo As String)
         ' give the inserted rows the borders of the rows already there, then resort the group by report ID
-        ' Borders: 7 left, 8 top, 9 bottom, 10 right, 12 inside horizontal; line style -4142 is no line
 
         Dim borderIndex As Integer
         Dim borderDefaultIndex As Integer
@@ -193,37 +192,37 @@ Public Class RefreshDataHandler
             formula = mobjRepSheet.Cells(coord.StartRow, h).Formula
 
             ' Only columns whose group header row holds a formula get borders.
-            If Not String.IsNullOrEmpty(formula) AndAlso (rngFrom.Borders(8).LineStyle <> -4142 _
-                Or rngFrom.Borders(9).LineStyle <> -4142 _
-                Or rngFrom.Borders(7).LineStyle <> -4142 _
-                Or rngFrom.Borders(10).LineStyle <> -4142) Then
+            If Not String.IsNullOrEmpty(formula) AndAlso (rngFrom.Borders(xlEdgeTop).LineStyle <> xlLineStyleNone _
+                Or rngFrom.Borders(xlEdgeBottom).LineStyle <> xlLineStyleNone _
+                Or rngFrom.Borders(xlEdgeLeft).LineStyle <> xlLineStyleNone _
+                Or rngFrom.Borders(xlEdgeRight).LineStyle <> xlLineStyleNone) Then
 
                 ' The line style is taken from the first edge that has one, checked top, bottom,
                 ' right, left. The inside horizontal lines are removed so the block shows a single
                 ' box.
-                If rngFrom.Borders(8).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(8).LineStyle
-                ElseIf rngFrom.Borders(9).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(9).LineStyle
-                ElseIf rngFrom.Borders(10).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(10).LineStyle
-                ElseIf rngFrom.Borders(7).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(7).LineStyle
+                If rngFrom.Borders(xlEdgeTop).LineStyle <> xlLineStyleNone Then
+                    borderIndex = rngFrom.Borders(xlEdgeTop).LineStyle
+                ElseIf rngFrom.Borders(xlEdgeBottom).LineStyle <> xlLineStyleNone Then
+                    borderIndex = rngFrom.Borders(xlEdgeBottom).LineStyle
+                ElseIf rngFrom.Borders(xlEdgeRight).LineStyle <> xlLineStyleNone Then
+                    borderIndex = rngFrom.Borders(xlEdgeRight).LineStyle
+                ElseIf rngFrom.Borders(xlEdgeLeft).LineStyle <> xlLineStyleNone Then
+                    borderIndex = rngFrom.Borders(xlEdgeLeft).LineStyle
                 End If
 
-                rngFrom.Borders(12).LineStyle = -4142
-                rngFrom.Borders(8).LineStyle = borderIndex
-                rngFrom.Borders(9).LineStyle = borderIndex
-                rngFrom.Borders(7).LineStyle = borderIndex
-                rngFrom.Borders(10).LineStyle = borderIndex
+                rngFrom.Borders(xlInsideHorizontal).LineStyle = xlLineStyleNone
+                rngFrom.Borders(xlEdgeTop).LineStyle = borderIndex
+                rngFrom.Borders(xlEdgeBottom).LineStyle = borderIndex
+                rngFrom.Borders(xlEdgeLeft).LineStyle = borderIndex
+                rngFrom.Borders(xlEdgeRight).LineStyle = borderIndex
 
             ElseIf Not String.IsNullOrEmpty(formula) Then
                 ' No edge had a line, so style 1, a continuous line, is used.
-                borderDefaultIndex = 1
-                rngFrom.Borders(8).LineStyle = borderDefaultIndex
-                rngFrom.Borders(9).LineStyle = borderDefaultIndex
-                rngFrom.Borders(7).LineStyle = borderDefaultIndex
-                rngFrom.Borders(10).LineStyle = borderDefaultIndex
+                borderDefaultIndex = xlContinuous
+                rngFrom.Borders(xlEdgeTop).LineStyle = borderDefaultIndex
+                rngFrom.Borders(xlEdgeBottom).LineStyle = borderDefaultIndex
+                rngFrom.Borders(xlEdgeLeft).LineStyle = borderDefaultIndex
+                rngFrom.Borders(xlEdgeRight).LineStyle = borderDefaultIndex
             End If
         Next
 
