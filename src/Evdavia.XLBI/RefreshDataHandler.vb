@@ -160,13 +160,13 @@ Public Class RefreshDataHandler
     Private Sub FixBordersAndResortData(coord As RowGroupCoordinate, extendRowsRefTo As String)
         ' give the inserted rows the borders of the rows already there, then resort the group by report ID
 
-        Dim borderIndex As Integer
-        Dim borderDefaultIndex As Integer
-        Dim endRow As Long = CLng(extendRowsRefTo)
+        Dim borderLineStyle As Integer
+        Dim borderDefaultLineStyle As Integer
+        Dim blockStartRow As Long = CLng(extendRowsRefTo)
         Dim sortCol As Long
         Dim outLevel As Long
         ' extendRowsRefTo holds a row number as text and is converted implicitly here.
-        Dim startRow As Long = extendRowsRefTo - 1
+        Dim rowAbove As Long = extendRowsRefTo - 1
         Dim rngSort As Object
         Dim rngFrom As Object
         Dim formula As String
@@ -174,21 +174,21 @@ Public Class RefreshDataHandler
         outLevel = mobjRepSheet.Rows(extendRowsRefTo).OutlineLevel
 
 
-        ' The walk stops at the first row above with a different outline level, so endRow ends as
+        ' The walk stops at the first row above with a different outline level, so blockStartRow ends as
         ' the first row of the block holding the inserted rows. Example: the inserted rows end at
-        ' 24 and rows 18 to 24 share that level while 17 does not; endRow becomes 18.
-        Do While mobjRepSheet.Rows(startRow).OutlineLevel = outLevel
-            endRow -= 1
-            startRow -= 1
+        ' 24 and rows 18 to 24 share that level while 17 does not; blockStartRow becomes 18.
+        Do While mobjRepSheet.Rows(rowAbove).OutlineLevel = outLevel
+            blockStartRow -= 1
+            rowAbove -= 1
         Loop
 
         ' now we're 1 above the next header
 
         For h As Long = mlngFirstMeasureCol To mlngLastCol
 
-            ' Borders and the later sort both cover endRow to extendRowsRefTo, which is the old
+            ' Borders and the later sort both cover blockStartRow to extendRowsRefTo, which is the old
             ' and the inserted rows of the block together.
-            rngFrom = mobjRepSheet.Range(mobjRepSheet.Cells(endRow, h), mobjRepSheet.Cells(extendRowsRefTo, h))
+            rngFrom = mobjRepSheet.Range(mobjRepSheet.Cells(blockStartRow, h), mobjRepSheet.Cells(extendRowsRefTo, h))
             formula = mobjRepSheet.Cells(coord.StartRow, h).Formula
 
             ' Only columns whose group header row holds a formula get borders.
@@ -201,28 +201,28 @@ Public Class RefreshDataHandler
                 ' right, left. The inside horizontal lines are removed so the block shows a single
                 ' box.
                 If rngFrom.Borders(xlEdgeTop).LineStyle <> xlLineStyleNone Then
-                    borderIndex = rngFrom.Borders(xlEdgeTop).LineStyle
+                    borderLineStyle = rngFrom.Borders(xlEdgeTop).LineStyle
                 ElseIf rngFrom.Borders(xlEdgeBottom).LineStyle <> xlLineStyleNone Then
-                    borderIndex = rngFrom.Borders(xlEdgeBottom).LineStyle
+                    borderLineStyle = rngFrom.Borders(xlEdgeBottom).LineStyle
                 ElseIf rngFrom.Borders(xlEdgeRight).LineStyle <> xlLineStyleNone Then
-                    borderIndex = rngFrom.Borders(xlEdgeRight).LineStyle
+                    borderLineStyle = rngFrom.Borders(xlEdgeRight).LineStyle
                 ElseIf rngFrom.Borders(xlEdgeLeft).LineStyle <> xlLineStyleNone Then
-                    borderIndex = rngFrom.Borders(xlEdgeLeft).LineStyle
+                    borderLineStyle = rngFrom.Borders(xlEdgeLeft).LineStyle
                 End If
 
                 rngFrom.Borders(xlInsideHorizontal).LineStyle = xlLineStyleNone
-                rngFrom.Borders(xlEdgeTop).LineStyle = borderIndex
-                rngFrom.Borders(xlEdgeBottom).LineStyle = borderIndex
-                rngFrom.Borders(xlEdgeLeft).LineStyle = borderIndex
-                rngFrom.Borders(xlEdgeRight).LineStyle = borderIndex
+                rngFrom.Borders(xlEdgeTop).LineStyle = borderLineStyle
+                rngFrom.Borders(xlEdgeBottom).LineStyle = borderLineStyle
+                rngFrom.Borders(xlEdgeLeft).LineStyle = borderLineStyle
+                rngFrom.Borders(xlEdgeRight).LineStyle = borderLineStyle
 
             ElseIf Not String.IsNullOrEmpty(formula) Then
                 ' No edge had a line, so style 1, a continuous line, is used.
-                borderDefaultIndex = xlContinuous
-                rngFrom.Borders(xlEdgeTop).LineStyle = borderDefaultIndex
-                rngFrom.Borders(xlEdgeBottom).LineStyle = borderDefaultIndex
-                rngFrom.Borders(xlEdgeLeft).LineStyle = borderDefaultIndex
-                rngFrom.Borders(xlEdgeRight).LineStyle = borderDefaultIndex
+                borderDefaultLineStyle = xlContinuous
+                rngFrom.Borders(xlEdgeTop).LineStyle = borderDefaultLineStyle
+                rngFrom.Borders(xlEdgeBottom).LineStyle = borderDefaultLineStyle
+                rngFrom.Borders(xlEdgeLeft).LineStyle = borderDefaultLineStyle
+                rngFrom.Borders(xlEdgeRight).LineStyle = borderDefaultLineStyle
             End If
         Next
 
@@ -234,7 +234,7 @@ Public Class RefreshDataHandler
         ' SortOn values, ascending, normal data option
         mobjRepSheet.Sort.SortFields.Add(Key:=rngSort, SortOn:=xlSortOnValues, Order:=xlAscending, DataOption:=xlSortNormal)
         With mobjRepSheet.Sort
-            .SetRange(mobjRepSheet.Range(endRow & ":" & extendRowsRefTo))
+            .SetRange(mobjRepSheet.Range(blockStartRow & ":" & extendRowsRefTo))
             .Header = 2 ' xlNo
             .MatchCase = False
             .Orientation = xlTopToBottom
