@@ -254,7 +254,7 @@ Public Class RefreshDataHandler
         Dim objParent As Object
         Dim lngLastRepRowToStoreNewData As Long
         Dim blnIsLastGroup As Boolean
-        Dim parentNodGroup As TreeNode(Of RowGroupCoordinate)
+        Dim parentLastChildNode As TreeNode(Of RowGroupCoordinate)
 
         repCoord = repNodeGroupToInsertAt.Value
         newCoord = newNodeGroupToInsertFrom.Value
@@ -301,8 +301,8 @@ Public Class RefreshDataHandler
         If Not objParent Is Nothing Then
             blnIsLastGroup = False
             If objParent.Nodes.Count > 0 Then
-                parentNodGroup = objParent.Nodes(objParent.Nodes.Count - 1)
-                If repNodeGroupToInsertAt Is parentNodGroup Then
+                parentLastChildNode = objParent.Nodes(objParent.Nodes.Count - 1)
+                If repNodeGroupToInsertAt Is parentLastChildNode Then
                     blnIsLastGroup = True
                 End If
 
@@ -352,7 +352,7 @@ Public Class RefreshDataHandler
     ''' North. Report and new nodes are matched only by these IDs, so sibling groups with the same
     ''' description share an ID.
     ''' </summary>
-    Private Sub SetTreeViewNodesText(nod As TreeNode(Of RowGroupCoordinate), textPrefix As String)
+    Private Sub SetTreeNodeIDs(nod As TreeNode(Of RowGroupCoordinate), textPrefix As String)
         Dim subGrp As String
         Dim subNode As TreeNode(Of RowGroupCoordinate)
 
@@ -361,7 +361,7 @@ Public Class RefreshDataHandler
         nod.ID = textPrefix & subGrp
 
         For Each subNode In nod.Nodes
-            SetTreeViewNodesText(subNode, nod.ID & "|")
+            SetTreeNodeIDs(subNode, nod.ID & "|")
         Next
 
     End Sub
@@ -381,19 +381,19 @@ Public Class RefreshDataHandler
     End Function
     Private Sub InsertDataRowsForExisting1stLevelGroups(Optional deleteNewGroups As Boolean = False)
         Dim match As NewAndExistingNodeMatch
-        Dim doNewSearch As Boolean = False
+        Dim searchDone As Boolean = False
         Dim lngDirection As Long
         Dim lstMatchsNewReportNodes As New List(Of NewAndExistingNodeMatch)
-        Dim lstNewLevel1GroupsForInsertingInnerNewGroups As New List(Of TreeNode(Of RowGroupCoordinate))
+        Dim lstNewInnerGroupsToInsert As New List(Of TreeNode(Of RowGroupCoordinate))
 
-        Dim oRepNode As TreeNode(Of RowGroupCoordinate)
-        Dim boolNoDataInnerGroups As Boolean
+        Dim oAncestorNode As TreeNode(Of RowGroupCoordinate)
+        Dim boolFoundInReport As Boolean
         Dim oupperRepNode As TreeNode(Of RowGroupCoordinate)
 
 
         lngDirection = 1
 
-        ' Must run before SetTreeViewNodesText, which reads the descriptions written here into the
+        ' Must run before SetTreeNodeIDs, which reads the descriptions written here into the
         ' first visible column.
         FillInNewDataGroupingLevelDescriptions()
 
@@ -401,18 +401,18 @@ Public Class RefreshDataHandler
         Dim newTree As Tree(Of RowGroupCoordinate) = mobjNewDataCoords.DataCoordinateTree
 
         For Each g As TreeNode(Of RowGroupCoordinate) In repTree.Nodes
-            SetTreeViewNodesText(g, "")
+            SetTreeNodeIDs(g, "")
         Next
 
         For Each g As TreeNode(Of RowGroupCoordinate) In newTree.Nodes
-            SetTreeViewNodesText(g, "")
+            SetTreeNodeIDs(g, "")
         Next
 
         Dim repNodes As List(Of TreeNode(Of RowGroupCoordinate)) = repTree.NodesToList()
         Dim newNodes As List(Of TreeNode(Of RowGroupCoordinate)) = newTree.NodesToList()
 
         For Each newNod As TreeNode(Of RowGroupCoordinate) In newNodes
-            boolNoDataInnerGroups = False
+            boolFoundInReport = False
             ' main group has no df value then it is being grouped
             If newNod.NodeLevel = 1 And marrGroupByCols.Length > 1 Then
 
@@ -423,40 +423,40 @@ Public Class RefreshDataHandler
                         match.NewNode = newNod
                         match.ReportNode = reportNod
                         lstMatchsNewReportNodes.Add(match)
-                        boolNoDataInnerGroups = True
+                        boolFoundInReport = True
                     End If
                 Next
 
-                If (boolNoDataInnerGroups = False) Then
+                If (boolFoundInReport = False) Then
                     ' if there are 3 levels 
                     If (marrGroupByCols.Length = 3 And newNod.NodeLevel > 1 And newNod.NodeLevel <= marrGroupByCols.Length) _
                         Or (marrGroupByCols.Length = 2 And newNod.NodeLevel > 1 And newNod.NodeLevel <= marrGroupByCols.Length) Then
 
                         Dim blnAdd As Boolean = True
-                        For Each v In lstNewLevel1GroupsForInsertingInnerNewGroups
-                            oRepNode = newNod.Parent
-                            Do Until oRepNode Is Nothing
-                                If oRepNode Is v Then blnAdd = False
-                                'i.e. is the oRepNode or any of its parents the root
-                                oRepNode = oRepNode.Parent
+                        For Each v In lstNewInnerGroupsToInsert
+                            oAncestorNode = newNod.Parent
+                            Do Until oAncestorNode Is Nothing
+                                If oAncestorNode Is v Then blnAdd = False
+                                'i.e. is the oAncestorNode or any of its parents the root
+                                oAncestorNode = oAncestorNode.Parent
                             Loop
 
                         Next
-                        If blnAdd Then lstNewLevel1GroupsForInsertingInnerNewGroups.Add(newNod)
+                        If blnAdd Then lstNewInnerGroupsToInsert.Add(newNod)
                     End If
                 End If
             End If
 
         Next
         ' Insert data rows for existing 1st level groups
-        While doNewSearch = False
+        While searchDone = False
             Dim foundNode As Boolean = False
             Dim matchNewReportNodes As NewAndExistingNodeMatch = New NewAndExistingNodeMatch
 
             ' Each pass drops one match whose report node is the direct parent of another match's
             ' report node. The loop ends after a pass that drops none, so only the deepest matched
             ' groups are left to receive rows.
-            doNewSearch = True
+            searchDone = True
 
             For Each match1 As NewAndExistingNodeMatch In lstMatchsNewReportNodes
 
@@ -466,7 +466,7 @@ Public Class RefreshDataHandler
                         If match2.ReportNode.Parent Is match1.ReportNode Then
                             foundNode = True
                             matchNewReportNodes = match1
-                            doNewSearch = False
+                            searchDone = False
                             Exit For
                         End If
                     End If
@@ -486,7 +486,7 @@ Public Class RefreshDataHandler
             InsertNewRowsIntoRepRows(m.ReportNode, m.NewNode, GetSignControlValue(m.ReportNode), False)
         Next
 
-        For Each n As TreeNode(Of RowGroupCoordinate) In lstNewLevel1GroupsForInsertingInnerNewGroups
+        For Each n As TreeNode(Of RowGroupCoordinate) In lstNewInnerGroupsToInsert
             oupperRepNode = Nothing
             For Each u As TreeNode(Of RowGroupCoordinate) In repNodes
                 ' The report node whose ID equals the new group's parent ID receives the subgroup.
