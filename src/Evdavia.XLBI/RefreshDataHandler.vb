@@ -586,8 +586,8 @@ Public Class RefreshDataHandler
 
     End Sub
     ' ******** Added New Private Function for Filtering  ********
-    Private Function ApplyAnyCustomFiltering(ByVal lstIDs As List(Of String), ByVal mstrCustomFilterColumnNamedRange As String, _
-                                             ByVal mlstCustomFilterColumnValuesToFilter As List(Of String)) As List(Of String)
+    Private Function ApplyAnyCustomFiltering(ByVal lstIDs As List(Of String), ByVal strCustomFilterColumnNamedRange As String, _
+                                             ByVal lstCustomFilterColumnValuesToFilter As List(Of String)) As List(Of String)
 
         Dim arrCustFilterColValues As Object
         Dim arrSourceIDs As Object
@@ -604,8 +604,8 @@ Public Class RefreshDataHandler
 
 
         ' nothing to filter on - no rows are kept
-        If String.IsNullOrEmpty(mstrCustomFilterColumnNamedRange) _
-            Or mlstCustomFilterColumnValuesToFilter Is Nothing Then
+        If String.IsNullOrEmpty(strCustomFilterColumnNamedRange) _
+            Or lstCustomFilterColumnValuesToFilter Is Nothing Then
             Return New List(Of String)
         End If
 
@@ -614,14 +614,14 @@ Public Class RefreshDataHandler
         lngLastRowCustFilterCol = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(ws)
 
         ' Fill in custom column to filter values list with actual values for our row IDs
-        sCol = ws.Range(mstrCustomFilterColumnNamedRange).Column
+        sCol = ws.Range(strCustomFilterColumnNamedRange).Column
         arrCustFilterColValues = ws.Range(ws.Cells(2, sCol), ws.Cells(lngLastRowCustFilterCol, sCol)).Value
         sourceIDCol = mobjRng_SourceID.Column
         arrSourceIDs = ws.Range(ws.Cells(2, sourceIDCol), ws.Cells(lngLastRowCustFilterCol, sourceIDCol)).Value
 
         ' Ones to keep
         For i = LBound(arrCustFilterColValues) To UBound(arrCustFilterColValues)
-            For Each strCustFiltColVal In mlstCustomFilterColumnValuesToFilter
+            For Each strCustFiltColVal In lstCustomFilterColumnValuesToFilter
                 ' i indexes both arrays, which cover the same source rows from 2 to
                 ' lngLastRowCustFilterCol.
                 If strCustFiltColVal = arrCustFilterColValues(i, 1) Then
@@ -708,10 +708,10 @@ Public Class RefreshDataHandler
     End Sub
 
     Public Sub RefreshData()
-        Dim objActiveBookDuringCalc As Object
+        Dim objActiveSheetDuringCalc As Object
         Dim resCols As ColumnSet
 
-        objActiveBookDuringCalc = mobjRepSheet.Parent.ActiveSheet
+        objActiveSheetDuringCalc = mobjRepSheet.Parent.ActiveSheet
         Try
             mobjRepSheet.Select()
             mRefreshResult = RefreshDataHandler.RefreshResultTypes.DataUnchanged
@@ -746,7 +746,7 @@ Public Class RefreshDataHandler
                 mobjRepSheet.Application.Calculation = Me.mlngOrigCalcMethod
             End If
 
-            objActiveBookDuringCalc.Select()
+            objActiveSheetDuringCalc.Select()
 
         End Try
 
@@ -754,9 +754,9 @@ Public Class RefreshDataHandler
     Private Function GetDeletedIDs() As Object
         Dim arrReport As Object
         Dim arrSource As Object
-        Dim isDeleted As Boolean
+        Dim isInSource As Boolean
 
-        isDeleted = False
+        isInSource = False
 
         GetWSInfo()
         ' Value of a multi-cell range is a 1-based two-dimensional array; a single-cell range
@@ -769,13 +769,13 @@ Public Class RefreshDataHandler
         ' checked.
         For lngRR = LBound(arrReport) + 1 To UBound(arrReport)
             ' only look for a report row in source data
-            isDeleted = False
+            isInSource = False
             For lngSR As Long = LBound(arrSource) To UBound(arrSource)
                 If arrReport(lngRR, 1) Is Nothing Then
                 Else
                     If Not CStr(arrReport(lngRR, 1)) = "" Then
                         If CStr(arrReport(lngRR, 1)) = CStr(arrSource(lngSR, 1)) Then
-                            isDeleted = True
+                            isInSource = True
                             Exit For
                         End If
                     End If
@@ -783,7 +783,7 @@ Public Class RefreshDataHandler
             Next
             ' Report IDs not found among the source IDs are recorded as deleted. Nothing and empty
             ' IDs are skipped.
-            If Not isDeleted Then
+            If Not isInSource Then
                 If arrReport(lngRR, 1) Is Nothing Then
                 Else
                     If Not CStr(arrReport(lngRR, 1)) = "" Then
@@ -802,7 +802,7 @@ Public Class RefreshDataHandler
         Dim lngSR As Long
         Dim lngRR As Long
         Dim lngTemplateRow As Long
-        Dim lngLastRrowID As Long
+        Dim lngLastRawDataRow As Long
         Dim lngLastRowID As Long
         Dim isInReport As Boolean = False
         Dim blnTryFilterColumnNotFilter As Boolean = False
@@ -811,16 +811,16 @@ Public Class RefreshDataHandler
         Dim lstCustGrpByColValues As New List(Of String)
         Dim lstIDs As New List(Of String)
         Dim reportMatches As List(Of String)
-        Dim lngLastNewDataRow As Long
-        Dim lngLastHeaderRow As Long
+        Dim lngFirstNewDataRow As Long
+        Dim lngNextNewDataRow As Long
         Dim sub1 As CustomExcelSubtotaller
         Dim lstMeasureCols As List(Of Long)
         Dim lngLng As Long
         Dim lngSrcCol As Long
         Dim repFileName As String
-        Dim ops As ReportTreeInfo
+        Dim objTreeInfo As ReportTreeInfo
         Dim objFilterInfo As ReportSheetInfo
-        Dim pcc As ReportTreeEntity
+        Dim pTreeRoot As ReportTreeEntity
         Dim pRU As ReportTreeEntity
         Dim reportUnitId As String
         Dim aUnit As ReportTreeEntity
@@ -912,20 +912,20 @@ Public Class RefreshDataHandler
 
             ' read the report tree to get the IDs of the unit's matching rows
             reportMatches = New List(Of String)
-            ops = New ReportTreeInfo(mobjRepSheet.Parent)
-            lngSrcCol = mobjRepSheet.Parent.Worksheets(1).Range(ops.ColumnToApplyMatchRuleTo).Column
+            objTreeInfo = New ReportTreeInfo(mobjRepSheet.Parent)
+            lngSrcCol = mobjRepSheet.Parent.Worksheets(1).Range(objTreeInfo.ColumnToApplyMatchRuleTo).Column
 
-            lngLastRrowID = mobjRepSheet.Parent.Worksheets(1).Range("RawData").Rows.Count
+            lngLastRawDataRow = mobjRepSheet.Parent.Worksheets(1).Range("RawData").Rows.Count
             repFileName = NamedRangeToString(mobjRepSheet.Names("XLGENIE_REPTREE_FILENAME").Value)
             repFileName = WrapPath(GetReportingTreesPath) & repFileName
 
             reportUnitId = NamedRangeToString(mobjRepSheet.Names("XLGENIE_REPTREE_UNIT_ID").Value)
 
-            pcc = New ReportTreeEntity(repFileName)
+            pTreeRoot = New ReportTreeEntity(repFileName)
             pRU = Nothing
             ' The last unit with an equal ID wins. The root unit is not in the list, so its ID
             ' never matches.
-            For Each aUnit In GetAllReportingTreeUnits(pcc)
+            For Each aUnit In GetAllReportingTreeUnits(pTreeRoot)
                 If aUnit.ID = reportUnitId Then
                     pRU = aUnit
                 End If
@@ -933,30 +933,30 @@ Public Class RefreshDataHandler
 
             If Not pRU Is Nothing Then
 
-                Dim aRowIndices As New List(Of Integer)
+                Dim aReturnCols As New List(Of Integer)
 
-                Dim strExeptRng As String
+                Dim strSourceIDRangeName As String
                 ' For a sheet-level name this reads "Sheet!Name", and only the part after "!" is
                 ' used on worksheet 1. A range with no name throws, which skips the tree filter.
-                strExeptRng = mobjRepSheet.Names("XLGENIE_SOURCE_ID_COL").RefersToRange.Name.Name
-                If Not String.IsNullOrEmpty(strExeptRng) Then
-                    If strExeptRng.IndexOf("!") > 0 Then
-                        strExeptRng = Split(strExeptRng, "!")(1)
+                strSourceIDRangeName = mobjRepSheet.Names("XLGENIE_SOURCE_ID_COL").RefersToRange.Name.Name
+                If Not String.IsNullOrEmpty(strSourceIDRangeName) Then
+                    If strSourceIDRangeName.IndexOf("!") > 0 Then
+                        strSourceIDRangeName = Split(strSourceIDRangeName, "!")(1)
                     End If
                 End If
-                aRowIndices.Add(mobjRepSheet.Parent.Worksheets(1).Range(strExeptRng).Column)
+                aReturnCols.Add(mobjRepSheet.Parent.Worksheets(1).Range(strSourceIDRangeName).Column)
 
                 Dim matches As List(Of String())
                 matches = New List(Of String())
                 Dim matchedIDs As New List(Of String)
 
                 ' for BI the source is the 1st worksheet of the workbook
-                reportMatches = MatchFinder.FindWorksheetMatches(mobjRepSheet.Parent.Worksheets(1), lngSrcCol, 2, lngLastRrowID, pRU, aRowIndices.ToArray, matches, False, ops)
+                reportMatches = MatchFinder.FindWorksheetMatches(mobjRepSheet.Parent.Worksheets(1), lngSrcCol, 2, lngLastRawDataRow, pRU, aReturnCols.ToArray, matches, False, objTreeInfo)
                 For Each v As String() In matches
                     matchedIDs.Add(v(0))
                 Next
                 ' Apply custom filtering
-                lstIDs = ApplyAnyCustomFiltering(lstIDs, strExeptRng, matchedIDs)
+                lstIDs = ApplyAnyCustomFiltering(lstIDs, strSourceIDRangeName, matchedIDs)
 
             End If
         Catch
@@ -964,8 +964,8 @@ Public Class RefreshDataHandler
 
 
         ' the new rows go below the last used row + 2
-        lngLastHeaderRow = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 2
-        lngLastNewDataRow = lngLastHeaderRow
+        lngNextNewDataRow = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 2
+        lngFirstNewDataRow = lngNextNewDataRow
 
         Dim lngIdCol As Long
 
@@ -981,21 +981,21 @@ Public Class RefreshDataHandler
             mobjRepSheet.Rows(lngTemplateRow).Select()
             mobjRepSheet.Rows(lngTemplateRow).Copy()
 
-            mobjRepSheet.Rows(lngLastHeaderRow).Select()
+            mobjRepSheet.Rows(lngNextNewDataRow).Select()
             mobjRepSheet.Paste()
-            mobjRepSheet.Rows(lngLastHeaderRow).RowHeight = "12.5"
+            mobjRepSheet.Rows(lngNextNewDataRow).RowHeight = "12.5"
 
             ' The apostrophe stores the ID as text, so it compares as written.
-            mobjRepSheet.Cells(lngLastHeaderRow, 1).Value = "'" & srcID
-            mobjRepSheet.Cells(lngLastHeaderRow, lngIdCol).Value = "'" & srcID
+            mobjRepSheet.Cells(lngNextNewDataRow, 1).Value = "'" & srcID
+            mobjRepSheet.Cells(lngNextNewDataRow, lngIdCol).Value = "'" & srcID
 
-            lngLastHeaderRow = lngLastHeaderRow + 1
+            lngNextNewDataRow = lngNextNewDataRow + 1
         Next
 
         ' sort the new rows by each group by column, innermost first, so that the stable sorts
         ' leave the outermost column as the main key
         For Each lngGrpByCol As Long In Enumerable.Reverse(mlstGroupByCols)
-            mobjRepSheet.Range(mobjRepSheet.Cells(lngLastNewDataRow, 1), mobjRepSheet.Cells(lngLastHeaderRow - 1, mobjRepSheet.UsedRange.Columns.Count)).Sort(Key1:=mobjRepSheet.Range(GetXLCol(lngGrpByCol) & lngLastNewDataRow), Order1:=xlAscending)
+            mobjRepSheet.Range(mobjRepSheet.Cells(lngFirstNewDataRow, 1), mobjRepSheet.Cells(lngNextNewDataRow - 1, mobjRepSheet.UsedRange.Columns.Count)).Sort(Key1:=mobjRepSheet.Range(GetXLCol(lngGrpByCol) & lngFirstNewDataRow), Order1:=xlAscending)
         Next
 
         ' first sub total is main group, second is inner group - if it exists
@@ -1008,10 +1008,10 @@ Public Class RefreshDataHandler
                 lstMeasureCols.Add(lng1)
             End If
         Next
-        sub1.Subtotal(mobjRepSheet, lngLastNewDataRow, lngLastHeaderRow - 1, mlstGroupByCols.ToArray, CustomExcelSubtotaller.SubtotalPosition.Top, lstMeasureCols.ToArray)
+        sub1.Subtotal(mobjRepSheet, lngFirstNewDataRow, lngNextNewDataRow - 1, mlstGroupByCols.ToArray, CustomExcelSubtotaller.SubtotalPosition.Top, lstMeasureCols.ToArray)
 
         lngLastRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
-        Dim RngCurr As Object = mobjRepSheet.Range(CStr(lngLastNewDataRow & ":" & lngLastRowID))
+        Dim RngCurr As Object = mobjRepSheet.Range(CStr(lngFirstNewDataRow & ":" & lngLastRowID))
 
         Dim s As StyleInfo = New StyleInfo
 
@@ -1019,7 +1019,7 @@ Public Class RefreshDataHandler
         RenderDisplayStyle(mobjRepSheet.Parent, RngCurr, s)
 
         ' make groups bold
-        For lngRow As Long = lngLastNewDataRow To lngLastRowID
+        For lngRow As Long = lngFirstNewDataRow To lngLastRowID
             ' Rows at outline level count + 1 are treated as data rows. Header rows keep their
             ' group-by values, which FillInNewDataGroupingLevelDescriptions reads later.
             If mobjRepSheet.Rows(lngRow).OutlineLevel < mlstGroupByCols.Count + 1 Then
@@ -1028,14 +1028,14 @@ Public Class RefreshDataHandler
         Next
 
         ' clear out the grouped by columns on the data rows
-        For lngRow As Long = lngLastNewDataRow To lngLastRowID
+        For lngRow As Long = lngFirstNewDataRow To lngLastRowID
             For Each lngColGrpByForClear As Long In mlstGroupByCols
                 If mobjRepSheet.Rows(lngRow).OutlineLevel = mlstGroupByCols.Count + 1 Then
                     mobjRepSheet.Cells(lngRow, lngColGrpByForClear).ClearContents()
                 End If
             Next lngColGrpByForClear
         Next lngRow
-        mlngNewDataStartRow = lngLastNewDataRow
+        mlngNewDataStartRow = lngFirstNewDataRow
         mlngNewDataEndRow = lngLastRowID
         Return True
 
