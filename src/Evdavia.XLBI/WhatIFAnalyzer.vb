@@ -48,13 +48,13 @@ Public Class WhatIFAnalyzer
 
 #Region " Private Methods "
     Private Sub DetermineDataLevel()
-        Dim objDataStartRow As Object
+        Dim objGroupByCol As Object
         Dim lngLevelScanCounter As Integer
         Try
             For lngLevelScanCounter = 1 To 20
                 ' Referencing a GROUPBY name that does not exist throws, which ends the scan
                 ' at the deepest existing level.
-                objDataStartRow = mobjRepSheet.Names(String.Format("XLGENIE_GROUPBY{0}", lngLevelScanCounter)).RefersToRange
+                objGroupByCol = mobjRepSheet.Names(String.Format("XLGENIE_GROUPBY{0}", lngLevelScanCounter)).RefersToRange
                 mlngDataLevel = lngLevelScanCounter
             Next
         Catch ex As Exception
@@ -65,7 +65,7 @@ Public Class WhatIFAnalyzer
     End Sub
 
     Private Sub DetermineAnalyzableColumns()
-        Dim objDataHeaderCell As Object
+        Dim objTemplateRowCell As Object
         Dim strDescription As String = ""
         Dim objDataRowTemplateRow As Object
         Dim objFirstMeasureCol As Object
@@ -85,8 +85,8 @@ Public Class WhatIFAnalyzer
             ' a whole number.
             If CStr(objControlCell.Value) <> "" Then
                 '*** this is an analyzable column
-                objDataHeaderCell = mobjRepSheet.Cells(objDataRowTemplateRow.Row, objEnumerator)
-                If objDataHeaderCell.Formula <> "" Then
+                objTemplateRowCell = mobjRepSheet.Cells(objDataRowTemplateRow.Row, objEnumerator)
+                If objTemplateRowCell.Formula <> "" Then
                     '*** check for a merged heading above the column heading
                     If objColumnHeadingsRow.Row > 1 Then
                         If mobjRepSheet.Cells(objColumnHeadingsRow.Row - 1, objEnumerator).MergeArea.Columns.Count > 1 Then
@@ -107,22 +107,22 @@ Public Class WhatIFAnalyzer
     End Sub
 
     Private Sub DetermineAnalyzableGroups()
-        Dim objSeperatorColumn As Object
+        Dim objSignControlColumn As Object
         Dim objVisibleColumn As Object
-        Dim objDataStartTemplateRow As Object
+        Dim objDataStartRow As Object
         Dim objCurrentGrouping As WhatIFGrouping = Nothing
         Dim objEnumerator As Object
         Dim blnIsGroupBase As Boolean
         'find all outline levels (grouping levels)
         objVisibleColumn = mobjRepSheet.Range("XLGENIE_FIRST_VISIBLE_COL")
-        objSeperatorColumn = mobjRepSheet.Range("XLG_SC")
-        objDataStartTemplateRow = mobjRepSheet.Range("XLGENIE_DATASTART_ROW")
-        For objEnumerator = objDataStartTemplateRow.Row To modExcel.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
+        objSignControlColumn = mobjRepSheet.Range("XLG_SC")
+        objDataStartRow = mobjRepSheet.Range("XLGENIE_DATASTART_ROW")
+        For objEnumerator = objDataStartRow.Row To modExcel.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
             If mobjRepSheet.Rows(objEnumerator).OutlineLevel = 1 Then
                 ' Val gives 0 for an empty or non-numeric cell, so such level-1 rows neither
                 ' start a group nor extend one.
-                blnIsGroupBase = Val(CStr(mobjRepSheet.Cells(objEnumerator, objSeperatorColumn.Column).Value)) = 1
-                If blnIsGroupBase Or Val(CStr(mobjRepSheet.Cells(objEnumerator, objSeperatorColumn.Column).Value)) = -1 Then
+                blnIsGroupBase = Val(CStr(mobjRepSheet.Cells(objEnumerator, objSignControlColumn.Column).Value)) = 1
+                If blnIsGroupBase Or Val(CStr(mobjRepSheet.Cells(objEnumerator, objSignControlColumn.Column).Value)) = -1 Then
                     ' A finished group is kept when it has at least one data row.
                     If (objCurrentGrouping IsNot Nothing) AndAlso (objCurrentGrouping.DataEndRow >= objCurrentGrouping.DataStartRow) Then mlstGroupings.Add(objCurrentGrouping)
                     objCurrentGrouping = New WhatIFGrouping
