@@ -164,16 +164,8 @@ Module modExcel
 
         Dim SheetHandle As Object
         Dim SaveSheet As Object
-        ' Local xlEnd holds -4121, the module's xlDown value, while the local xlDown shadows the
-        ' module constant in this function.
-        Dim xlEnd As Long
-        Dim xlDown As Long
 
         Dim RangeHandle As Object
-
-        'Excel direction constants
-        xlEnd = -4121
-        xlDown = -4162
 
         'Get existing sheet for the name that has been passed
         SaveSheet = TheBook.ActiveSheet
@@ -200,15 +192,15 @@ Module modExcel
         Dim RangeHandleLast As Object
         ' Each End stops at a block boundary, so with data in rows 1-5 and 8-10 the loop visits 5,
         ' 8 and 10, stopping only once End no longer moves down.
-        RangeHandleLast = RangeHandle.Rows.End(xlEnd)
+        RangeHandleLast = RangeHandle.Rows.End(xlDown)
         While RangeHandleLast.Row > RangeHandle.Row
             RangeHandle = RangeHandleLast
-            RangeHandleLast = RangeHandle.Rows.End(xlEnd)
+            RangeHandleLast = RangeHandle.Rows.End(xlDown)
         End While
 
         'If the bottom right cell doesn't end up at the bottom of the table / used range, 
         'go down there instead
-        RangeHandleLast = RangeHandle.Rows.End(xlDown)
+        RangeHandleLast = RangeHandle.Rows.End(xlUp)
         GetUsedRangeRowEnd = RangeHandleLast.Row
 
         'Release
