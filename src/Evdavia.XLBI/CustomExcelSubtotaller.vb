@@ -49,7 +49,6 @@ Public Class CustomExcelSubtotaller
         Dim SUBTOTAL_top_row As Long
         Dim SUBTOTAL_bottom_row As Long
         Dim ScratchCol As Long
-        Dim TmpCoords As Object
         Dim SummaryColumn As Long
         Dim DimCounter As Long
         Dim TmpLong As Object
@@ -72,9 +71,6 @@ Public Class CustomExcelSubtotaller
             .SummaryColumn = -4152
         End With
 
-
-        'redefine groupByCols to TmpCoords
-        TmpCoords = groupByCols
 
         ' One past the last used column, so it lies beyond the data.
         ScratchCol = workSheet.UsedRange.Column + workSheet.UsedRange.Columns.Count
@@ -108,8 +104,8 @@ Public Class CustomExcelSubtotaller
 
 
         'Enumerate coordinates and push into coord array table
-        For DimCounter = LBound(TmpCoords) To UBound(TmpCoords)
-            ColumnNr = TmpCoords(DimCounter)
+        For DimCounter = LBound(groupByCols) To UBound(groupByCols)
+            ColumnNr = groupByCols(DimCounter)
 
             ' For the first column the only block is ROOT. After that, the blocks are those of
             ' the previous grouping column over the whole range.
@@ -304,7 +300,7 @@ Public Class CustomExcelSubtotaller
 
         ' There is one pass per grouping level, outer level first, so Excel nests the later
         ' outlines inside the earlier ones.
-        For DimCounter = LBound(TmpCoords) To UBound(TmpCoords)
+        For DimCounter = LBound(groupByCols) To UBound(groupByCols)
 
             'Init subtotal row boundaries index
             SUBTOTAL_top_row = -1

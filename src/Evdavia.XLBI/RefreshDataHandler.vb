@@ -342,9 +342,7 @@ Public Class RefreshDataHandler
 
     Private Function GetGroupingDesc(coord As RowGroupCoordinate) As String
 
-        Dim grpDesc As String
-        grpDesc = (mobjRepSheet.Cells(coord.StartRow, mlngFirstVisibleCol)).Value
-        Return grpDesc
+        Return (mobjRepSheet.Cells(coord.StartRow, mlngFirstVisibleCol)).Value
 
     End Function
     ''' <summary>
@@ -382,7 +380,6 @@ Public Class RefreshDataHandler
     Private Sub InsertDataRowsForExisting1stLevelGroups(Optional deleteNewGroups As Boolean = False)
         Dim match As NewAndExistingNodeMatch
         Dim searchDone As Boolean = False
-        Dim lngDirection As Long
         Dim lstMatchsNewReportNodes As New List(Of NewAndExistingNodeMatch)
         Dim lstNewInnerGroupsToInsert As New List(Of TreeNode(Of RowGroupCoordinate))
 
@@ -390,8 +387,6 @@ Public Class RefreshDataHandler
         Dim boolFoundInReport As Boolean
         Dim oupperRepNode As TreeNode(Of RowGroupCoordinate)
 
-
-        lngDirection = 1
 
         ' Must run before SetTreeNodeIDs, which reads the descriptions written here into the
         ' first visible column.
@@ -1080,11 +1075,7 @@ Public Class RefreshDataHandler
         WrapPath = Path & IIf(Right(Path, 1) = "\", "", "\")
     End Function
     Public Function GetReportingTreesPath() As String
-        Dim reportTreesFolder As String
-
-        reportTreesFolder = GetMetaDataPath() & "ReportTrees\"
-
-        Return reportTreesFolder
+        Return GetMetaDataPath() & "ReportTrees\"
 
     End Function
 

@@ -118,7 +118,6 @@ Public Class RowGroupCoordinates
     ''' </summary>
     Public ReadOnly Property DataCoordinateTree() As Tree(Of RowGroupCoordinate)
         Get
-            Dim objRoot As New RowGroupCoordinate
             Dim objDCT As Tree(Of RowGroupCoordinate)
 
             objDCT = New Tree(Of RowGroupCoordinate)
