@@ -502,8 +502,8 @@ Public Class RefreshDataHandler
         Dim col As Long
         Dim lastUsedRowID As Long
         Dim sourceID As Object
-        Dim sourceGroupByName As Object
-        Dim sourceFilterColumnName As Object
+        Dim sourceMainGroupByCol As Object
+        Dim sourceFilterCol As Object
         Dim ws As Object
 
         mlstGroupByCols = New List(Of Long)
@@ -529,8 +529,8 @@ Public Class RefreshDataHandler
         ' Source ranges start at row 2, below the header row.
         mobjRng_SourceID = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
 
-        sourceGroupByName = mobjRepSheet.Names("XLGENIE_SOURCE_MAINGROUPBY_COL").RefersToRange
-        col = sourceGroupByName.Column
+        sourceMainGroupByCol = mobjRepSheet.Names("XLGENIE_SOURCE_MAINGROUPBY_COL").RefersToRange
+        col = sourceMainGroupByCol.Column
         mobjRng_SourceMainGroupBy = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
 
         ' **** Added for filtering *****
@@ -538,11 +538,11 @@ Public Class RefreshDataHandler
         Try
             ' The filter column is optional. When it exists, its worksheet also becomes
             ' mobjSourceSheet; without it mobjRng_SourceFilterColumn stays Nothing.
-            sourceFilterColumnName = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_COL").RefersToRange
-            ws = sourceFilterColumnName.Worksheet
+            sourceFilterCol = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_COL").RefersToRange
+            ws = sourceFilterCol.Worksheet
             mobjSourceSheet = ws
             lastUsedRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(ws)
-            col = sourceFilterColumnName.Column
+            col = sourceFilterCol.Column
             mobjRng_SourceFilterColumn = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
 
 
@@ -800,10 +800,10 @@ Public Class RefreshDataHandler
         Dim lngLastRawDataRow As Long
         Dim lngLastRowID As Long
         Dim isInReport As Boolean = False
-        Dim blnTryFilterColumnNotFilter As Boolean = False
+        Dim blnFilterByColumn As Boolean = False
         Dim blnCustomFltrOK As Boolean
-        Dim strFilterColumnToUse As String = ""
-        Dim lstCustGrpByColValues As New List(Of String)
+        Dim strFilterValues As String = ""
+        Dim lstFilterValues As New List(Of String)
         Dim lstIDs As New List(Of String)
         Dim reportMatches As List(Of String)
         Dim lngFirstNewDataRow As Long
@@ -830,21 +830,21 @@ Public Class RefreshDataHandler
 
         ' -- Get Filters from XLGenie_Source_Filter_Vals
         Try
-            strFilterColumnToUse = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_VALS").Value
+            strFilterValues = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_VALS").Value
             ' Example: a name value ="North<->South" loses the "=" and the quotes and splits into
             ' North and South. An empty value still gives one empty entry, so filtering stays on.
             ' A missing name turns it off.
-            strFilterColumnToUse = Mid(strFilterColumnToUse, 3)
-            strFilterColumnToUse = Left(strFilterColumnToUse, Len(strFilterColumnToUse) - 1)
+            strFilterValues = Mid(strFilterValues, 3)
+            strFilterValues = Left(strFilterValues, Len(strFilterValues) - 1)
             Dim FilterRows() As String
-            FilterRows = Split(strFilterColumnToUse, "<->")
+            FilterRows = Split(strFilterValues, "<->")
 
             For lngLng = 0 To FilterRows.Length - 1
-                lstCustGrpByColValues.Add(FilterRows(lngLng))
+                lstFilterValues.Add(FilterRows(lngLng))
             Next lngLng
-            blnTryFilterColumnNotFilter = lstCustGrpByColValues.Count > 0
+            blnFilterByColumn = lstFilterValues.Count > 0
         Catch
-            blnTryFilterColumnNotFilter = False
+            blnFilterByColumn = False
         End Try
 
         arrReport = mobjRng_ReportID.Value
@@ -852,7 +852,7 @@ Public Class RefreshDataHandler
 
         arrSrcMainGroup = mobjRng_SourceMainGroupBy.Value
 
-        If blnTryFilterColumnNotFilter Then
+        If blnFilterByColumn Then
             arrSrcFilterCol = mobjRng_SourceFilterColumn.Value
         End If
 
@@ -866,11 +866,11 @@ Public Class RefreshDataHandler
                     Exit For
                 End If
             Next
-            If blnTryFilterColumnNotFilter Then
+            If blnFilterByColumn Then
                 blnCustomFltrOK = False
 
                 ' the custom filter value must match one in our list of filters
-                For Each strLstValue As String In lstCustGrpByColValues
+                For Each strLstValue As String In lstFilterValues
                     If arrSrcFilterCol(lngSR, 1) = strLstValue Then
                         blnCustomFltrOK = True
                         Exit For
