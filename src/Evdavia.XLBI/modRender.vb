@@ -80,19 +80,17 @@ Module modRender
                     Select Case keyName.ToUpper
                         Case "NAME"
                             Try
-                                ' Call type 4 is a property Let, so the font property is assigned
-                                ' late-bound.
-                                CallByName(theBook.Parent.Selection.Font, "Name", 4, keyValue)
+                                CallByName(theBook.Parent.Selection.Font, "Name", CallType.Let, keyValue)
                             Catch ex As Exception
                                 ' The message box is modal and stops the run until it is
                                 ' dismissed. If Arial also fails, that exception is not caught.
                                 MsgBox("Excel has a problem recognising the font " & keyValue & vbCrLf & "Defaulting to Arial")
-                                CallByName(theBook.Parent.Selection.Font, "Name", 4, "Arial")
+                                CallByName(theBook.Parent.Selection.Font, "Name", CallType.Let, "Arial")
                             End Try
                         Case "SIZE"
-                            CallByName(theBook.Parent.Selection.Font, "Size", 4, keyValue)
+                            CallByName(theBook.Parent.Selection.Font, "Size", CallType.Let, keyValue)
                         Case "FONTSTYLE"
-                            CallByName(theBook.Parent.Selection.Font, "FontStyle", 4, keyValue)
+                            CallByName(theBook.Parent.Selection.Font, "FontStyle", CallType.Let, keyValue)
                     End Select
                 End If
             Next
@@ -110,24 +108,24 @@ Module modRender
                             ' A weight of "None" leaves the current weight as it is. Removing an
                             ' edge needs its LineStyle set to "None".
                             If keyValue.ToUpper = "NONE" Then Continue For
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeTop), "Weight", 4, GetXLBorderlineWeight(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeTop), "Weight", CallType.Let, GetXLBorderlineWeight(keyValue))
                         Case "BOTTOMWEIGHT"
                             If keyValue.ToUpper = "NONE" Then Continue For
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeBottom), "Weight", 4, GetXLBorderlineWeight(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeBottom), "Weight", CallType.Let, GetXLBorderlineWeight(keyValue))
                         Case "LEFTWEIGHT"
                             If keyValue.ToUpper = "NONE" Then Continue For
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeLeft), "Weight", 4, GetXLBorderlineWeight(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeLeft), "Weight", CallType.Let, GetXLBorderlineWeight(keyValue))
                         Case "RIGHTWEIGHT"
                             If keyValue.ToUpper = "NONE" Then Continue For
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeRight), "Weight", 4, GetXLBorderlineWeight(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeRight), "Weight", CallType.Let, GetXLBorderlineWeight(keyValue))
                         Case "TOPLINESTYLE"
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeTop), "LineStyle", 4, GetXLBorderlineStyle(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeTop), "LineStyle", CallType.Let, GetXLBorderlineStyle(keyValue))
                         Case "BOTTOMLINESTYLE"
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeBottom), "LineStyle", 4, GetXLBorderlineStyle(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeBottom), "LineStyle", CallType.Let, GetXLBorderlineStyle(keyValue))
                         Case "LEFTLINESTYLE"
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeLeft), "LineStyle", 4, GetXLBorderlineStyle(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeLeft), "LineStyle", CallType.Let, GetXLBorderlineStyle(keyValue))
                         Case "RIGHTLINESTYLE"
-                            CallByName(theBook.Parent.Selection.Borders(xlEdgeRight), "LineStyle", 4, GetXLBorderlineStyle(keyValue))
+                            CallByName(theBook.Parent.Selection.Borders(xlEdgeRight), "LineStyle", CallType.Let, GetXLBorderlineStyle(keyValue))
                     End Select
                 End If
             Next
