@@ -281,7 +281,7 @@ Public Class RefreshDataHandler
 
         ' The clipboard must still hold this copy when Insert runs on the selected row, which puts
         ' the copied rows in above that row.
-        mobjRepSheet.Range(CStr(insertGrpNewDataCoord0.StartRow & ":" & insertGrpNewDataCoordLast.EndRow)).Copy()
+        mobjRepSheet.Range(insertGrpNewDataCoord0.StartRow & ":" & insertGrpNewDataCoordLast.EndRow).Copy()
 
         mobjRepSheet.Rows(repLastDataCoord.EndRow + 1).Select()
         ' Example: the report group's last inner coordinate ends at row 20 and new rows 50 to 53
@@ -496,7 +496,7 @@ Public Class RefreshDataHandler
 
 
         ' remove the new data rows below the report now that they have been inserted into the groups
-        mobjRepSheet.Range(CStr(mlngNewDataStartRow & ":" & mlngNewDataEndRow)).EntireRow.Delete()
+        mobjRepSheet.Range(mlngNewDataStartRow & ":" & mlngNewDataEndRow).EntireRow.Delete()
     End Sub
     Private Sub GetWSInfo()
         Dim col As Long
@@ -1006,7 +1006,7 @@ Public Class RefreshDataHandler
         sub1.Subtotal(mobjRepSheet, lngFirstNewDataRow, lngNextNewDataRow - 1, mlstGroupByCols.ToArray, CustomExcelSubtotaller.SubtotalPosition.Top, lstMeasureCols.ToArray)
 
         lngLastRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
-        Dim RngCurr As Object = mobjRepSheet.Range(CStr(lngFirstNewDataRow & ":" & lngLastRowID))
+        Dim RngCurr As Object = mobjRepSheet.Range(lngFirstNewDataRow & ":" & lngLastRowID)
 
         Dim s As StyleInfo = New StyleInfo
 
