@@ -4,7 +4,7 @@ Public Class ReportSheetInfo
 
         ' Late-bound worksheet calls; names read outside the Try are required, and a missing
         ' one throws from this constructor.
-        Dim dataRowAddress As Object = reportWorkSheet.Names("XLGENIE_DATASTART_ROW").RefersToRange
+        Dim dataStartRange As Object = reportWorkSheet.Names("XLGENIE_DATASTART_ROW").RefersToRange
         Dim visColNum As Long = reportWorkSheet.Names("XLGENIE_FIRST_VISIBLE_COL").RefersToRange.Column
 
         Dim groupColNums As List(Of Long) = New List(Of Long)
@@ -20,18 +20,18 @@ Public Class ReportSheetInfo
             End Try
         Next
 
-        Dim tRGCS As RowGroupCoordinates = _
-             New RowGroupCoordinates(reportWorkSheet, dataRowAddress.Row, False, groupColNums.Count)
+        Dim rowGroupCoords As RowGroupCoordinates = _
+             New RowGroupCoordinates(reportWorkSheet, dataStartRange.Row, False, groupColNums.Count)
 
         Me.mlngDataTemplateRow = _
                  reportWorkSheet.Names("XLGENIE_DATAROW_TEMPLATE_ROW").RefersToRange.ROW
         Me.mobjIDColRng = reportWorkSheet.Names("XLGENIE_SOURCE_ID_COL").RefersToRange
 
-        tRGCS.RefreshCoordinates()
-        For Each rgc As RowGroupCoordinate In tRGCS(1)
+        rowGroupCoords.RefreshCoordinates()
+        For Each rgc As RowGroupCoordinate In rowGroupCoords(1)
             ' Nonzero count reads as True: only groups with inner coordinates add a label;
             ' empty cells are skipped.
-            If (tRGCS.CoordInnerCoordinateList(rgc).Count) Then
+            If (rowGroupCoords.CoordInnerCoordinateList(rgc).Count) Then
                 If reportWorkSheet.Cells(rgc.StartRow, visColNum).Value IsNot Nothing Then mlstGroups.Add(reportWorkSheet.Cells(rgc.StartRow, visColNum).Value)
             End If
         Next
