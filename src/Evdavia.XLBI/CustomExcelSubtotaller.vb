@@ -1,5 +1,4 @@
 Option Explicit On
-Imports Evdavia.Shared
 ''' <summary>
 ''' Groups and subtotals sheet rows without Excel's own subtotal command. Subtotal rows are
 ''' first written below the data, then moved into place by sorting on a scratch column.
@@ -50,7 +49,6 @@ Public Class CustomExcelSubtotaller
         Dim SUBTOTAL_top_row As Long
         Dim SUBTOTAL_bottom_row As Long
         Dim ScratchCol As Long
-        Dim TmpCoords As Object
         Dim SummaryColumn As Long
         Dim DimCounter As Long
         Dim TmpLong As Object
@@ -73,9 +71,6 @@ Public Class CustomExcelSubtotaller
             .SummaryColumn = -4152
         End With
 
-
-        'redefine groupByCols to TmpCoords
-        TmpCoords = groupByCols
 
         ' One past the last used column, so it lies beyond the data.
         ScratchCol = workSheet.UsedRange.Column + workSheet.UsedRange.Columns.Count
@@ -109,8 +104,8 @@ Public Class CustomExcelSubtotaller
 
 
         'Enumerate coordinates and push into coord array table
-        For DimCounter = LBound(TmpCoords) To UBound(TmpCoords)
-            ColumnNr = TmpCoords(DimCounter)
+        For DimCounter = LBound(groupByCols) To UBound(groupByCols)
+            ColumnNr = groupByCols(DimCounter)
 
             ' For the first column the only block is ROOT. After that, the blocks are those of
             ' the previous grouping column over the whole range.
@@ -240,14 +235,14 @@ Public Class CustomExcelSubtotaller
         ' the bottom, because Excel sorts blanks last.
         workSheet.Sort.SortFields.Add(Key:=workSheet.Range(GetXLCol(ScratchCol) & overall_starting_row & ":" & _
             GetXLCol(ScratchCol) & modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(workSheet)), _
-            SortOn:=0, Order:=1, DataOption:=0)
+            SortOn:=xlSortOnValues, Order:=xlAscending, DataOption:=xlSortNormal)
         With workSheet.Sort
             .SetRange(workSheet.Range("A" & overall_starting_row & ":" _
             & GetXLCol(ScratchCol) & modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(workSheet)))
             .Header = 2 ' xlNo
             .MatchCase = False
-            .Orientation = 1
-            .SortMethod = 1
+            .Orientation = xlTopToBottom
+            .SortMethod = xlPinYin
             .Apply()
         End With
 
@@ -305,7 +300,7 @@ Public Class CustomExcelSubtotaller
 
         ' There is one pass per grouping level, outer level first, so Excel nests the later
         ' outlines inside the earlier ones.
-        For DimCounter = LBound(TmpCoords) To UBound(TmpCoords)
+        For DimCounter = LBound(groupByCols) To UBound(groupByCols)
 
             'Init subtotal row boundaries index
             SUBTOTAL_top_row = -1

@@ -1,6 +1,4 @@
-Imports Evdavia.NET.Publishing
 Imports Evdavia.NET.ReportTreeInterfaces
-Imports DALBENO
 Imports Evdavia.NET.ReportingTrees
 
 ''' <summary>
@@ -161,15 +159,14 @@ Public Class RefreshDataHandler
     End Sub
     Private Sub FixBordersAndResortData(coord As RowGroupCoordinate, extendRowsRefTo As String)
         ' give the inserted rows the borders of the rows already there, then resort the group by report ID
-        ' Borders: 7 left, 8 top, 9 bottom, 10 right, 12 inside horizontal; line style -4142 is no line
 
-        Dim borderIndex As Integer
-        Dim borderDefaultIndex As Integer
-        Dim endRow As Long = CLng(extendRowsRefTo)
+        Dim borderLineStyle As Integer
+        Dim borderDefaultLineStyle As Integer
+        Dim blockStartRow As Long = CLng(extendRowsRefTo)
         Dim sortCol As Long
         Dim outLevel As Long
         ' extendRowsRefTo holds a row number as text and is converted implicitly here.
-        Dim startRow As Long = extendRowsRefTo - 1
+        Dim rowAbove As Long = extendRowsRefTo - 1
         Dim rngSort As Object
         Dim rngFrom As Object
         Dim formula As String
@@ -177,55 +174,55 @@ Public Class RefreshDataHandler
         outLevel = mobjRepSheet.Rows(extendRowsRefTo).OutlineLevel
 
 
-        ' The walk stops at the first row above with a different outline level, so endRow ends as
+        ' The walk stops at the first row above with a different outline level, so blockStartRow ends as
         ' the first row of the block holding the inserted rows. Example: the inserted rows end at
-        ' 24 and rows 18 to 24 share that level while 17 does not; endRow becomes 18.
-        Do While mobjRepSheet.Rows(startRow).OutlineLevel = outLevel
-            endRow -= 1
-            startRow -= 1
+        ' 24 and rows 18 to 24 share that level while 17 does not; blockStartRow becomes 18.
+        Do While mobjRepSheet.Rows(rowAbove).OutlineLevel = outLevel
+            blockStartRow -= 1
+            rowAbove -= 1
         Loop
 
         ' now we're 1 above the next header
 
         For h As Long = mlngFirstMeasureCol To mlngLastCol
 
-            ' Borders and the later sort both cover endRow to extendRowsRefTo, which is the old
+            ' Borders and the later sort both cover blockStartRow to extendRowsRefTo, which is the old
             ' and the inserted rows of the block together.
-            rngFrom = mobjRepSheet.Range(mobjRepSheet.Cells(endRow, h), mobjRepSheet.Cells(extendRowsRefTo, h))
+            rngFrom = mobjRepSheet.Range(mobjRepSheet.Cells(blockStartRow, h), mobjRepSheet.Cells(extendRowsRefTo, h))
             formula = mobjRepSheet.Cells(coord.StartRow, h).Formula
 
             ' Only columns whose group header row holds a formula get borders.
-            If Not String.IsNullOrEmpty(formula) AndAlso (rngFrom.Borders(8).LineStyle <> -4142 _
-                Or rngFrom.Borders(9).LineStyle <> -4142 _
-                Or rngFrom.Borders(7).LineStyle <> -4142 _
-                Or rngFrom.Borders(10).LineStyle <> -4142) Then
+            If Not String.IsNullOrEmpty(formula) AndAlso (rngFrom.Borders(xlEdgeTop).LineStyle <> xlLineStyleNone _
+                Or rngFrom.Borders(xlEdgeBottom).LineStyle <> xlLineStyleNone _
+                Or rngFrom.Borders(xlEdgeLeft).LineStyle <> xlLineStyleNone _
+                Or rngFrom.Borders(xlEdgeRight).LineStyle <> xlLineStyleNone) Then
 
                 ' The line style is taken from the first edge that has one, checked top, bottom,
                 ' right, left. The inside horizontal lines are removed so the block shows a single
                 ' box.
-                If rngFrom.Borders(8).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(8).LineStyle
-                ElseIf rngFrom.Borders(9).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(9).LineStyle
-                ElseIf rngFrom.Borders(10).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(10).LineStyle
-                ElseIf rngFrom.Borders(7).LineStyle <> -4142 Then
-                    borderIndex = rngFrom.Borders(7).LineStyle
+                If rngFrom.Borders(xlEdgeTop).LineStyle <> xlLineStyleNone Then
+                    borderLineStyle = rngFrom.Borders(xlEdgeTop).LineStyle
+                ElseIf rngFrom.Borders(xlEdgeBottom).LineStyle <> xlLineStyleNone Then
+                    borderLineStyle = rngFrom.Borders(xlEdgeBottom).LineStyle
+                ElseIf rngFrom.Borders(xlEdgeRight).LineStyle <> xlLineStyleNone Then
+                    borderLineStyle = rngFrom.Borders(xlEdgeRight).LineStyle
+                ElseIf rngFrom.Borders(xlEdgeLeft).LineStyle <> xlLineStyleNone Then
+                    borderLineStyle = rngFrom.Borders(xlEdgeLeft).LineStyle
                 End If
 
-                rngFrom.Borders(12).LineStyle = -4142
-                rngFrom.Borders(8).LineStyle = borderIndex
-                rngFrom.Borders(9).LineStyle = borderIndex
-                rngFrom.Borders(7).LineStyle = borderIndex
-                rngFrom.Borders(10).LineStyle = borderIndex
+                rngFrom.Borders(xlInsideHorizontal).LineStyle = xlLineStyleNone
+                rngFrom.Borders(xlEdgeTop).LineStyle = borderLineStyle
+                rngFrom.Borders(xlEdgeBottom).LineStyle = borderLineStyle
+                rngFrom.Borders(xlEdgeLeft).LineStyle = borderLineStyle
+                rngFrom.Borders(xlEdgeRight).LineStyle = borderLineStyle
 
             ElseIf Not String.IsNullOrEmpty(formula) Then
                 ' No edge had a line, so style 1, a continuous line, is used.
-                borderDefaultIndex = 1
-                rngFrom.Borders(8).LineStyle = borderDefaultIndex
-                rngFrom.Borders(9).LineStyle = borderDefaultIndex
-                rngFrom.Borders(7).LineStyle = borderDefaultIndex
-                rngFrom.Borders(10).LineStyle = borderDefaultIndex
+                borderDefaultLineStyle = xlContinuous
+                rngFrom.Borders(xlEdgeTop).LineStyle = borderDefaultLineStyle
+                rngFrom.Borders(xlEdgeBottom).LineStyle = borderDefaultLineStyle
+                rngFrom.Borders(xlEdgeLeft).LineStyle = borderDefaultLineStyle
+                rngFrom.Borders(xlEdgeRight).LineStyle = borderDefaultLineStyle
             End If
         Next
 
@@ -235,13 +232,13 @@ Public Class RefreshDataHandler
         ' resort data
         mobjRepSheet.Sort.SortFields.Clear()
         ' SortOn values, ascending, normal data option
-        mobjRepSheet.Sort.SortFields.Add(Key:=rngSort, SortOn:=0, Order:=1, DataOption:=0)
+        mobjRepSheet.Sort.SortFields.Add(Key:=rngSort, SortOn:=xlSortOnValues, Order:=xlAscending, DataOption:=xlSortNormal)
         With mobjRepSheet.Sort
-            .SetRange(mobjRepSheet.Range(endRow & ":" & extendRowsRefTo))
+            .SetRange(mobjRepSheet.Range(blockStartRow & ":" & extendRowsRefTo))
             .Header = 2 ' xlNo
             .MatchCase = False
-            .Orientation = 1 ' xlSortColumns
-            .SortMethod = 1 ' xlPinYin
+            .Orientation = xlTopToBottom
+            .SortMethod = xlPinYin
             .Apply()
         End With
     End Sub
@@ -257,7 +254,7 @@ Public Class RefreshDataHandler
         Dim objParent As Object
         Dim lngLastRepRowToStoreNewData As Long
         Dim blnIsLastGroup As Boolean
-        Dim parentNodGroup As TreeNode(Of RowGroupCoordinate)
+        Dim parentLastChildNode As TreeNode(Of RowGroupCoordinate)
 
         repCoord = repNodeGroupToInsertAt.Value
         newCoord = newNodeGroupToInsertFrom.Value
@@ -284,13 +281,13 @@ Public Class RefreshDataHandler
 
         ' The clipboard must still hold this copy when Insert runs on the selected row, which puts
         ' the copied rows in above that row.
-        mobjRepSheet.Range(CStr(insertGrpNewDataCoord0.StartRow & ":" & insertGrpNewDataCoordLast.EndRow)).Copy()
+        mobjRepSheet.Range(insertGrpNewDataCoord0.StartRow & ":" & insertGrpNewDataCoordLast.EndRow).Copy()
 
         mobjRepSheet.Rows(repLastDataCoord.EndRow + 1).Select()
         ' Example: the report group's last inner coordinate ends at row 20 and new rows 50 to 53
         ' are copied (4 rows). 20 + 3 + 1 = 24, so the inserted rows fill 21 to 24.
         lngLastRepRowToStoreNewData = repLastDataCoord.EndRow + (insertGrpNewDataCoordLast.EndRow - insertGrpNewDataCoord0.StartRow) + 1
-        mobjRepSheet.Application.Selection.Insert(Shift:=-4162)
+        mobjRepSheet.Application.Selection.Insert(Shift:=xlUp)
 
         ' shift all report data coords below down
         mobjNewDataCoords.ShiftCoords(insertGrpNewDataCoordLast.EndRow - insertGrpNewDataCoord0.StartRow + 1)
@@ -304,8 +301,8 @@ Public Class RefreshDataHandler
         If Not objParent Is Nothing Then
             blnIsLastGroup = False
             If objParent.Nodes.Count > 0 Then
-                parentNodGroup = objParent.Nodes(objParent.Nodes.Count - 1)
-                If repNodeGroupToInsertAt Is parentNodGroup Then
+                parentLastChildNode = objParent.Nodes(objParent.Nodes.Count - 1)
+                If repNodeGroupToInsertAt Is parentLastChildNode Then
                     blnIsLastGroup = True
                 End If
 
@@ -345,9 +342,7 @@ Public Class RefreshDataHandler
 
     Private Function GetGroupingDesc(coord As RowGroupCoordinate) As String
 
-        Dim grpDesc As String
-        grpDesc = (mobjRepSheet.Cells(coord.StartRow, mlngFirstVisibleCol)).Value
-        Return grpDesc
+        Return (mobjRepSheet.Cells(coord.StartRow, mlngFirstVisibleCol)).Value
 
     End Function
     ''' <summary>
@@ -355,7 +350,7 @@ Public Class RefreshDataHandler
     ''' North. Report and new nodes are matched only by these IDs, so sibling groups with the same
     ''' description share an ID.
     ''' </summary>
-    Private Sub SetTreeViewNodesText(nod As TreeNode(Of RowGroupCoordinate), textPrefix As String)
+    Private Sub SetTreeNodeIDs(nod As TreeNode(Of RowGroupCoordinate), textPrefix As String)
         Dim subGrp As String
         Dim subNode As TreeNode(Of RowGroupCoordinate)
 
@@ -364,7 +359,7 @@ Public Class RefreshDataHandler
         nod.ID = textPrefix & subGrp
 
         For Each subNode In nod.Nodes
-            SetTreeViewNodesText(subNode, nod.ID & "|")
+            SetTreeNodeIDs(subNode, nod.ID & "|")
         Next
 
     End Sub
@@ -384,19 +379,16 @@ Public Class RefreshDataHandler
     End Function
     Private Sub InsertDataRowsForExisting1stLevelGroups(Optional deleteNewGroups As Boolean = False)
         Dim match As NewAndExistingNodeMatch
-        Dim doNewSearch As Boolean = False
-        Dim lngDirection As Long
+        Dim searchDone As Boolean = False
         Dim lstMatchsNewReportNodes As New List(Of NewAndExistingNodeMatch)
-        Dim lstNewLevel1GroupsForInsertingInnerNewGroups As New List(Of TreeNode(Of RowGroupCoordinate))
+        Dim lstNewInnerGroupsToInsert As New List(Of TreeNode(Of RowGroupCoordinate))
 
-        Dim oRepNode As TreeNode(Of RowGroupCoordinate)
-        Dim boolNoDataInnerGroups As Boolean
+        Dim oAncestorNode As TreeNode(Of RowGroupCoordinate)
+        Dim boolFoundInReport As Boolean
         Dim oupperRepNode As TreeNode(Of RowGroupCoordinate)
 
 
-        lngDirection = 1
-
-        ' Must run before SetTreeViewNodesText, which reads the descriptions written here into the
+        ' Must run before SetTreeNodeIDs, which reads the descriptions written here into the
         ' first visible column.
         FillInNewDataGroupingLevelDescriptions()
 
@@ -404,18 +396,18 @@ Public Class RefreshDataHandler
         Dim newTree As Tree(Of RowGroupCoordinate) = mobjNewDataCoords.DataCoordinateTree
 
         For Each g As TreeNode(Of RowGroupCoordinate) In repTree.Nodes
-            SetTreeViewNodesText(g, "")
+            SetTreeNodeIDs(g, "")
         Next
 
         For Each g As TreeNode(Of RowGroupCoordinate) In newTree.Nodes
-            SetTreeViewNodesText(g, "")
+            SetTreeNodeIDs(g, "")
         Next
 
         Dim repNodes As List(Of TreeNode(Of RowGroupCoordinate)) = repTree.NodesToList()
         Dim newNodes As List(Of TreeNode(Of RowGroupCoordinate)) = newTree.NodesToList()
 
         For Each newNod As TreeNode(Of RowGroupCoordinate) In newNodes
-            boolNoDataInnerGroups = False
+            boolFoundInReport = False
             ' main group has no df value then it is being grouped
             If newNod.NodeLevel = 1 And marrGroupByCols.Length > 1 Then
 
@@ -426,40 +418,40 @@ Public Class RefreshDataHandler
                         match.NewNode = newNod
                         match.ReportNode = reportNod
                         lstMatchsNewReportNodes.Add(match)
-                        boolNoDataInnerGroups = True
+                        boolFoundInReport = True
                     End If
                 Next
 
-                If (boolNoDataInnerGroups = False) Then
+                If (boolFoundInReport = False) Then
                     ' if there are 3 levels 
                     If (marrGroupByCols.Length = 3 And newNod.NodeLevel > 1 And newNod.NodeLevel <= marrGroupByCols.Length) _
                         Or (marrGroupByCols.Length = 2 And newNod.NodeLevel > 1 And newNod.NodeLevel <= marrGroupByCols.Length) Then
 
                         Dim blnAdd As Boolean = True
-                        For Each v In lstNewLevel1GroupsForInsertingInnerNewGroups
-                            oRepNode = newNod.Parent
-                            Do Until oRepNode Is Nothing
-                                If oRepNode Is v Then blnAdd = False
-                                'i.e. is the oRepNode or any of its parents the root
-                                oRepNode = oRepNode.Parent
+                        For Each v In lstNewInnerGroupsToInsert
+                            oAncestorNode = newNod.Parent
+                            Do Until oAncestorNode Is Nothing
+                                If oAncestorNode Is v Then blnAdd = False
+                                'i.e. is the oAncestorNode or any of its parents the root
+                                oAncestorNode = oAncestorNode.Parent
                             Loop
 
                         Next
-                        If blnAdd Then lstNewLevel1GroupsForInsertingInnerNewGroups.Add(newNod)
+                        If blnAdd Then lstNewInnerGroupsToInsert.Add(newNod)
                     End If
                 End If
             End If
 
         Next
         ' Insert data rows for existing 1st level groups
-        While doNewSearch = False
+        While searchDone = False
             Dim foundNode As Boolean = False
             Dim matchNewReportNodes As NewAndExistingNodeMatch = New NewAndExistingNodeMatch
 
             ' Each pass drops one match whose report node is the direct parent of another match's
             ' report node. The loop ends after a pass that drops none, so only the deepest matched
             ' groups are left to receive rows.
-            doNewSearch = True
+            searchDone = True
 
             For Each match1 As NewAndExistingNodeMatch In lstMatchsNewReportNodes
 
@@ -469,7 +461,7 @@ Public Class RefreshDataHandler
                         If match2.ReportNode.Parent Is match1.ReportNode Then
                             foundNode = True
                             matchNewReportNodes = match1
-                            doNewSearch = False
+                            searchDone = False
                             Exit For
                         End If
                     End If
@@ -489,7 +481,7 @@ Public Class RefreshDataHandler
             InsertNewRowsIntoRepRows(m.ReportNode, m.NewNode, GetSignControlValue(m.ReportNode), False)
         Next
 
-        For Each n As TreeNode(Of RowGroupCoordinate) In lstNewLevel1GroupsForInsertingInnerNewGroups
+        For Each n As TreeNode(Of RowGroupCoordinate) In lstNewInnerGroupsToInsert
             oupperRepNode = Nothing
             For Each u As TreeNode(Of RowGroupCoordinate) In repNodes
                 ' The report node whose ID equals the new group's parent ID receives the subgroup.
@@ -504,14 +496,14 @@ Public Class RefreshDataHandler
 
 
         ' remove the new data rows below the report now that they have been inserted into the groups
-        mobjRepSheet.Range(CStr(mlngNewDataStartRow & ":" & mlngNewDataEndRow)).EntireRow.Delete()
+        mobjRepSheet.Range(mlngNewDataStartRow & ":" & mlngNewDataEndRow).EntireRow.Delete()
     End Sub
     Private Sub GetWSInfo()
         Dim col As Long
         Dim lastUsedRowID As Long
         Dim sourceID As Object
-        Dim sourceGroupByName As Object
-        Dim sourceFilterColumnName As Object
+        Dim sourceMainGroupByCol As Object
+        Dim sourceFilterCol As Object
         Dim ws As Object
 
         mlstGroupByCols = New List(Of Long)
@@ -537,8 +529,8 @@ Public Class RefreshDataHandler
         ' Source ranges start at row 2, below the header row.
         mobjRng_SourceID = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
 
-        sourceGroupByName = mobjRepSheet.Names("XLGENIE_SOURCE_MAINGROUPBY_COL").RefersToRange
-        col = sourceGroupByName.Column
+        sourceMainGroupByCol = mobjRepSheet.Names("XLGENIE_SOURCE_MAINGROUPBY_COL").RefersToRange
+        col = sourceMainGroupByCol.Column
         mobjRng_SourceMainGroupBy = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
 
         ' **** Added for filtering *****
@@ -546,11 +538,11 @@ Public Class RefreshDataHandler
         Try
             ' The filter column is optional. When it exists, its worksheet also becomes
             ' mobjSourceSheet; without it mobjRng_SourceFilterColumn stays Nothing.
-            sourceFilterColumnName = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_COL").RefersToRange
-            ws = sourceFilterColumnName.Worksheet
+            sourceFilterCol = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_COL").RefersToRange
+            ws = sourceFilterCol.Worksheet
             mobjSourceSheet = ws
             lastUsedRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(ws)
-            col = sourceFilterColumnName.Column
+            col = sourceFilterCol.Column
             mobjRng_SourceFilterColumn = ws.Range(GetXLCol(col) & "2:" & GetXLCol(col) & lastUsedRowID)
 
 
@@ -589,8 +581,8 @@ Public Class RefreshDataHandler
 
     End Sub
     ' ******** Added New Private Function for Filtering  ********
-    Private Function ApplyAnyCustomFiltering(ByVal lstIDs As List(Of String), ByVal mstrCustomFilterColumnNamedRange As String, _
-                                             ByVal mlstCustomFilterColumnValuesToFilter As List(Of String)) As List(Of String)
+    Private Function ApplyAnyCustomFiltering(ByVal lstIDs As List(Of String), ByVal strCustomFilterColumnNamedRange As String, _
+                                             ByVal lstCustomFilterColumnValuesToFilter As List(Of String)) As List(Of String)
 
         Dim arrCustFilterColValues As Object
         Dim arrSourceIDs As Object
@@ -607,8 +599,8 @@ Public Class RefreshDataHandler
 
 
         ' nothing to filter on - no rows are kept
-        If String.IsNullOrEmpty(mstrCustomFilterColumnNamedRange) _
-            Or mlstCustomFilterColumnValuesToFilter Is Nothing Then
+        If String.IsNullOrEmpty(strCustomFilterColumnNamedRange) _
+            Or lstCustomFilterColumnValuesToFilter Is Nothing Then
             Return New List(Of String)
         End If
 
@@ -617,14 +609,14 @@ Public Class RefreshDataHandler
         lngLastRowCustFilterCol = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(ws)
 
         ' Fill in custom column to filter values list with actual values for our row IDs
-        sCol = ws.Range(mstrCustomFilterColumnNamedRange).Column
+        sCol = ws.Range(strCustomFilterColumnNamedRange).Column
         arrCustFilterColValues = ws.Range(ws.Cells(2, sCol), ws.Cells(lngLastRowCustFilterCol, sCol)).Value
         sourceIDCol = mobjRng_SourceID.Column
         arrSourceIDs = ws.Range(ws.Cells(2, sourceIDCol), ws.Cells(lngLastRowCustFilterCol, sourceIDCol)).Value
 
         ' Ones to keep
         For i = LBound(arrCustFilterColValues) To UBound(arrCustFilterColValues)
-            For Each strCustFiltColVal In mlstCustomFilterColumnValuesToFilter
+            For Each strCustFiltColVal In lstCustomFilterColumnValuesToFilter
                 ' i indexes both arrays, which cover the same source rows from 2 to
                 ' lngLastRowCustFilterCol.
                 If strCustFiltColVal = arrCustFilterColValues(i, 1) Then
@@ -711,10 +703,10 @@ Public Class RefreshDataHandler
     End Sub
 
     Public Sub RefreshData()
-        Dim objActiveBookDuringCalc As Object
+        Dim objActiveSheetDuringCalc As Object
         Dim resCols As ColumnSet
 
-        objActiveBookDuringCalc = mobjRepSheet.Parent.ActiveSheet
+        objActiveSheetDuringCalc = mobjRepSheet.Parent.ActiveSheet
         Try
             mobjRepSheet.Select()
             mRefreshResult = RefreshDataHandler.RefreshResultTypes.DataUnchanged
@@ -731,7 +723,7 @@ Public Class RefreshDataHandler
                 mobjNewDataCoords.RefreshCoordinates()
                 ' GetNewData switches to automatic calculation, so manual mode is set only after
                 ' it. Finally calculates once and restores the saved mode.
-                mobjRepSheet.Application.Calculation = -4135 ' xlCalculationManual
+                mobjRepSheet.Application.Calculation = xlCalculationManual
 
                 InsertDataRowsForExisting1stLevelGroups()
             End If
@@ -749,7 +741,7 @@ Public Class RefreshDataHandler
                 mobjRepSheet.Application.Calculation = Me.mlngOrigCalcMethod
             End If
 
-            objActiveBookDuringCalc.Select()
+            objActiveSheetDuringCalc.Select()
 
         End Try
 
@@ -757,9 +749,9 @@ Public Class RefreshDataHandler
     Private Function GetDeletedIDs() As Object
         Dim arrReport As Object
         Dim arrSource As Object
-        Dim isDeleted As Boolean
+        Dim isInSource As Boolean
 
-        isDeleted = False
+        isInSource = False
 
         GetWSInfo()
         ' Value of a multi-cell range is a 1-based two-dimensional array; a single-cell range
@@ -772,13 +764,13 @@ Public Class RefreshDataHandler
         ' checked.
         For lngRR = LBound(arrReport) + 1 To UBound(arrReport)
             ' only look for a report row in source data
-            isDeleted = False
+            isInSource = False
             For lngSR As Long = LBound(arrSource) To UBound(arrSource)
                 If arrReport(lngRR, 1) Is Nothing Then
                 Else
                     If Not CStr(arrReport(lngRR, 1)) = "" Then
                         If CStr(arrReport(lngRR, 1)) = CStr(arrSource(lngSR, 1)) Then
-                            isDeleted = True
+                            isInSource = True
                             Exit For
                         End If
                     End If
@@ -786,7 +778,7 @@ Public Class RefreshDataHandler
             Next
             ' Report IDs not found among the source IDs are recorded as deleted. Nothing and empty
             ' IDs are skipped.
-            If Not isDeleted Then
+            If Not isInSource Then
                 If arrReport(lngRR, 1) Is Nothing Then
                 Else
                     If Not CStr(arrReport(lngRR, 1)) = "" Then
@@ -805,32 +797,32 @@ Public Class RefreshDataHandler
         Dim lngSR As Long
         Dim lngRR As Long
         Dim lngTemplateRow As Long
-        Dim lngLastRrowID As Long
+        Dim lngLastRawDataRow As Long
         Dim lngLastRowID As Long
         Dim isInReport As Boolean = False
-        Dim blnTryFilterColumnNotFilter As Boolean = False
+        Dim blnFilterByColumn As Boolean = False
         Dim blnCustomFltrOK As Boolean
-        Dim strFilterColumnToUse As String = ""
-        Dim lstCustGrpByColValues As New List(Of String)
+        Dim strFilterValues As String = ""
+        Dim lstFilterValues As New List(Of String)
         Dim lstIDs As New List(Of String)
         Dim reportMatches As List(Of String)
-        Dim lngLastNewDataRow As Long
-        Dim lngLastHeaderRow As Long
+        Dim lngFirstNewDataRow As Long
+        Dim lngNextNewDataRow As Long
         Dim sub1 As CustomExcelSubtotaller
         Dim lstMeasureCols As List(Of Long)
         Dim lngLng As Long
         Dim lngSrcCol As Long
         Dim repFileName As String
-        Dim ops As ReportTreeInfo
+        Dim objTreeInfo As ReportTreeInfo
         Dim objFilterInfo As ReportSheetInfo
-        Dim pcc As ReportTreeEntity
+        Dim pTreeRoot As ReportTreeEntity
         Dim pRU As ReportTreeEntity
         Dim reportUnitId As String
         Dim aUnit As ReportTreeEntity
 
 
         ' the new source rows are read with automatic calculation
-        mobjRepSheet.Application.Calculation = -4105 ' xlCalculationAutomatic
+        mobjRepSheet.Application.Calculation = xlCalculationAutomatic
 
         lngTemplateRow = mobjRepSheet.Names("XLGENIE_DATAROW_TEMPLATE_ROW").RefersToRange.Row
 
@@ -838,21 +830,21 @@ Public Class RefreshDataHandler
 
         ' -- Get Filters from XLGenie_Source_Filter_Vals
         Try
-            strFilterColumnToUse = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_VALS").Value
+            strFilterValues = mobjRepSheet.Names("XLGENIE_SOURCE_FILTER_VALS").Value
             ' Example: a name value ="North<->South" loses the "=" and the quotes and splits into
             ' North and South. An empty value still gives one empty entry, so filtering stays on.
             ' A missing name turns it off.
-            strFilterColumnToUse = Mid(strFilterColumnToUse, 3)
-            strFilterColumnToUse = Left(strFilterColumnToUse, Len(strFilterColumnToUse) - 1)
+            strFilterValues = Mid(strFilterValues, 3)
+            strFilterValues = Left(strFilterValues, Len(strFilterValues) - 1)
             Dim FilterRows() As String
-            FilterRows = Split(strFilterColumnToUse, "<->")
+            FilterRows = Split(strFilterValues, "<->")
 
             For lngLng = 0 To FilterRows.Length - 1
-                lstCustGrpByColValues.Add(FilterRows(lngLng))
+                lstFilterValues.Add(FilterRows(lngLng))
             Next lngLng
-            blnTryFilterColumnNotFilter = lstCustGrpByColValues.Count > 0
+            blnFilterByColumn = lstFilterValues.Count > 0
         Catch
-            blnTryFilterColumnNotFilter = False
+            blnFilterByColumn = False
         End Try
 
         arrReport = mobjRng_ReportID.Value
@@ -860,7 +852,7 @@ Public Class RefreshDataHandler
 
         arrSrcMainGroup = mobjRng_SourceMainGroupBy.Value
 
-        If blnTryFilterColumnNotFilter Then
+        If blnFilterByColumn Then
             arrSrcFilterCol = mobjRng_SourceFilterColumn.Value
         End If
 
@@ -874,11 +866,11 @@ Public Class RefreshDataHandler
                     Exit For
                 End If
             Next
-            If blnTryFilterColumnNotFilter Then
+            If blnFilterByColumn Then
                 blnCustomFltrOK = False
 
                 ' the custom filter value must match one in our list of filters
-                For Each strLstValue As String In lstCustGrpByColValues
+                For Each strLstValue As String In lstFilterValues
                     If arrSrcFilterCol(lngSR, 1) = strLstValue Then
                         blnCustomFltrOK = True
                         Exit For
@@ -915,20 +907,20 @@ Public Class RefreshDataHandler
 
             ' read the report tree to get the IDs of the unit's matching rows
             reportMatches = New List(Of String)
-            ops = New ReportTreeInfo(mobjRepSheet.Parent)
-            lngSrcCol = mobjRepSheet.Parent.Worksheets(1).Range(ops.ColumnToApplyMatchRuleTo).Column
+            objTreeInfo = New ReportTreeInfo(mobjRepSheet.Parent)
+            lngSrcCol = mobjRepSheet.Parent.Worksheets(1).Range(objTreeInfo.ColumnToApplyMatchRuleTo).Column
 
-            lngLastRrowID = mobjRepSheet.Parent.Worksheets(1).Range("RawData").Rows.Count
+            lngLastRawDataRow = mobjRepSheet.Parent.Worksheets(1).Range("RawData").Rows.Count
             repFileName = NamedRangeToString(mobjRepSheet.Names("XLGENIE_REPTREE_FILENAME").Value)
             repFileName = WrapPath(GetReportingTreesPath) & repFileName
 
             reportUnitId = NamedRangeToString(mobjRepSheet.Names("XLGENIE_REPTREE_UNIT_ID").Value)
 
-            pcc = New ReportTreeEntity(repFileName)
+            pTreeRoot = New ReportTreeEntity(repFileName)
             pRU = Nothing
             ' The last unit with an equal ID wins. The root unit is not in the list, so its ID
             ' never matches.
-            For Each aUnit In GetAllReportingTreeUnits(pcc)
+            For Each aUnit In GetAllReportingTreeUnits(pTreeRoot)
                 If aUnit.ID = reportUnitId Then
                     pRU = aUnit
                 End If
@@ -936,30 +928,30 @@ Public Class RefreshDataHandler
 
             If Not pRU Is Nothing Then
 
-                Dim aRowIndices As New List(Of Integer)
+                Dim aReturnCols As New List(Of Integer)
 
-                Dim strExeptRng As String
+                Dim strSourceIDRangeName As String
                 ' For a sheet-level name this reads "Sheet!Name", and only the part after "!" is
                 ' used on worksheet 1. A range with no name throws, which skips the tree filter.
-                strExeptRng = mobjRepSheet.Names("XLGENIE_SOURCE_ID_COL").RefersToRange.Name.Name
-                If Not String.IsNullOrEmpty(strExeptRng) Then
-                    If strExeptRng.IndexOf("!") > 0 Then
-                        strExeptRng = Split(strExeptRng, "!")(1)
+                strSourceIDRangeName = mobjRepSheet.Names("XLGENIE_SOURCE_ID_COL").RefersToRange.Name.Name
+                If Not String.IsNullOrEmpty(strSourceIDRangeName) Then
+                    If strSourceIDRangeName.IndexOf("!") > 0 Then
+                        strSourceIDRangeName = Split(strSourceIDRangeName, "!")(1)
                     End If
                 End If
-                aRowIndices.Add(mobjRepSheet.Parent.Worksheets(1).Range(strExeptRng).Column)
+                aReturnCols.Add(mobjRepSheet.Parent.Worksheets(1).Range(strSourceIDRangeName).Column)
 
                 Dim matches As List(Of String())
                 matches = New List(Of String())
                 Dim matchedIDs As New List(Of String)
 
                 ' for BI the source is the 1st worksheet of the workbook
-                reportMatches = MatchFinder.FindWorksheetMatches(mobjRepSheet.Parent.Worksheets(1), lngSrcCol, 2, lngLastRrowID, pRU, aRowIndices.ToArray, matches, False, ops)
+                reportMatches = MatchFinder.FindWorksheetMatches(mobjRepSheet.Parent.Worksheets(1), lngSrcCol, 2, lngLastRawDataRow, pRU, aReturnCols.ToArray, matches, False, objTreeInfo)
                 For Each v As String() In matches
                     matchedIDs.Add(v(0))
                 Next
                 ' Apply custom filtering
-                lstIDs = ApplyAnyCustomFiltering(lstIDs, strExeptRng, matchedIDs)
+                lstIDs = ApplyAnyCustomFiltering(lstIDs, strSourceIDRangeName, matchedIDs)
 
             End If
         Catch
@@ -967,8 +959,8 @@ Public Class RefreshDataHandler
 
 
         ' the new rows go below the last used row + 2
-        lngLastHeaderRow = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 2
-        lngLastNewDataRow = lngLastHeaderRow
+        lngNextNewDataRow = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet) + 2
+        lngFirstNewDataRow = lngNextNewDataRow
 
         Dim lngIdCol As Long
 
@@ -984,21 +976,21 @@ Public Class RefreshDataHandler
             mobjRepSheet.Rows(lngTemplateRow).Select()
             mobjRepSheet.Rows(lngTemplateRow).Copy()
 
-            mobjRepSheet.Rows(lngLastHeaderRow).Select()
+            mobjRepSheet.Rows(lngNextNewDataRow).Select()
             mobjRepSheet.Paste()
-            mobjRepSheet.Rows(lngLastHeaderRow).RowHeight = "12.5"
+            mobjRepSheet.Rows(lngNextNewDataRow).RowHeight = "12.5"
 
             ' The apostrophe stores the ID as text, so it compares as written.
-            mobjRepSheet.Cells(lngLastHeaderRow, 1).Value = "'" & srcID
-            mobjRepSheet.Cells(lngLastHeaderRow, lngIdCol).Value = "'" & srcID
+            mobjRepSheet.Cells(lngNextNewDataRow, 1).Value = "'" & srcID
+            mobjRepSheet.Cells(lngNextNewDataRow, lngIdCol).Value = "'" & srcID
 
-            lngLastHeaderRow = lngLastHeaderRow + 1
+            lngNextNewDataRow = lngNextNewDataRow + 1
         Next
 
         ' sort the new rows by each group by column, innermost first, so that the stable sorts
         ' leave the outermost column as the main key
         For Each lngGrpByCol As Long In Enumerable.Reverse(mlstGroupByCols)
-            mobjRepSheet.Range(mobjRepSheet.Cells(lngLastNewDataRow, 1), mobjRepSheet.Cells(lngLastHeaderRow - 1, mobjRepSheet.UsedRange.Columns.Count)).Sort(Key1:=mobjRepSheet.Range(GetXLCol(lngGrpByCol) & lngLastNewDataRow), Order1:=1)
+            mobjRepSheet.Range(mobjRepSheet.Cells(lngFirstNewDataRow, 1), mobjRepSheet.Cells(lngNextNewDataRow - 1, mobjRepSheet.UsedRange.Columns.Count)).Sort(Key1:=mobjRepSheet.Range(GetXLCol(lngGrpByCol) & lngFirstNewDataRow), Order1:=xlAscending)
         Next
 
         ' first sub total is main group, second is inner group - if it exists
@@ -1011,10 +1003,10 @@ Public Class RefreshDataHandler
                 lstMeasureCols.Add(lng1)
             End If
         Next
-        sub1.Subtotal(mobjRepSheet, lngLastNewDataRow, lngLastHeaderRow - 1, mlstGroupByCols.ToArray, CustomExcelSubtotaller.SubtotalPosition.Top, lstMeasureCols.ToArray)
+        sub1.Subtotal(mobjRepSheet, lngFirstNewDataRow, lngNextNewDataRow - 1, mlstGroupByCols.ToArray, CustomExcelSubtotaller.SubtotalPosition.Top, lstMeasureCols.ToArray)
 
         lngLastRowID = modExcelUtilities.GetUsedRowsIncludingUnusedFirstRows(mobjRepSheet)
-        Dim RngCurr As Object = mobjRepSheet.Range(CStr(lngLastNewDataRow & ":" & lngLastRowID))
+        Dim RngCurr As Object = mobjRepSheet.Range(lngFirstNewDataRow & ":" & lngLastRowID)
 
         Dim s As StyleInfo = New StyleInfo
 
@@ -1022,7 +1014,7 @@ Public Class RefreshDataHandler
         RenderDisplayStyle(mobjRepSheet.Parent, RngCurr, s)
 
         ' make groups bold
-        For lngRow As Long = lngLastNewDataRow To lngLastRowID
+        For lngRow As Long = lngFirstNewDataRow To lngLastRowID
             ' Rows at outline level count + 1 are treated as data rows. Header rows keep their
             ' group-by values, which FillInNewDataGroupingLevelDescriptions reads later.
             If mobjRepSheet.Rows(lngRow).OutlineLevel < mlstGroupByCols.Count + 1 Then
@@ -1031,14 +1023,14 @@ Public Class RefreshDataHandler
         Next
 
         ' clear out the grouped by columns on the data rows
-        For lngRow As Long = lngLastNewDataRow To lngLastRowID
+        For lngRow As Long = lngFirstNewDataRow To lngLastRowID
             For Each lngColGrpByForClear As Long In mlstGroupByCols
                 If mobjRepSheet.Rows(lngRow).OutlineLevel = mlstGroupByCols.Count + 1 Then
                     mobjRepSheet.Cells(lngRow, lngColGrpByForClear).ClearContents()
                 End If
             Next lngColGrpByForClear
         Next lngRow
-        mlngNewDataStartRow = lngLastNewDataRow
+        mlngNewDataStartRow = lngFirstNewDataRow
         mlngNewDataEndRow = lngLastRowID
         Return True
 
@@ -1083,11 +1075,7 @@ Public Class RefreshDataHandler
         WrapPath = Path & IIf(Right(Path, 1) = "\", "", "\")
     End Function
     Public Function GetReportingTreesPath() As String
-        Dim reportTreesFolder As String
-
-        reportTreesFolder = GetMetaDataPath() & "ReportTrees\"
-
-        Return reportTreesFolder
+        Return GetMetaDataPath() & "ReportTrees\"
 
     End Function
 
